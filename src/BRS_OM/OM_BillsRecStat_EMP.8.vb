@@ -5,7 +5,6 @@ Namespace BRS_OM
 Partial Public Class OM_BillsRecStat_EMP
 
 #Region " Variables"
-    Private blnTxnFlag As Boolean
 
 
 #End Region

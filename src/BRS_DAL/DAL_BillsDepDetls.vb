@@ -1,0 +1,35 @@
+Namespace BRS_DAL
+    Public Class DAL_BillsDepDetls
+        Public Function BRS_sChequedistinct(ByVal p1 As Object, ByVal p2 As Object) As Object
+            Throw New NotImplementedException()
+        End Function
+        Public Function FnBRS_sBillsEntry_Upd(ByVal p1 As Object, ByVal p2 As Object, ByVal p3 As Object, ByVal p4 As Object) As Object
+            Throw New NotImplementedException()
+        End Function
+        Public Function FnBRS_sBillsRecevd_Sel(ByVal p1 As Object, ByVal p2 As Object) As Object
+            Throw New NotImplementedException()
+        End Function
+        Public Function FnBRS_sBillsStat_Sel_H(ByVal p1 As Object, ByVal p2 As Object) As Object
+            Throw New NotImplementedException()
+        End Function
+        Public Function FnBRS_sRecStatDetls(ByVal p1 As Object, ByVal p2 As Object, Optional ByVal p3 As Object = Nothing, Optional ByVal p4 As Object = Nothing, Optional ByVal p5 As Object = Nothing, Optional ByVal p6 As Object = Nothing, Optional ByVal p7 As Object = Nothing, Optional ByVal p8 As Object = Nothing, Optional ByVal p9 As Object = Nothing, Optional ByVal p10 As Object = Nothing, Optional ByVal p11 As Object = Nothing, Optional ByVal p12 As Object = Nothing) As Object
+            Throw New NotImplementedException()
+        End Function
+        Public Function FnBRS_sSelBillsView(ByVal p1 As Object, ByVal p2 As Object, ByVal p3 As Object, ByVal p4 As Object, ByVal p5 As Object) As Object
+            Throw New NotImplementedException()
+        End Function
+        Public Function FnBRS_sUpdateBRSAcctID(ByVal p1 As Object, ByVal p2 As Object, ByVal p3 As Object, ByVal p4 As Object) As Object
+            Throw New NotImplementedException()
+        End Function
+        Public Function FnBRS_sfetchRecStatDetls(ByVal p1 As Object, ByVal p2 As Object) As Object
+            Throw New NotImplementedException()
+        End Function
+        Public Function FnFetchGroupID(ByVal p1 As Object, ByVal p2 As Object) As Object
+            Throw New NotImplementedException()
+        End Function
+        Public Function FnFetchIDS(ByVal p1 As Object, ByVal p2 As Object, ByVal p3 As Object) As Object
+            Throw New NotImplementedException()
+        End Function
+        Public Property ScrXmlSchema As String
+    End Class
+End Namespace

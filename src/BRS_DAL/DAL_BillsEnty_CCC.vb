@@ -1,0 +1,47 @@
+Namespace BRS_DAL
+    Public Class DAL_BillsEnty_CCC
+        Public Function BRS_sChequedistinct(ByVal p1 As Object, ByVal p2 As Object) As Object
+            Throw New NotImplementedException()
+        End Function
+        Public Function BRS_schkpostaccount(ByVal p1 As Object, ByVal p2 As Object) As Object
+            Throw New NotImplementedException()
+        End Function
+        Public Function BRS_schkrepaccount(ByVal p1 As Object, ByVal p2 As Object) As Object
+            Throw New NotImplementedException()
+        End Function
+        Public Function FnBRS_sBillsEntry_Upd(ByVal p1 As Object, ByVal p2 As Object, ByVal p3 As Object, ByVal p4 As Object) As Object
+            Throw New NotImplementedException()
+        End Function
+        Public Function FnBRS_sBillsRecevd_Sel(ByVal p1 As Object, ByVal p2 As Object) As Object
+            Throw New NotImplementedException()
+        End Function
+        Public Function FnBRS_sBillsStat_Sel_H(ByVal p1 As Object, ByVal p2 As Object) As Object
+            Throw New NotImplementedException()
+        End Function
+        Public Function FnBRS_sBills_Upd(ByVal p1 As Object, ByVal p2 As Object) As Object
+            Throw New NotImplementedException()
+        End Function
+        Public Function FnBRS_sPosting(ByVal p1 As Object, ByVal p2 As Object, ByVal p3 As Object, ByVal p4 As Object, ByVal p5 As Object, ByVal p6 As Object, ByVal p7 As Object, ByVal p8 As Object, ByVal p9 As Object) As Object
+            Throw New NotImplementedException()
+        End Function
+        Public Function FnBRS_sPosting1(ByVal p1 As Object, ByVal p2 As Object, ByVal p3 As Object, ByVal p4 As Object, ByVal p5 As Object, ByVal p6 As Object, ByVal p7 As Object, ByVal p8 As Object, ByVal p9 As Object) As Object
+            Throw New NotImplementedException()
+        End Function
+        Public Function FnBRS_sRecStatDetls(ByVal p1 As Object, ByVal p2 As Object, ByVal p3 As Object, ByVal p4 As Object, ByVal p5 As Object, ByVal p6 As Object, ByVal p7 As Object, ByVal p8 As Object, ByVal p9 As Object, ByVal p10 As Object) As Object
+            Throw New NotImplementedException()
+        End Function
+        Public Function FnBRS_sSelBillsView(ByVal p1 As Object, ByVal p2 As Object, ByVal p3 As Object, ByVal p4 As Object, ByVal p5 As Object) As Object
+            Throw New NotImplementedException()
+        End Function
+        Public Function FnBRS_schkValueDate(ByVal p1 As Object, ByVal p2 As Object, ByVal p3 As Object) As Object
+            Throw New NotImplementedException()
+        End Function
+        Public Function FnBRS_schkstatus(ByVal p1 As Object, ByVal p2 As Object) As Object
+            Throw New NotImplementedException()
+        End Function
+        Public Function FnFetchGroupID(ByVal p1 As Object, ByVal p2 As Object) As Object
+            Throw New NotImplementedException()
+        End Function
+        Public Property ScrXmlSchema As String
+    End Class
+End Namespace

@@ -1,0 +1,4 @@
+Namespace DAL_BRS
+    Public Class DAL_Address
+    End Class
+End Namespace

@@ -1,0 +1,4 @@
+Namespace Global.WELNONOFRW.FRW.TTDraft
+    Public Class DAL_Draft
+    End Class
+End Namespace

@@ -1,0 +1,4 @@
+Namespace Global.WELNONOFRW.FRW.WELNONOFrmWrk
+    Public Class clsWelnoNoBO
+    End Class
+End Namespace
