@@ -1,8 +1,5 @@
 Namespace DAL_BRS
-    Public Class DAL_BRSPosting
-        Public Function FnBRS_sBillsRecevdpost_Sel(ByVal p1 As Object, ByVal p2 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
+    Partial Public Class DAL_BRSPosting
         Public Function FnBRS_sBillsStat_Chk_Closure(ByVal p1 As Object, ByVal p2 As Object, ByVal p3 As Object, ByVal p4 As Object, ByVal p5 As Object, ByVal p6 As Object, ByVal p7 As Object, ByVal p8 As Object, ByVal p9 As Object, ByVal p10 As Object) As Object
             Throw New NotImplementedException()
         End Function

@@ -1,15 +1,6 @@
 Namespace DAL_WELNONO
-    Public Class clsWELNONO
-        Public Function FnReturnRecStatusEnt(ByVal p1 As Object, ByVal p2 As Object, ByVal p3 As Object, ByVal p4 As Object, ByVal p5 As Object, ByVal p6 As Object, ByVal p7 As Object, ByVal p8 As Object, ByVal p9 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
+    Partial Public Class clsWELNONO
         Public Function FnRtnListItem(ByVal p1 As Object, ByVal p2 As Object, ByVal p3 As Object, ByVal p4 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Function Fn_SAM_sGetChrgs(ByVal p1 As Object, ByVal p2 As Object, ByVal p3 As Object, ByVal p4 As Object, ByVal p5 As Object, ByVal p6 As Object, ByVal p7 As Object, ByVal p8 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Function Fn_SAM_sSelOprsOptions(ByVal p1 As Object, ByVal p2 As Object, ByVal p3 As Object) As Object
             Throw New NotImplementedException()
         End Function
         Public Function FuncGetTxnID(ByVal p1 As Object, ByVal p2 As Object, ByVal p3 As Object, ByVal p4 As Object) As Object
