@@ -1,9 +1,10 @@
 Namespace BRS_BL
+    ''' <summary>
+    ''' Business layer of the bills deposit details screen. The screen checks the record status
+    ''' (FnchkStat) and carries ScrXmlSchema/ScrXmlCaption exactly as the bills status screen does,
+    ''' so all of it comes from BL_BillsEnty.
+    ''' </summary>
     Public Class BL_BillsDepDetls
-        Public Function FnchkStat(ByVal p1 As Object, ByVal p2 As Object, ByVal p3 As Object, ByVal p4 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Property ScrXmlCaption As String
-        Public Property ScrXmlSchema As String
+        Inherits BL_BillsEnty
     End Class
 End Namespace

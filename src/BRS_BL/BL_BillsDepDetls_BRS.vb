@@ -1,9 +1,9 @@
 Namespace BRS_BL
+    ''' <summary>
+    ''' Business layer of the BRS variant of the deposit details screen; its callers need nothing
+    ''' beyond BL_BillsDepDetls.
+    ''' </summary>
     Public Class BL_BillsDepDetls_BRS
-        Public Function FnchkStat(ByVal p1 As Object, ByVal p2 As Object, ByVal p3 As Object, ByVal p4 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Property ScrXmlCaption As String
-        Public Property ScrXmlSchema As String
+        Inherits BL_BillsDepDetls
     End Class
 End Namespace

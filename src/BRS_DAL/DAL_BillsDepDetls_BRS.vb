@@ -1,35 +1,21 @@
 Namespace BRS_DAL
+    ''' <summary>
+    ''' Data layer of the BRS variant of the deposit details screen. It lists the bills of a range
+    ''' of originating branches; everything else is DAL_BillsDepDetls.
+    ''' </summary>
     Public Class DAL_BillsDepDetls_BRS
-        Public Function BRS_sChequedistinct(ByVal p1 As Object, ByVal p2 As Object) As Object
-            Throw New NotImplementedException()
+        Inherits DAL_BillsDepDetls
+
+        ''' <summary>
+        ''' As the five-argument lookup, limited to bills whose originating branch lies between
+        ''' strFrmBrID and strToBrID.
+        ''' </summary>
+        Public Overloads Function FnBRS_sRecStatDetls(ByVal strUnqID As String, ByVal strBrID As String, ByVal strBRSAcctID As String, ByVal strFrmBrID As String, ByVal strToBrID As String, ByVal strUptoDate As String, ByVal strDtOfDep As String) As DataSet
+            Try
+                Return FnSelDepDetls(strUnqID, strBrID, strBRSAcctID, strUptoDate, strDtOfDep, strFrmBrID, strToBrID)
+            Catch ex As Exception
+                Throw
+            End Try
         End Function
-        Public Function FnBRS_sBillsEntry_Upd(ByVal p1 As Object, ByVal p2 As Object, ByVal p3 As Object, ByVal p4 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Function FnBRS_sBillsRecevd_Sel(ByVal p1 As Object, ByVal p2 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Function FnBRS_sBillsStat_Sel_H(ByVal p1 As Object, ByVal p2 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Function FnBRS_sRecStatDetls(ByVal p1 As Object, ByVal p2 As Object, ByVal p3 As Object, ByVal p4 As Object, ByVal p5 As Object, ByVal p6 As Object, ByVal p7 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Function FnBRS_sSelBillsView(ByVal p1 As Object, ByVal p2 As Object, ByVal p3 As Object, ByVal p4 As Object, ByVal p5 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Function FnBRS_sUpdateBRSAcctID(ByVal p1 As Object, ByVal p2 As Object, ByVal p3 As Object, ByVal p4 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Function FnBRS_sfetchRecStatDetls(ByVal p1 As Object, ByVal p2 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Function FnFetchGroupID(ByVal p1 As Object, ByVal p2 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Function FnFetchIDS(ByVal p1 As Object, ByVal p2 As Object, ByVal p3 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Property ScrXmlSchema As String
     End Class
 End Namespace
