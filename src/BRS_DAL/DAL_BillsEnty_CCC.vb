@@ -1,47 +1,31 @@
+Imports System.Collections.Generic
+
 Namespace BRS_DAL
+    ''' <summary>
+    ''' Bills status of the collection centre: the family's data access (DAL_BillsEnty) plus the
+    ''' bill list over a range of branches and deposit dates.
+    ''' </summary>
     Public Class DAL_BillsEnty_CCC
-        Public Function BRS_sChequedistinct(ByVal p1 As Object, ByVal p2 As Object) As Object
-            Throw New NotImplementedException()
+        Inherits DAL_BillsEnty
+
+        ''' <summary>
+        ''' FnBRS_sRecStatDetls over the branches FrmBrID..ToBrID (BrID alone when the range is not
+        ''' given) and, when given, the deposit dates FromDate..ToDate.
+        ''' </summary>
+        Public Overloads Function FnBRS_sRecStatDetls(ByVal strUnqID As String, ByVal strBrID As String, ByVal strFrmBrID As String, ByVal strToBrID As String, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strUptoDate As String, ByVal strFromDate As String, ByVal strToDate As String, ByVal strMnuID As String) As DataSet
+            Dim lstCond As New List(Of String)
+            Dim lstArgs As New List(Of Object)
+            If strFrmBrID <> "" And strToBrID <> "" Then
+                FnAddCond(lstCond, lstArgs, "BrID >= @p{0}", strFrmBrID)
+                FnAddCond(lstCond, lstArgs, "BrID <= @p{0}", strToBrID)
+            Else
+                FnAddCond(lstCond, lstArgs, "BrID = @p{0}", strBrID)
+            End If
+            If strFromDate <> "" And strToDate <> "" Then
+                FnAddCond(lstCond, lstArgs, "InstrDepDt >= @p{0}", strFromDate)
+                FnAddCond(lstCond, lstArgs, "InstrDepDt <= @p{0}", strToDate)
+            End If
+            Return FnRecStatSel(strUnqID, strPrdID, strAcctID, strUptoDate, strMnuID, lstCond, lstArgs)
         End Function
-        Public Function BRS_schkpostaccount(ByVal p1 As Object, ByVal p2 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Function BRS_schkrepaccount(ByVal p1 As Object, ByVal p2 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Function FnBRS_sBillsEntry_Upd(ByVal p1 As Object, ByVal p2 As Object, ByVal p3 As Object, ByVal p4 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Function FnBRS_sBillsRecevd_Sel(ByVal p1 As Object, ByVal p2 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Function FnBRS_sBillsStat_Sel_H(ByVal p1 As Object, ByVal p2 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Function FnBRS_sBills_Upd(ByVal p1 As Object, ByVal p2 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Function FnBRS_sPosting(ByVal p1 As Object, ByVal p2 As Object, ByVal p3 As Object, ByVal p4 As Object, ByVal p5 As Object, ByVal p6 As Object, ByVal p7 As Object, ByVal p8 As Object, ByVal p9 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Function FnBRS_sPosting1(ByVal p1 As Object, ByVal p2 As Object, ByVal p3 As Object, ByVal p4 As Object, ByVal p5 As Object, ByVal p6 As Object, ByVal p7 As Object, ByVal p8 As Object, ByVal p9 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Function FnBRS_sRecStatDetls(ByVal p1 As Object, ByVal p2 As Object, ByVal p3 As Object, ByVal p4 As Object, ByVal p5 As Object, ByVal p6 As Object, ByVal p7 As Object, ByVal p8 As Object, ByVal p9 As Object, ByVal p10 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Function FnBRS_sSelBillsView(ByVal p1 As Object, ByVal p2 As Object, ByVal p3 As Object, ByVal p4 As Object, ByVal p5 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Function FnBRS_schkValueDate(ByVal p1 As Object, ByVal p2 As Object, ByVal p3 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Function FnBRS_schkstatus(ByVal p1 As Object, ByVal p2 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Function FnFetchGroupID(ByVal p1 As Object, ByVal p2 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Property ScrXmlSchema As String
     End Class
 End Namespace

@@ -1,44 +1,42 @@
+Imports System.Collections.Generic
+
 Namespace BRS_DAL
+    ''' <summary>
+    ''' Bills status of employees' bills: the family's data access (DAL_BillsEnty) plus the
+    ''' company filter (CMPID) and the posting with a separate value date.
+    ''' </summary>
     Public Class DAL_BillsEnty_EMP
-        Public Function BRS_schkpostaccount_EMP(ByVal p1 As Object, ByVal p2 As Object) As Object
-            Throw New NotImplementedException()
+        Inherits DAL_BillsEnty
+
+        ''' <summary>FnBRS_sRecStatDetls limited to the bills of one company (CMPID).</summary>
+        Public Function FnBRS_sRecStatDetls_EMP(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strUptoDate As String, ByVal strCmpID As String, ByVal strMnuID As String) As DataSet
+            Dim lstCond As New List(Of String)
+            Dim lstArgs As New List(Of Object)
+            FnAddCond(lstCond, lstArgs, "BrID = @p{0}", strBrID)
+            FnAddCond(lstCond, lstArgs, "CMPID = @p{0}", strCmpID)
+            Return FnRecStatSel(strUnqID, strPrdID, strAcctID, strUptoDate, strMnuID, lstCond, lstArgs)
         End Function
-        Public Function BRS_schkrepaccount(ByVal p1 As Object, ByVal p2 As Object) As Object
-            Throw New NotImplementedException()
+
+        ''' <summary>
+        ''' BRS_schkpostaccount for employees' bills: besides the principal account, every bill of the
+        ''' grid must belong to a company (CMPID). "0" when one does not.
+        ''' </summary>
+        Public Function BRS_schkpostaccount_EMP(ByVal strUnqID As String, ByVal strGridXML As String) As String()
+            Try
+                Dim strRet() As String = BRS_schkpostaccount(strUnqID, strGridXML)
+                If strRet(0) <> "-1" Then Return strRet
+                For Each strBRDID As String In FnGridBRDIDs(strGridXML)
+                    If FnCount(strUnqID, "SELECT COUNT(*) FROM BRS_tBillsReceivDet WHERE BRDID = @p0 AND IFNULL(CMPID, '') <> ''", strBRDID) = 0 Then Return FnResult("0", strBRDID)
+                Next
+                Return strRet
+            Catch ex As Exception
+                Throw
+            End Try
         End Function
-        Public Function FnBRS_sBillsEntry_Upd(ByVal p1 As Object, ByVal p2 As Object, ByVal p3 As Object, ByVal p4 As Object) As Object
-            Throw New NotImplementedException()
+
+        ''' <summary>FnBRS_sPosting1 where the status date is the bill's own value date.</summary>
+        Public Overloads Function FnBRS_sPosting1(ByVal strUnqID As String, ByVal strBrID As String, ByVal strBusnDt As String, ByVal strUsrID As String, ByVal strUptoDate As String, ByVal strMnuID As String, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strValueDate As String, ByVal strGridXML As String) As String()
+            Return FnBRS_sPosting1(strUnqID, strBrID, strBusnDt, strUsrID, strValueDate, strMnuID, strPrdID, strAcctID, strGridXML)
         End Function
-        Public Function FnBRS_sBillsRecevd_Sel(ByVal p1 As Object, ByVal p2 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Function FnBRS_sBillsStat_Sel_H(ByVal p1 As Object, ByVal p2 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Function FnBRS_sBills_Upd(ByVal p1 As Object, ByVal p2 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Function FnBRS_sPosting(ByVal p1 As Object, ByVal p2 As Object, Optional ByVal p3 As Object = Nothing, Optional ByVal p4 As Object = Nothing, Optional ByVal p5 As Object = Nothing, Optional ByVal p6 As Object = Nothing, Optional ByVal p7 As Object = Nothing, Optional ByVal p8 As Object = Nothing, Optional ByVal p9 As Object = Nothing, Optional ByVal p10 As Object = Nothing, Optional ByVal p11 As Object = Nothing, Optional ByVal p12 As Object = Nothing) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Function FnBRS_sPosting1(ByVal p1 As Object, ByVal p2 As Object, Optional ByVal p3 As Object = Nothing, Optional ByVal p4 As Object = Nothing, Optional ByVal p5 As Object = Nothing, Optional ByVal p6 As Object = Nothing, Optional ByVal p7 As Object = Nothing, Optional ByVal p8 As Object = Nothing, Optional ByVal p9 As Object = Nothing, Optional ByVal p10 As Object = Nothing, Optional ByVal p11 As Object = Nothing, Optional ByVal p12 As Object = Nothing) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Function FnBRS_sRecStatDetls(ByVal p1 As Object, ByVal p2 As Object, ByVal p3 As Object, ByVal p4 As Object, ByVal p5 As Object, ByVal p6 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Function FnBRS_sRecStatDetls_EMP(ByVal p1 As Object, ByVal p2 As Object, ByVal p3 As Object, ByVal p4 As Object, ByVal p5 As Object, ByVal p6 As Object, ByVal p7 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Function FnBRS_sSelBillsView(ByVal p1 As Object, ByVal p2 As Object, ByVal p3 As Object, ByVal p4 As Object, ByVal p5 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Function FnBRS_schkstatus(ByVal p1 As Object, ByVal p2 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Function FnFetchGroupID(ByVal p1 As Object, ByVal p2 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Property ScrXmlSchema As String
     End Class
 End Namespace
