@@ -1,21 +1,27 @@
+Imports System.Collections.Generic
+
 Namespace BRS_DAL
     ''' <summary>
-    ''' Data layer of the BRS variant of the deposit details screen. It lists the bills of a range
-    ''' of originating branches; everything else is DAL_BillsDepDetls.
+    ''' Data layer of the BRS variant of the deposit details screen: the bills waiting for deposit
+    ''' over a range of branches; everything else is DAL_BillsDepDetls.
     ''' </summary>
     Public Class DAL_BillsDepDetls_BRS
         Inherits DAL_BillsDepDetls
 
         ''' <summary>
-        ''' As the five-argument lookup, limited to bills whose originating branch lies between
-        ''' strFrmBrID and strToBrID.
+        ''' FnBRS_sRecStatDetls over the branches FrmBrID..ToBrID (BrID alone when the range is not
+        ''' given).
         ''' </summary>
         Public Overloads Function FnBRS_sRecStatDetls(ByVal strUnqID As String, ByVal strBrID As String, ByVal strBRSAcctID As String, ByVal strFrmBrID As String, ByVal strToBrID As String, ByVal strUptoDate As String, ByVal strDtOfDep As String) As DataSet
-            Try
-                Return FnSelDepDetls(strUnqID, strBrID, strBRSAcctID, strUptoDate, strDtOfDep, strFrmBrID, strToBrID)
-            Catch ex As Exception
-                Throw
-            End Try
+            Dim lstCond As New List(Of String)
+            Dim lstArgs As New List(Of Object)
+            If strFrmBrID <> "" And strToBrID <> "" Then
+                FnAddCond(lstCond, lstArgs, "B.BrID >= @p{0}", strFrmBrID)
+                FnAddCond(lstCond, lstArgs, "B.BrID <= @p{0}", strToBrID)
+            Else
+                FnAddCond(lstCond, lstArgs, "B.BrID = @p{0}", strBrID)
+            End If
+            Return FnDepDetlsSel(strUnqID, strBRSAcctID, strUptoDate, strDtOfDep, lstCond, lstArgs)
         End Function
     End Class
 End Namespace
