@@ -12,11 +12,10 @@ Namespace BRS_DAL
     Public Class DAL_BillsDepDetls
         Inherits DAL_BillsEnty
 
-        ' Grid of the deposit screen: the bill with the operation type and account of its first
-        ' account link (the queue entry of a bill shows them).
+        ' Grid of the deposit screen: the bill with the operation type of its first account link
+        ' (the queue entry of a bill shows it).
         Private Const DepGridSql As String = "SELECT B.*," &
-            " (SELECT L.OprType FROM BRS_tInstrAcctLink L WHERE L.BRDID = B.BRDID ORDER BY L.AcctID LIMIT 1) AS OprType," &
-            " (SELECT L.AcctID FROM BRS_tInstrAcctLink L WHERE L.BRDID = B.BRDID ORDER BY L.AcctID LIMIT 1) AS Acctid" &
+            " (SELECT L.OprType FROM BRS_tInstrAcctLink L WHERE L.BRDID = B.BRDID ORDER BY L.AcctID LIMIT 1) AS OprType" &
             " FROM BRS_tBillsReceivDet B WHERE "
 
         ''' <summary>

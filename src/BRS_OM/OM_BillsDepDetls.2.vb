@@ -118,13 +118,13 @@ Partial Public Class OM_BillsDepDetls
                         Call FnAssignToDS(TmpDS10, "RealzSendToEdit", "N")
 
                         For tcnt1 = 0 To dt.Rows.Count - 1
+                            TempStr = TempStr + dsobj.Tables("TBLCONTROL").Rows(0).Item("GrdActDet_GrdXml")
                             TempStr = Replace(TempStr, "<NewDataSet>", "")
                             TempStr = Replace(TempStr, "</NewDataSet>", "")
                         Next
                         returnStr = "<NewDataSet>" & TempStr & "</NewDataSet>"
                         TmpDS2 = objthedll.FnXMLToDS(returnStr, "")
 
-                        Call FnAssignToDS(TmpDS10, "APPROVE", "N")
                         Call FnAssignToDS(TmpDS2, "RealzLstApprvdBy", "")
                         Call FnAssignToDS(TmpDS2, "RealzLstApprvdDt", "")
                         Call FnAssignToDS(TmpDS2, "RealzApprove", "Y")
@@ -184,10 +184,9 @@ Partial Public Class OM_BillsDepDetls
                             End If
 
 
-                            ' The queue key is branch|BRDID|Acctid, so one pending entry exists
-                            ' per branch, BRDID and account. For example, branch 01, BRDID 5,
-                            ' account 7 gives "01|5|7".
-                            strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + TmpDS5.Tables(0).Rows(0).Item("BRDID") + "|" + TmpDS5.Tables(0).Rows(0).Item("Acctid")
+                            ' The queue key is branch|BRDID, the key approve, reject and the
+                            ' event lookup use. For example, branch 01, BRDID 5 gives "01|5".
+                            strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + TmpDS5.Tables(0).Rows(0).Item("BRDID")
                             StrDispFldName = TmpDS5.Tables(0).Rows(0).Item("OprType") + "|" + TmpDS5.Tables(0).Rows(0).Item("InstrNo")
                             TmpDS11.Tables("TBLCONTROL").Rows(0).Item("DataGrid1") = TmpStr
                             ' The round trip through XML re-parses TmpDS11, so strscreenxml and
@@ -368,17 +367,16 @@ Partial Public Class OM_BillsDepDetls
                         strxml = ""
                         strxml = dsobj.Tables("TBLCONTROL").Rows(0).Item("DataGrid1")
                         TmpDS3 = objthedll.FnXMLToDS(strxml, "")
-                        ' The key is rebuilt as branch|BRDID|Acctid per row, the same form used
-                        ' when the entries were queued.
+                        ' The key is rebuilt as branch|BRDID per row, the same form used when
+                        ' the entries were queued.
                         For tCnt = 0 To TmpDS3.Tables(0).Rows.Count - 1
                             'here Brid & InstrNo for build Delete from Auth screen
-                            strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + TmpDS3.Tables(0).Rows(tCnt).Item("BRDID") + "|" + TmpDS3.Tables(0).Rows(tCnt).Item("Acctid")
+                            strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + TmpDS3.Tables(0).Rows(tCnt).Item("BRDID")
                             StrDispFldName = TmpDS3.Tables(0).Rows(tCnt).Item("OprType") + "|" + TmpDS3.Tables(0).Rows(tCnt).Item("InstrNo")
                             Arr1 = objuna.FnApprove(strunqid, strMnuID, strScrMVal, StrOprBrId, strUsrID, strCrtdDt)
 
                             'here to build auth screen to delete from auth
-                            'BRID & acctid should be different when we do insert & delete from autharisation
-                            strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + TmpDS3.Tables(0).Rows(tCnt).Item("BRDID") + "|" + TmpDS3.Tables(0).Rows(tCnt).Item("Acctid")
+                            strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + TmpDS3.Tables(0).Rows(tCnt).Item("BRDID")
                             StrDispFldName = TmpDS3.Tables(0).Rows(tCnt).Item("InstrNo") + "|" + TmpDS3.Tables(0).Rows(tCnt).Item("InstrDepDt") + "|" + TmpDS3.Tables(0).Rows(tCnt).Item("InstrAmt") + "|" + TmpDS3.Tables(0).Rows(tCnt).Item("InstrDepDt")
                             InstrNoArr = objuna.FnDeleteUnAuth(strunqid, strMnuID, strScrMVal, StrOprBrId)
                         Next

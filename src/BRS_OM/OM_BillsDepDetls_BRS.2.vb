@@ -159,6 +159,7 @@ Partial Public Class OM_BillsDepDetls_BRS
 
 
                         For RecArr = 0 To ds1.Tables(0).Rows.Count - 1
+                            xmlstrgrd = xmlstrgrd + dsobj.Tables("TBLCONTROL").Rows(0)("GrdActDet_GrdXml")
                             xmlstrgrd = Replace(xmlstrgrd, "<NewDataSet>", "")
                             xmlstrgrd = Replace(xmlstrgrd, "</NewDataSet>", "")
                         Next
@@ -168,7 +169,6 @@ Partial Public Class OM_BillsDepDetls_BRS
                         xmlstr1 = "<NewDataSet>" + xmlstrgrd + "</NewDataSet>"
                         ds2 = objthedll.FnXMLToDS(xmlstr1)
 
-                        FnAssignToDS(dsunauth, "APPROVE", "N")
                         FnAssignToDS(ds2, "RealzLstApprvdBy", "")
                         FnAssignToDS(ds2, "RealzLstApprvdDt", "")
                         FnAssignToDS(ds2, "RealzApprove", "Y")
@@ -233,9 +233,10 @@ Partial Public Class OM_BillsDepDetls_BRS
 
                             End If
 
-                            ' Queue key is branch|BRDID|Acctid and the display text is
-                            ' OprType|InstrNo. Both come from the single-row copy.
-                            strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + dsgrddet.Tables(0).Rows(0)("BRDID") + "|" + dsgrddet.Tables(0).Rows(0)("Acctid")
+                            ' Queue key is branch|BRDID, the key approve, reject and the event
+                            ' lookup use, and the display text is OprType|InstrNo. Both come from
+                            ' the single-row copy.
+                            strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + dsgrddet.Tables(0).Rows(0)("BRDID")
 
                             StrDispFldName = dsgrddet.Tables(0).Rows(0)("OprType") + "|" + dsgrddet.Tables(0).Rows(0)("InstrNo")
 
@@ -428,13 +429,13 @@ Partial Public Class OM_BillsDepDetls_BRS
                         ' DelFromUnAuth is overwritten on every pass, so only the last row's
                         ' delete result reaches the commit test.
                         For RecArr = 0 To ds2.Tables(0).Rows.Count - 1
-                            strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + ds2.Tables(0).Rows(RecArr)("BRDID") + "|" + ds2.Tables(0).Rows(RecArr)("Acctid")
+                            strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + ds2.Tables(0).Rows(RecArr)("BRDID")
 
                             StrDispFldName = ds2.Tables(0).Rows(RecArr)("OprType") + "|" + ds2.Tables(0).Rows(RecArr)("InstrNo")
 
                             StrRetVal = objuna.FnApprove(strunqid, strMnuID, strScrMVal, StrOprBrId, strUsrID, strCrtdDt)
 
-                            strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + ds2.Tables(0).Rows(RecArr)("BRDID") + "|" + ds2.Tables(0).Rows(RecArr)("Acctid")
+                            strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + ds2.Tables(0).Rows(RecArr)("BRDID")
 
                             StrDispFldName = ds2.Tables(0).Rows(RecArr)("InstrNo") + "|" + ds2.Tables(0).Rows(RecArr)("InstrDepDt") + "|" + ds2.Tables(0).Rows(RecArr)("InstrAmt") + "|" + ds2.Tables(0).Rows(RecArr)("InstrDepDt")
 
