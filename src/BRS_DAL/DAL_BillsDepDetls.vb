@@ -51,6 +51,16 @@ Namespace BRS_DAL
         End Function
 
         ''' <summary>
+        ''' The deposit view: bills of one account deposited up to UptoDate (the status view of the
+        ''' family lists bills by their recorded status instead). (0) "0" when none, else "1";
+        ''' (1) Table, Table1, Table2 as in FnBRS_sBillsRecevd_Sel.
+        ''' </summary>
+        Public Shadows Function FnBRS_sSelBillsView(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strUptoDate As String) As String()
+            Return FnSelBills(strUnqID, TblRecv, "BrID = @p0 AND BRSPrdId = @p1 AND BRSAcctID = @p2 AND Deposited = 'Yes' AND InstrDepDt <= @p3", _
+                              New Object() {strBrID, strPrdID, strAcctID, strUptoDate}, "1")
+        End Function
+
+        ''' <summary>
         ''' Current rows of the bills picked from the authorisation list (rows carrying PK_ID of a
         ''' pending entry): the bills of the grid saved with each entry, shaped as FnBRS_sRecStatDetls.
         ''' </summary>
