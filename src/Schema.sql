@@ -58,6 +58,8 @@ CREATE TABLE BRS_tScrGroup (ScrID TEXT PRIMARY KEY, GroupID TEXT);
 
 -- ==== DEPOSIT DETAILS (issue 4) ====
 -- (section start)
+-- The deposit screens work on the bills family's tables (BRS_tBillsReceivDet, BRS_tInstrAcctLink,
+-- BRS_tScrGroup, section BILLS STATUS) and the maker-checker store; they need no table of their own.
 
 -- (section end)
 --

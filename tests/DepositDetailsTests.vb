@@ -83,6 +83,36 @@ Public Class DepositDetailsTests
     End Sub
 
     <Fact>
+    Public Sub FetchM_ListsBillsWaitingForDeposit()
+        Seed()
+        Dim strRet() As String = New OM_BillsDepDetls().FnFetchFrmDB(Req("M"), False)
+        Assert.Equal("-1", strRet(0))
+        Dim dt As DataTable = GridOf(strRet(1))
+        ' B3 is dated after UptoDate, B4 belongs to another branch.
+        Assert.Equal("B1,B2", Ids(dt))
+        Assert.Equal("2026-12-15|Collection", CStr(dt.Rows(0)("InstrDepDt")) & "|" & CStr(dt.Rows(0)("OprType")))
+    End Sub
+
+    <Fact>
+    Public Sub FetchV_ListsTheDepositedBills()
+        Seed()
+        SaveMC()
+        Dim strRet() As String = New OM_BillsDepDetls().FnFetchFrmDB(Req("V"), False)
+        Assert.Equal("-1", strRet(0))
+        Assert.Equal("B1", Ids(GridOf(strRet(1))))
+    End Sub
+
+    <Fact>
+    Public Sub FetchH_ShowsTheBillWithItsAccounts()
+        Seed()
+        Dim strRet() As String = New OM_BillsDepDetls().FnFetchFrmDB(Req("H", strHdu:="B2"), False)
+        Assert.Equal("-1", strRet(0))
+        Dim dt As DataTable = GridOf(strRet(1))
+        Assert.Equal("B2", Ids(dt))
+        Assert.Contains("AcctID=""C2""", CStr(dt.Rows(0)("hdnaccdet")))
+    End Sub
+
+    <Fact>
     Public Sub FetchU_LoadsThePendingEntryWithItsBills()
         Seed()
         SaveMC()
@@ -136,6 +166,8 @@ Public Class DepositDetailsTests
         Assert.Equal("P004", TestDb.Codes(strRet(1)))
         Assert.Equal("0", Scalar("SELECT COUNT(*) FROM SAM_tUnAuth"))
         Assert.Equal("N|Y", Scalar("SELECT RealzApprove || '|' || RealzReject FROM BRS_tBillsReceivDet WHERE BRDID = 'B1'"))
+        ' A rejected deposit is listed again for entry.
+        Assert.Equal("B1,B2", Ids(GridOf(New OM_BillsDepDetls().FnFetchFrmDB(Req("M"), False)(1))))
     End Sub
 
     <Fact>
@@ -155,6 +187,31 @@ Public Class DepositDetailsTests
     End Sub
 
     ' ---- the branches FnSetToDB rests on ----
+
+    <Fact>
+    Public Sub FetchV_NothingDeposited_V017()
+        Seed()
+        Dim strRet() As String = New OM_BillsDepDetls_BRS().FnFetchFrmDB(Req("V"), False)
+        Assert.Equal("0", strRet(0))
+        Assert.Equal("V017", TestDb.Codes(strRet(1)))
+    End Sub
+
+    <Fact>
+    Public Sub FetchM_StatusCheckFails_ReturnsItsMessage()
+        Seed()
+        TestDb.Exec("INSERT INTO SAM_tBRRule (MnuId, Oprtn, RuleNo, TblName, ColName, Operator, RuleValue, MsgCode) VALUES (@p0, 'M', 1, 'TBLCONTROL', 'UptoDate', '<=', '2026-12-01', 'V007')", Mnu)
+        Dim strRet() As String = New OM_BillsDepDetls().FnFetchFrmDB(Req("M"), False)
+        Assert.Equal("1", strRet(0))
+        Assert.Equal("V007", TestDb.Codes(strRet(1)))
+        Assert.Equal(0, GridOf(strRet(1)).Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub BRS_FetchM_CoversTheBranchRange()
+        Seed()
+        Dim strRet() As String = New OM_BillsDepDetls_BRS().FnFetchFrmDB(Req("M", strFrmTo:="001|002"), False)
+        Assert.Equal("B1,B2,B4", Ids(GridOf(strRet(1))))
+    End Sub
 
     <Fact>
     Public Sub SaveMC_DuplicateCheque_SavesNothing()
