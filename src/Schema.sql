@@ -57,6 +57,79 @@
 
 -- ==== OUTWARD CLEARING (issue 7) ====
 -- (section start)
+-- Clearing types and other coded descriptions (Purpose 'CLRTYPE': Descr is the clearing type, e.g. GeneralClearing).
+CREATE TABLE SAM_tGeneral (
+    GenID    TEXT PRIMARY KEY,
+    Purpose  TEXT NOT NULL,
+    Descr    TEXT NOT NULL
+);
+-- Cheques received from customers (drawee bank, cheque date, amount, the account they are lodged for).
+CREATE TABLE SAM_tPDC (
+    PDCID     TEXT PRIMARY KEY,
+    BrID      TEXT NOT NULL,
+    BRSPrdID  TEXT,
+    BRSAcctId TEXT,
+    InstrNo   TEXT NOT NULL,
+    ChequeDt  TEXT,
+    BnkID     TEXT,
+    Amount    TEXT
+);
+-- One outward clearing lodgement: branch, lodgement date, clearing type (SAM_tGeneral.GenID).
+CREATE TABLE BRS_tOWClrEntryHdr (
+    OWClrID       TEXT PRIMARY KEY,
+    BrID          TEXT NOT NULL,
+    Lodgementdate TEXT NOT NULL,
+    GenID         TEXT NOT NULL,
+    CrtdBy        TEXT,
+    CrtdDt        TEXT
+);
+-- The cheques of a lodgement. RtnStatus: N lodged, M return marked (waiting for approval), R returned.
+-- LdgrPosted: Y once the return's ledger entries are posted.
+CREATE TABLE BRS_tOWClrEntrydtl (
+    OWClrDtlID   TEXT PRIMARY KEY,
+    OWClrID      TEXT NOT NULL,
+    BrID         TEXT NOT NULL,
+    BRSPrdID     TEXT,
+    BRSAcctId    TEXT,
+    PDCID        TEXT NOT NULL,
+    TxnAmount    TEXT NOT NULL,
+    RtnStatus    TEXT NOT NULL DEFAULT 'N',
+    GenNum       TEXT,
+    ReturnDate   TEXT,
+    ReturnReason TEXT,
+    ReturnCharge TEXT,
+    LdgrPosted   TEXT NOT NULL DEFAULT 'N',
+    LstApprvdBy  TEXT,
+    LstApprvdDt  TEXT
+);
+-- Ledger entries of a clearing option, type and purpose: AcctSrc CUST posts to the cheque's account,
+-- GL to GLHead; AmtSrc TXN takes the cheque amount, CHRG the return charge. DrCr is D or C.
+CREATE TABLE BRS_tClrLdgrDef (
+    ClrOptn  TEXT NOT NULL,
+    ClrType  TEXT NOT NULL,
+    Purpose  TEXT NOT NULL,
+    SlNo     INTEGER NOT NULL,
+    DrCr     TEXT NOT NULL,
+    AcctSrc  TEXT NOT NULL,
+    GLHead   TEXT,
+    AmtSrc   TEXT NOT NULL,
+    PRIMARY KEY (ClrOptn, ClrType, Purpose, SlNo)
+);
+-- The ledger entries FNAutoLdgrPost writes.
+CREATE TABLE BRS_tClrLdgr (
+    LdgrID     INTEGER PRIMARY KEY AUTOINCREMENT,
+    BrID       TEXT NOT NULL,
+    TxnDate    TEXT NOT NULL,
+    ClrOptn    TEXT NOT NULL,
+    ClrType    TEXT NOT NULL,
+    Purpose    TEXT NOT NULL,
+    OWClrDtlID TEXT NOT NULL,
+    SlNo       INTEGER NOT NULL,
+    DrCr       TEXT NOT NULL,
+    AcctID     TEXT NOT NULL,
+    Amount     TEXT NOT NULL,
+    CrtdBy     TEXT
+);
 
 -- (section end)
 --

@@ -83,7 +83,7 @@ Public Class OM_owclearing
     Private _ParentScrId As String
     Private _ParentXML As String
     Private strOprBrID As String
-    Private strTName As String
+    Private strTName As String = "BRS_tOWClrEntrydtl"
     Private strUniqueID As String
     Private strstringxml As String
     Private strUserID As String
@@ -504,7 +504,7 @@ Public Class OM_owclearing
                 ' Walks from the last row down, so a Delete that removes a row from the collection
                 ' does not shift rows still to be checked. Column 0 holds the selection flag, and
                 ' rows whose flag is not "Y" are dropped before the grid is saved.
-                While iRow > 0
+                While iRow >= 0
                     If dsItr.Tables(0).Rows(iRow).Item(0) <> "Y" Then
                         dsItr.Tables(0).Rows(iRow).Delete()
                     End If
@@ -733,7 +733,7 @@ Public Class OM_owclearing
                 sFrmdt = CStr(dsOM.Tables("TBLCONTROL").Rows(0).Item("FrmDt"))
                 sTodt = CStr(dsOM.Tables("TBLCONTROL").Rows(0).Item("ToDt"))
                 strRetnQ = objDAL.FnBRS_sSelBillsPayView(strUnqID, sbrid, sprdid, sacctid, sFrmdt, sTodt)
-                If Not strRetnQ(0) = "-1" Then
+                If strRetnQ(0) = "-1" Then
 
                     ' Result tables: 0 holds the items, 1 the account links, and 2 the BRDID list
                     ' used to match items to links.
