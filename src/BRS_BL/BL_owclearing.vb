@@ -41,7 +41,7 @@ Namespace BRS_BL
                         strVal = Convert.ToString(ds.Tables(KeyFields(i, 0)).Rows(0).Item(KeyFields(i, 1))).Trim
                     End If
                     If strVal = "" Then
-                        Dim strCaption As String = clsXMLMessage.FnReadCaption(ScrXmlCaption, KeyFields(i, 1), strLang)
+                        Dim strCaption As String = clsXMLMessage.FnReadCaption(ScrXmlCaption, KeyFields(i, 0), KeyFields(i, 1))
                         strErrMsg = objXMLMsg.FuncAppendMessage(strErrMsg, "V780", "VALIDATION",
                             clsXMLMessage.FnAssgnMsgParam(strCaption, objTTDepr.FNReadResource("V780", strLang, "MSG")), "")
                         strRet(0) = "0"
