@@ -1,4 +1,5 @@
 Imports TTDataAccess.FRW.TTDataAccess
+Imports System.Text.RegularExpressions
 Imports WELNONOFRW.FRW.TTDeveloper
 
 Namespace BRS_DAL
@@ -51,27 +52,23 @@ Namespace BRS_DAL
         Public Function FnBRS_sRetMark_Upd(ByVal strUnqID As String, ByVal strScrXml As String, ByVal strOprtn As String) As String()
             Try
                 Dim strRet(2) As String
-                Dim xDoc As New XmlDocument
-                xDoc.LoadXml(strScrXml)
-                Dim strGenNum As String = FnNodeVal(xDoc, "TBLCONTROL", "GenNum")
-                Dim xRows As XmlNodeList = xDoc.SelectNodes("//ITEMDET")
+                Dim strGenNum As String = FnColVal(strScrXml, "GenNum")
+                Dim lstDtlID As List(Of String) = FnGridIDs(strScrXml, "ITEMDET", "OWClrDtlID")
                 Dim intUpd As Integer = 0
-                For Each xRow As XmlNode In xRows
-                    Dim strDtlID As String = FnItemVal(xRow, "OWClrDtlID")
+                For Each strDtlID As String In lstDtlID
                     If strOprtn = "A" Then
                         intUpd += DAComCon.FnExecute(strUnqID,
                             "UPDATE BRS_tOWClrEntrydtl SET RtnStatus = 'R', ReturnDate = @p0, ReturnReason = @p1, ReturnCharge = @p2, " &
                             "LstApprvdBy = @p3, LstApprvdDt = @p4 WHERE OWClrDtlID = @p5 AND RtnStatus = 'M' AND GenNum = @p6",
-                            FnNodeVal(xDoc, "BRS_tOWClrEntrydtl", "ReturnDate"), FnNodeVal(xDoc, "BRS_tOWClrEntrydtl", "ReturnReason"),
-                            FnNodeVal(xDoc, "TBLCONTROL", "ReturnCharge"), FnNodeVal(xDoc, "", "LSTAPPRVDBY"),
-                            FnNodeVal(xDoc, "", "LSTAPPRVDDT"), strDtlID, strGenNum)
+                            FnColVal(strScrXml, "ReturnDate"), FnColVal(strScrXml, "ReturnReason"), FnColVal(strScrXml, "ReturnCharge"),
+                            FnColVal(strScrXml, "LSTAPPRVDBY"), FnColVal(strScrXml, "LSTAPPRVDDT"), strDtlID, strGenNum)
                     Else
                         intUpd += DAComCon.FnExecute(strUnqID,
                             "UPDATE BRS_tOWClrEntrydtl SET RtnStatus = 'M', GenNum = @p0 WHERE OWClrDtlID = @p1 AND RtnStatus = 'N'",
                             strGenNum, strDtlID)
                     End If
                 Next
-                If xRows.Count > 0 And intUpd = xRows.Count Then
+                If lstDtlID.Count > 0 And intUpd = lstDtlID.Count Then
                     strRet(0) = "-1"
                 Else
                     strRet(0) = "0"
@@ -113,22 +110,25 @@ Namespace BRS_DAL
             End Try
         End Function
 
-        ' A column of a table of the screen XML (child element or attribute); strTable "" finds the
-        ' column element in any table. "" when absent.
-        Private Function FnNodeVal(ByVal xDoc As XmlDocument, ByVal strTable As String, ByVal strCol As String) As String
-            If strTable = "" Then
-                Dim xCol As XmlNode = xDoc.SelectSingleNode("//" & strCol)
-                Return If(xCol Is Nothing, "", xCol.InnerText)
-            End If
-            Dim xNode As XmlNode = xDoc.SelectSingleNode("//" & strTable)
-            Return If(xNode Is Nothing, "", FnItemVal(xNode, strCol))
+        ' The callers hand the screen XML with its nested grid unescaped (only &lt; and &gt; turned back),
+        ' so it is not well-formed when the columns are attributes: values are found by pattern.
+
+        ' A column of the screen's own tables, as attribute or element: "" when absent.
+        Private Shared Function FnColVal(ByVal strXml As String, ByVal strCol As String) As String
+            Dim m As Match = Regex.Match(strXml, "\s" & strCol & "\s*=\s*""([^""]*)""|<" & strCol & ">([^<]*)</" & strCol & ">")
+            If Not m.Success Then Return ""
+            Return Net.WebUtility.HtmlDecode(If(m.Groups(1).Success, m.Groups(1).Value, m.Groups(2).Value))
         End Function
 
-        Private Function FnItemVal(ByVal xNode As XmlNode, ByVal strCol As String) As String
-            If xNode.Attributes IsNot Nothing AndAlso xNode.Attributes(strCol) IsNot Nothing Then Return xNode.Attributes(strCol).Value
-            Dim xChild As XmlNode = xNode.SelectSingleNode(strCol)
-            If xChild IsNot Nothing Then Return xChild.InnerText
-            Return ""
+        ' The values of one column over the rows of a nested grid table, attribute (quotes possibly
+        ' still escaped) or element form.
+        Private Shared Function FnGridIDs(ByVal strXml As String, ByVal strTable As String, ByVal strCol As String) As List(Of String)
+            Dim lst As New List(Of String)
+            For Each mRow As Match In Regex.Matches(strXml, "<" & strTable & "(\s[^>]*?)?(/>|>(.*?)</" & strTable & ">)", RegexOptions.Singleline)
+                Dim m As Match = Regex.Match(mRow.Value, "\s" & strCol & "\s*=\s*(?:""|&quot;)(.*?)(?:""|&quot;)|<" & strCol & ">([^<]*)</" & strCol & ">")
+                If m.Success Then lst.Add(Net.WebUtility.HtmlDecode(If(m.Groups(1).Success, m.Groups(1).Value, m.Groups(2).Value)))
+            Next
+            Return lst
         End Function
 
     End Class
