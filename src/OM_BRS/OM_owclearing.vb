@@ -294,8 +294,9 @@ Public Class OM_owclearing
                     'BR32 end
                     objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
                     TxnFlag = True
-                    ' FnApprove code "1" continues and applies the return. Codes 2 to 5 only
-                    ' select the message P003, P009, P010 or P007 below.
+                    ' FnApprove code "1" continues and applies the return. Codes 2 to 5 (checker is
+                    ' the maker, no record, already processed, already processed and checker is the
+                    ' maker) only select the message P014, P007, P009 or P008 below.
                     strRetQ = objUnAuth.FnApprove(strUnqID, strMnuID, strScrMVal, stropbrid, strUsrID, strLogDt)
                     If strRetQ(0) = "1" Then
                         objDAL.ScrXmlSchema = _ScrXmlSchema
@@ -335,13 +336,13 @@ Public Class OM_owclearing
                             Return StrLclRet
                         End If
                     ElseIf strRetQ(0) = "2" Then
-                        strTemp = "P003"
+                        strTemp = "P014"
                     ElseIf strRetQ(0) = "3" Then
-                        strTemp = "P009"
-                    ElseIf strRetQ(0) = "4" Then
-                        strTemp = "P010"
-                    ElseIf strRetQ(0) = "5" Then
                         strTemp = "P007"
+                    ElseIf strRetQ(0) = "4" Then
+                        strTemp = "P009"
+                    ElseIf strRetQ(0) = "5" Then
+                        strTemp = "P008"
                     End If
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, strTemp, "PROCESS", objthedll.FNReadResource(strTemp, strLang, "MSG"), "")
                     StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, StrErrMsg)
