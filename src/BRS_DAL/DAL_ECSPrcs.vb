@@ -8,8 +8,9 @@ Namespace BRS_DAL
     ''' </summary>
     Public Class DAL_ECSPrcs
 
-        Private Const SQL_BRANCH_RECORDS As String =
-            " FROM BRS_tBillsReceivDet WHERE BrID = @p0 AND BRSPrdId = @p1 AND InstrDepDt = @p2 AND IFNULL(Status, '0') = '0'"
+        Private Const SQL_BRANCH_WHERE As String =
+            " WHERE BrID = @p0 AND BRSPrdId = @p1 AND InstrDepDt = @p2 AND IFNULL(Status, '0') = '0'"
+        Private Const SQL_BRANCH_RECORDS As String = " FROM BRS_tBillsReceivDet" & SQL_BRANCH_WHERE
 
         ''' <summary>The branch's records of the purpose on the value date (table 0).</summary>
         Public Function FnECS_FetchBrchRcds(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPurpose As String, ByVal strValueDate As String) As DataSet
@@ -51,7 +52,7 @@ Namespace BRS_DAL
         Public Function FnUpdtBrStatus(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPurpose As String, ByVal strValueDate As String, ByVal strUsrID As String) As String()
             Try
                 Dim intRows As Integer = DAComCon.FnExecute(strUnqID,
-                    "UPDATE BRS_tBillsReceivDet SET Status = '1', InstrStatDt = @p2, PostedBy = @p3, PostedDt = @p2" & SQL_BRANCH_RECORDS,
+                    "UPDATE BRS_tBillsReceivDet SET Status = '1', InstrStatDt = @p2, PostedBy = @p3, PostedDt = @p2" & SQL_BRANCH_WHERE,
                     strBrID, strPurpose, strValueDate, strUsrID)
                 Return New String() {If(intRows > 0, "-1", "0"), CStr(intRows)}
             Catch ex As Exception
