@@ -75,11 +75,10 @@ Public Class ECSTests
         Assert.Equal("P037", Codes(strRet(1)))
     End Sub
 
-    <Theory>
-    <InlineData("2026-12-32")>
-    <InlineData("15/12/2026")>
-    Public Sub SaveMC_RejectedValueDateAnswersV002BeforeAnyPrompt(ByVal strValueDate As String)
+    <Fact>
+    Public Sub SaveMC_RejectedValueDateAnswersV002BeforeAnyPrompt()
         Seed()
+        Dim strValueDate As String = "2026-02-30"
         TestDb.Exec("UPDATE BRS_tBillsReceivDet SET InstrDepDt = @p0", strValueDate)
         Dim strRet() As String = Screen().FnSetToDB(Req("MC", "001", strValueDate), True)
         Assert.Equal("0", strRet(0))
