@@ -23,7 +23,8 @@ Namespace BRS_BL
         ''' <summary>
         ''' Fetch V key check: every key field (branch, product, account, from and to date) is filled.
         ''' "-1" when they are; else "0" with the response XML carrying V780 for each empty field, named
-        ''' by its caption.
+        ''' by its caption. strGroupID is the screen's group (FnFetchGroupID); the key is the same for
+        ''' every group.
         ''' </summary>
         Public Function FnKeyFiledValdtion(ByVal strUnqID As String, ByVal strXML As String, ByVal strGroupID As String) As String()
             Try

@@ -6,7 +6,8 @@ Namespace DAL_WELNONO
         ''' Puts the record's status into the event variables as evRecStatus, so the response carries
         ''' it: "P" when a change of the record (menu and key value) waits for approval at the branch,
         ''' "O" when it waits at another branch, "A" when none waits. Returns "-1" with the status.
-        ''' The stand-in keeps no end-of-day queue, so the two non-EOD transaction flags change nothing.
+        ''' The status comes from the maker-checker store alone: language, operation and the two
+        ''' non-EOD transaction flags are taken for the callers' signature and change nothing.
         ''' </summary>
         Public Function FnReturnRecStatusEnt(ByVal strUnqID As String, ByVal strLang As String, ByVal strMnuID As String,
                                              ByVal strKeyVal As String, ByRef ColnEntVar() As Collection, ByVal strOprtn As String,
