@@ -12,6 +12,31 @@
 
 -- ==== BATCH OPEN/CLOSE (issue 2) ====
 -- (section start)
+CREATE TABLE SAM_tCountryMaster (
+    CouCode     TEXT NOT NULL PRIMARY KEY,
+    CouName     TEXT,
+    LstModBy    TEXT,
+    LstModDt    TEXT,
+    LstApprvdBy TEXT,
+    LstApprvdDt TEXT
+);
+CREATE TABLE CUS_tOthBnkAcct (
+    BrID       TEXT NOT NULL,
+    CusId      TEXT NOT NULL,
+    DCusId     TEXT,
+    OthBnkName TEXT,
+    OthAcctNo  TEXT,
+    PRIMARY KEY (BrID, CusId)
+);
+-- One row per open ("O") or close ("C") of a clearing batch; the latest row of a batch is its status.
+CREATE TABLE BRS_tClearing (
+    ClrEntryNo INTEGER PRIMARY KEY AUTOINCREMENT,
+    BrID       TEXT NOT NULL,
+    ClrDate    TEXT NOT NULL,
+    ClrType    TEXT NOT NULL,
+    ClrOptn    TEXT NOT NULL,
+    ClrStatus  TEXT NOT NULL
+);
 
 -- (section end)
 --

@@ -251,7 +251,7 @@ Namespace OM_BRS
                             StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "E001", "ERROR", objTheDll.FNReadResource("E001", "en-US", "MSG"))
                             StrRet(0) = "0"
                             StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, StrErrMsg)
-                            Return StrLclRet
+                            Return StrRet
                         End If
 
                 End Select
