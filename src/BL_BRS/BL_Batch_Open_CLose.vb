@@ -16,9 +16,8 @@ Namespace BL_BRS
 
         ''' <summary>
         ''' Checks the requested clrstatus of row 0 of table 0 of the request (BrID, ClrDate,
-        ''' ClrType, ClrOptn) against the batch's current status: "-1" when an open ("O") finds the
-        ''' batch not yet opened or a close ("C") finds it open; "1" when an open finds it open
-        ''' already; "2" when the batch is closed already, or a close finds it never opened.
+        ''' ClrType, ClrOptn) against the batch's current status (its latest entry): "1" when an
+        ''' open ("O") finds it open already, "2" when the batch is closed already ("C"), else "-1".
         ''' </summary>
         Public Function FnchkStat(ByVal strUnqID As String, ByVal strXML As String, ByVal strSchema As String) As String()
             Dim StrRet(2) As String
@@ -30,7 +29,7 @@ Namespace BL_BRS
                 Dim dr As DataRow = ds.Tables(0).Rows(0)
                 Dim strCurStat As String = objdal.FuncBRS_sClrStatus(strUnqID, dr("BrID"), dr("ClrDate"), dr("ClrType"), dr("ClrOptn"))
                 Dim strReqStat As String = dr("clrstatus")
-                If strCurStat = "C" Or (strReqStat = "C" And strCurStat = "") Then
+                If strCurStat = "C" Then
                     StrRet(0) = "2"
                 ElseIf strReqStat = "O" And strCurStat = "O" Then
                     StrRet(0) = "1"

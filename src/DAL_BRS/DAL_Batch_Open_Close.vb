@@ -117,7 +117,7 @@ Namespace DAL_BRS
         ''' </summary>
         Public Function FnOthBnkseditChk(ByVal strUnqID As String, ByVal strBrID As String, ByVal strCusId As String) As String
             Try
-                Dim objCnt As Object = DAComCon.FnScalar(strUnqID, "SELECT COUNT(*) FROM SAM_tUnAuth WHERE ScrMVal = @p0", strBrID & "|" & strCusId)
+                Dim objCnt As Object = DAComCon.FnScalar(strUnqID, "SELECT COUNT(*) FROM SAM_tUnAuth WHERE KeyVal = @p0 AND Status = 'P'", strBrID & "|" & strCusId)
                 If objCnt IsNot Nothing AndAlso CInt(objCnt) > 0 Then Return "-1"
                 Return "0"
             Catch ex As Exception
