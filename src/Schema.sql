@@ -39,7 +39,42 @@
 
 -- ==== LEDGER POSTING (issue 5) ====
 -- (section start)
-
+-- GL heads of an operation by settlement option and product (DAL_BRSPosting.FnGetGLHeadDetl).
+CREATE TABLE SAM_tOprGLHead (OprtnID TEXT NOT NULL, SetlmntOptnID TEXT NOT NULL, SetlmntOptnName TEXT,
+    PrdID TEXT NOT NULL, SlNo INTEGER NOT NULL DEFAULT 1, OptnTypeID TEXT, OptnType TEXT, GLHeadID TEXT,
+    GLHeadName TEXT, GLHeadIDCD TEXT, PRIMARY KEY (OprtnID, SetlmntOptnID, PrdID, SlNo));
+-- Dues of an account in appropriation order; OptnTypeID 1 = principal (FnGetODAmt, closure check).
+CREATE TABLE LON_tAcctDues (BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AcctID TEXT NOT NULL, SlNo INTEGER NOT NULL,
+    OptnTypeID TEXT, OptnType TEXT, GLHeadID TEXT, GLHeadName TEXT, GLHeadIDCD TEXT, DueAmt NUMERIC NOT NULL DEFAULT 0,
+    PRIMARY KEY (BrID, PrdID, AcctID, SlNo));
+-- The two sides (SideNo 0 customer, 1 opposite) of a commission or other-bank charge posting (FnFrameBRSComm).
+CREATE TABLE BRS_tCommDef (PrdID TEXT NOT NULL, CommCode TEXT NOT NULL, SideNo INTEGER NOT NULL, LdgrPrdID TEXT,
+    LdgrAcctID TEXT, OprType TEXT, OprID TEXT, OptnTypeID TEXT, OptnType TEXT, GLHeadID TEXT, GLHeadName TEXT,
+    SetlmntID TEXT, SetlmntOptnName TEXT, TxnType TEXT, Ldgr TEXT, PRIMARY KEY (PrdID, CommCode, SideNo));
+-- Product category and type (FnSAM_sGetPrdCatgy).
+CREATE TABLE SAM_tPrdCatgy (PrdID TEXT PRIMARY KEY, PrdName TEXT, PrdCatgy TEXT, PrdType TEXT NOT NULL);
+-- Charges that apply to a menu/operation/settlement option; '' BrID or AcctID = all (Fn_SAM_sGetChrgs).
+CREATE TABLE SAM_tChrgApplc (MnuID TEXT NOT NULL, OprtnID TEXT NOT NULL, SetlmntOptnID TEXT NOT NULL,
+    BrID TEXT NOT NULL DEFAULT '', PrdID TEXT NOT NULL, AcctID TEXT NOT NULL DEFAULT '', SlNo INTEGER NOT NULL DEFAULT 1,
+    PrdChrgID TEXT NOT NULL, Amt NUMERIC DEFAULT 0, Yrs INTEGER DEFAULT 0, Mnths INTEGER DEFAULT 0, Days INTEGER DEFAULT 0,
+    CalcDays INTEGER DEFAULT 365, EffDt TEXT);
+-- Product charge definitions: CalcType F flat, P percent of Amt, T percent a year over the period (FnChrgRoutine).
+CREATE TABLE SAM_tPrdChrg (PrdID TEXT NOT NULL, PrdChrgID TEXT NOT NULL, ChrgName TEXT, OptnTypeID TEXT, OptnType TEXT,
+    GLHeadID TEXT, GLHeadName TEXT, CalcType TEXT NOT NULL DEFAULT 'F', ChrgRate NUMERIC DEFAULT 0,
+    MinAmt NUMERIC DEFAULT 0, MaxAmt NUMERIC DEFAULT 0, PRIMARY KEY (PrdID, PrdChrgID));
+-- Posted ledgers, appropriations, FAS voucher lines and ITEMDET rows (clsInstLdgrPosting).
+CREATE TABLE SAM_tLdgrHdr (PostRef TEXT NOT NULL, LdgrSlNo INTEGER NOT NULL, BrID TEXT, PrdID TEXT, AcctID TEXT,
+    OprBrID TEXT, TxnID TEXT, FASTxnID TEXT, InsGrpID TEXT, OprType TEXT, OprID TEXT, BusnsDt TEXT, Ldgr TEXT, CyFK TEXT,
+    Approve TEXT, TxnMode TEXT, MnuID TEXT, CrtdBy TEXT, CrtdDt TEXT, RowXml TEXT);
+CREATE TABLE SAM_tLdgrDet (PostRef TEXT NOT NULL, LdgrSlNo INTEGER NOT NULL, DetSlNo INTEGER NOT NULL, TxnID TEXT,
+    TxnIDSubSlNo TEXT, OptnTypeID TEXT, OptnType TEXT, OptnID TEXT NOT NULL CHECK (OptnID <> ''), TxnType TEXT,
+    Amount NUMERIC NOT NULL, TxnBrID TEXT, TxnPrdID TEXT, TxnACNo TEXT, TxnChqNo TEXT, ValueDt TEXT, BRDID TEXT, RowXml TEXT);
+CREATE TABLE SAM_tLdgrAppr (PostRef TEXT NOT NULL, LdgrSlNo INTEGER NOT NULL, AcctID TEXT, BrID TEXT, PrdID TEXT,
+    OptnTypeID TEXT, OptnAmt NUMERIC, OverDueAmt NUMERIC, CDAmt NUMERIC, PendAmt NUMERIC);
+CREATE TABLE FAS_tTxnDetails (PostRef TEXT NOT NULL, SlNo INTEGER NOT NULL, OprtngBrID TEXT, VchType TEXT, VchNo TEXT,
+    PrdID TEXT, GLHeadID TEXT NOT NULL CHECK (GLHeadID <> ''), AcctID TEXT, AcctBrID TEXT, ValDt TEXT, TxnType TEXT,
+    DrAmt NUMERIC NOT NULL DEFAULT 0, CrAmt NUMERIC NOT NULL DEFAULT 0, CyID TEXT, Narration TEXT, InitFrom TEXT);
+CREATE TABLE SAM_tItemDet (PostRef TEXT NOT NULL, BrID TEXT, BusnDt TEXT, CrtdBy TEXT, CrtdDt TEXT, FASTxnID TEXT, Amount TEXT);
 -- (section end)
 --
 --
