@@ -88,6 +88,7 @@ Partial Public Class OM_BillsRecStat
             strTxnAcctID = CStr(dsobj.Tables(0).Rows(0)("BRSAcctID"))
             strTxnBrID = CStr(dsobj.Tables(0).Rows(0)("BrID"))
             strconn = objconfig.GetCnStr
+            objDATxn.FuncCreateConnection(strunqid, strconn)
             StrRetVal = New String(2) {}
             objbl.ScrXmlSchema = _ScrXmlSchema
             XMLStr = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
@@ -377,6 +378,7 @@ Partial Public Class OM_BillsRecStat
             ' No value is returned from here, so the caller receives Nothing after the rollback.
             objDATxn.FuncRollbackTransaction(strunqid)
         Finally
+            objDATxn.FuncCloseConnection(strunqid)
             ProcClearDS(dsxml)
             ProcClearDS(dsOppxml)
             ProcClearDS(dsfas)

@@ -62,6 +62,7 @@ Namespace BRS_OM
                     strTxnBrID = dsobj.Tables(0).Rows(0)("BrID")
 
                     strconn = objconfig.GetCnStr
+                    objDATxn.FuncCreateConnection(strunqid, strconn)
 
                     ReDim StrRetPosVal(2)
                     objbl.ScrXmlSchema = _ScrXmlSchema
@@ -374,6 +375,7 @@ ExitFunction:
                     objDATxn.FuncRollbackTransaction(strunqid)
                 End Try
             Finally
+                objDATxn.FuncCloseConnection(strunqid)
                 ' These run even after the Return above, so the shared datasets are emptied
                 ' between calls.
                 ProcClearDS(dsxml)

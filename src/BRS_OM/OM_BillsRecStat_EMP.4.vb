@@ -66,6 +66,7 @@ Partial Public Class OM_BillsRecStat_EMP
             strTxnBrID = dsobj.Tables(0).Rows(0).Item("BrID")
 
             strconn = objconfig.GetCnStr
+            objDATxn.FuncCreateConnection(strunqid, strconn)
             StrRtn = New String(2) {}
 
             objbl.ScrXmlSchema = _ScrXmlSchema
@@ -394,6 +395,7 @@ Partial Public Class OM_BillsRecStat_EMP
             ' Rolls back whatever the current iteration had not committed.
             objDATxn.FuncRollbackTransaction(strunqid)
         Finally
+            objDATxn.FuncCloseConnection(strunqid)
             ProcClearDS(dsxml)
             ProcClearDS(dsOppxml)
             ProcClearDS(dsfas)

@@ -14,12 +14,17 @@ Public Class clsInstLdgrPosting
     ''' rows; strFASXML holds the TransactionDetails voucher lines and strItemDetXML the ITEMDET
     ''' rows. Every row written carries a new posting reference (sequence LDGRPOST of the
     ''' operating branch). Returns element 0 "-1", element 1 the posting reference and element 2
-    ''' the number of voucher lines written; on any failure element 0 is Nothing and element 1 is
-    ''' strErrMsg with the failure appended.
+    ''' "0" (charges go under the same reference). On any failure nothing of it stays written,
+    ''' element 0 is Nothing and element 1 is strErrMsg with message E501 appended.
     ''' </summary>
     Public Function FnInsertInstLdgrEntry(ByVal strUnqID As String, ByVal strLdgrXML As String, ByVal strSubLdgrXML As String, ByVal strFASXML As String, ByVal strItemDetXML As String, ByVal strTxnMode As String, ByVal strLang As String, ByVal strErrMsg As String, ByVal blnApproved As Boolean, ByVal strMnuID As String, ByVal strAmount As String) As String()
         Dim StrRet(2) As String
+        Dim blnSavepoint As Boolean = False
         Try
+            ' The rows of one posting are written together or not at all, also when the caller's
+            ' transaction was already committed by an earlier instrument.
+            DAComCon.FnExecute(strUnqID, "SAVEPOINT InstLdgrPost")
+            blnSavepoint = True
             Dim xmlLdgr As New XmlDocument
             xmlLdgr.LoadXml("<Ledgers>" & strLdgrXML & strSubLdgrXML & "</Ledgers>")
             Dim xmlFAS As New XmlDocument
@@ -83,15 +88,20 @@ Public Class clsInstLdgrPosting
                     strPostRef, A(item, "BrID"), A(item, "BusnDt"), A(item, "CrtdBy"), A(item, "CrtdDt"), A(item, "FASTxnID"), If(strAmount, ""))
             Next
 
+            DAComCon.FnExecute(strUnqID, "RELEASE InstLdgrPost")
             StrRet(0) = "-1"
             StrRet(1) = strPostRef
-            StrRet(2) = CStr(intFAS)
+            StrRet(2) = "0"
             Return StrRet
         Catch ex As Exception
+            If blnSavepoint Then
+                DAComCon.FnExecute(strUnqID, "ROLLBACK TO InstLdgrPost")
+                DAComCon.FnExecute(strUnqID, "RELEASE InstLdgrPost")
+            End If
             Dim objthedll As New StrManip()
-            Dim strText As String = clsXMLMessage.FnAssgnMsgParam(ex.Message, objthedll.FNReadResource("E001", strLang, "MSG"))
+            Dim strText As String = clsXMLMessage.FnAssgnMsgParam(ex.Message, objthedll.FNReadResource("E501", strLang, "MSG"))
             StrRet(0) = Nothing
-            StrRet(1) = New clsXMLMessage().FuncAppendMessage(If(strErrMsg, "<ERRMSG></ERRMSG>"), "E001", "ERROR", strText, "")
+            StrRet(1) = New clsXMLMessage().FuncAppendMessage(If(strErrMsg, "<ERRMSG></ERRMSG>"), "E501", "ERROR", strText, "")
             Return StrRet
         End Try
     End Function
