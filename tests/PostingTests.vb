@@ -1,0 +1,131 @@
+Imports WELNONO.BRS_OM
+
+''' <summary>
+''' Posting of realised instruments (FnPostSetToDB) through the bills status and deposit screens,
+''' on the ledger posting layer.
+''' </summary>
+Public Class PostingTests
+
+    ' Products, GL heads, the dues of loan L100 (charges 0, interest 200, principal 9800), two
+    ' charges of type 15 for LN1 (1% of 10000, then a flat 50) and the commission voucher sides.
+    ' Product LN2 has no GL head for the operation, so its postings are refused.
+    Private Const Seed As String =
+        "INSERT INTO SAM_tPrdCatgy VALUES ('BRS1','Bills','BRS','BRS'),('SB1','Savings','SB','SB'),('LN1','Loan','LON','LON'),('LN2','Staff loan','LON','LON');" &
+        "INSERT INTO SAM_tOprGLHead VALUES ('BRCR','BCHK','Bills cheque','BRS1',1,'1','Clearing','GL-BRS1','Bills in clearing','D')," &
+        "('BRCR','BCHK','Bills cheque','SB1',1,'1','Deposit','GL-SB1','Savings','C'),('BRCR','BCHK','Bills cheque','LN1',1,'1','Principal','GL-LN1','Loan','C')," &
+        "('BRCR','BCHK','Bills cheque','LN2',1,'1','Principal','','Staff loan','C');" &
+        "INSERT INTO LON_tAcctDues VALUES ('001','LN1','L100',1,'15','Charges','GL-CHG','Charges','C',0)," &
+        "('001','LN1','L100',2,'2','Interest','GL-INT','Interest','C',200),('001','LN1','L100',3,'1','Principal','GL-LN1','Loan','C',9800);" &
+        "INSERT INTO SAM_tChrgApplc (MnuID,OprtnID,SetlmntOptnID,BrID,PrdID,AcctID,SlNo,PrdChrgID,Amt) VALUES " &
+        "('MNU','BRCR','BCHK','','LN1','',1,'PCC',10000),('MNU','BRCR','BCHK','','LN1','',2,'SVC',0);" &
+        "INSERT INTO SAM_tPrdChrg VALUES ('LN1','PCC','Pre-closure','15','Charges','GL-CHG','Charges','P',1,0,0),('LN1','SVC','Service','15','Charges','GL-CHG','Charges','F',50,0,0);" &
+        "INSERT INTO BRS_tCommDef VALUES ('BRS1','BRSComm',0,'BRS1','BRSPOOL','Comm','BRCM','1','Commission','GL-BRS1','Bills','BCHK','Bills cheque','D','BRS')," &
+        "('BRS1','BRSComm',1,'INC1','COMMINC','Comm','BRCM','1','Commission','GL-COMM','Commission','BCHK','Bills cheque','C','GL');"
+
+    Private Shared Function Attrs(ByVal ParamArray Pairs() As String) As String
+        Dim sb As New Text.StringBuilder
+        For i As Integer = 0 To Pairs.Length - 1 Step 2
+            sb.Append(" " & Pairs(i) & "=""" & Net.WebUtility.HtmlEncode(Pairs(i + 1)) & """")
+        Next
+        Return sb.ToString()
+    End Function
+
+    ' One account an instrument is realised into (a row of hdnaccdet / GrdActDet_GrdXml).
+    Private Shared Function Acct(ByVal strPrd As String, ByVal strAcct As String, ByVal strAmt As String, Optional ByVal strOprType As String = "Deposit", Optional ByVal blnWithType As Boolean = True) As String
+        Dim strRow As String = "<ITEMDET" & Attrs("BRID_BRS_tInstrAcctLink", "001", "PrdID", strPrd, "AcctID", strAcct, "OprtnId", "BRCR", "AcctRealzAmt", strAmt)
+        If blnWithType Then strRow &= Attrs("OprType", strOprType, "PrdType", If(strPrd = "SB1", "SB", "LON"))
+        Return "<NewDataSet>" & strRow & " /></NewDataSet>"
+    End Function
+
+    ' A realised instrument of the grid; strAccDet (if any) is its hdnaccdet.
+    Private Shared Function Instr(ByVal strBRDID As String, ByVal strNo As String, ByVal strComm As String, ByVal strAccDet As String) As String
+        Dim strRow As String = "<Table" & Attrs("BRDID", strBRDID, "InstrNo", strNo, "InstrStat", "Realised", "InstrStatDt", "2026-12-14", "DrawnBnk", "SBI", "DrawnBr", "MAIN", "CommAmt", strComm, "WaiveOthBnkChrg", "N", "OthBnkChrg", "0")
+        If strAccDet IsNot Nothing Then strRow &= Attrs("hdnaccdet", strAccDet)
+        Return strRow & " />"
+    End Function
+
+    Private Shared Function Post(ByVal objScreen As Object, ByVal strGrid As String, Optional ByVal strControl As String = "") As String()
+        TestDb.Exec(Seed)
+        objScreen.ScrXmlSchema = ""
+        objScreen.ScrXmlCaption = ""
+        Dim strDetail As String = "<BRS_tBillsReceivDet BrID=""001"" BRSPrdId=""BRS1"" BRSAcctID=""BRSPOOL"" InstrDepDt=""2026-12-10"" />" &
+            "<TBLCONTROL UptoDate=""2026-12-15""" & Attrs("DataGrid1", "<NewDataSet>" & strGrid & "</NewDataSet>") & strControl & " /><TBLCONTROLDEF HDU_PK_ID=""1"" />"
+        Return objScreen.FnPostSetToDB(TestDb.Request("P", "MNU", strDetail, "U1"), False)
+    End Function
+
+    Private Shared Function Count(ByVal strSql As String) As Integer
+        Return CInt(TestDb.Query(strSql).Rows(0)(0))
+    End Function
+
+    ' Two realised instruments, the first with commission 25, the second a repayment on L100.
+    Private Shared ReadOnly TwoInstr As String = Instr("1", "CHQ1", "25", Acct("SB1", "S100", "5000")) & Instr("2", "CHQ2", "0", Acct("LN1", "L100", "3000", "Repayment"))
+
+    Private Shared Sub AssertBothPosted(ByVal StrRet() As String)
+        Assert.Equal("-1", StrRet(0))
+        Assert.Equal("P020,P023", TestDb.Codes(StrRet(1)))
+        Dim strRef As String = TestDb.Query("SELECT MAX(PostRef) FROM SAM_tLdgrHdr").Rows(0)(0)
+        Assert.Contains("Posting reference: " & strRef, StrRet(1))
+        Assert.Equal(2, Count("SELECT COUNT(DISTINCT TxnChqNo) FROM SAM_tLdgrDet"))
+        Assert.True(Count("SELECT COUNT(*) FROM FAS_tTxnDetails WHERE GLHeadID = 'GL-BRS1' AND DrAmt > 0") >= 2)
+    End Sub
+
+    <Fact>
+    Public Sub RecStat_PostsEachRealisedInstrument()
+        TestDb.Fresh()
+        AssertBothPosted(Post(New OM_BillsRecStat(), TwoInstr))
+        ' The commission goes to its own pair of ledgers: 4 for CHQ1, 2 for CHQ2.
+        Assert.Equal(6, Count("SELECT COUNT(*) FROM SAM_tLdgrHdr"))
+        Assert.Equal(1, Count("SELECT COUNT(*) FROM FAS_tTxnDetails WHERE GLHeadID = 'GL-COMM' AND CrAmt = 25"))
+    End Sub
+
+    <Fact>
+    Public Sub RecStatCCC_PostsEachRealisedInstrument()
+        TestDb.Fresh()
+        AssertBothPosted(Post(New OM_BillsRecStat_CCC(), TwoInstr))
+    End Sub
+
+    <Fact>
+    Public Sub RecStatEMP_PostsEachRealisedInstrument()
+        TestDb.Fresh()
+        AssertBothPosted(Post(New OM_BillsRecStat_EMP(), TwoInstr))
+    End Sub
+
+    ' A closure of L100 (dues 10000) realised at 10200 with commission 100 passes the check on
+    ' 10100; the two charges (100 then 50) both land on the charge row, and the principal row
+    ' takes what is left: 10100 - 150 - 200 = 9750.
+    <Fact>
+    Public Sub Closure_ChargesAppliedInTurn_PrincipalTakesTheRest()
+        TestDb.Fresh()
+        Dim StrRet() As String = Post(New OM_BillsRecStat(), Instr("1", "CHQ1", "100", Acct("LN1", "L100", "10200", "Closure")))
+        Assert.Equal("P020,P023", TestDb.Codes(StrRet(1)))
+        Dim dt As DataTable = TestDb.Query("SELECT OptnTypeID, OptnAmt FROM SAM_tLdgrAppr ORDER BY OptnTypeID")
+        Assert.Equal({"1:9750", "15:150", "2:200"}, dt.Rows.Cast(Of DataRow).Select(Function(r) r(0) & ":" & r(1)).ToArray())
+        Assert.Equal(9750, CDbl(TestDb.Query("SELECT Amount FROM SAM_tLdgrDet WHERE OptnID = 'GL-LN1'").Rows(0)(0)))
+    End Sub
+
+    ' 10000 realised covers the dues of 10000, but not once the commission of 150 is taken off:
+    ' the run stops with V082 and nothing is posted, not even the sound instrument after it.
+    <Fact>
+    Public Sub Closure_ShortAfterCommission_V082PostsNothing()
+        TestDb.Fresh()
+        Dim StrRet() As String = Post(New OM_BillsRecStat_CCC(), Instr("1", "CHQ1", "150", Acct("LN1", "L100", "10000", "Closure")) & Instr("2", "CHQ2", "0", Acct("SB1", "S100", "5000")))
+        Assert.Equal("0", StrRet(0))
+        Assert.Equal("V082", TestDb.Codes(StrRet(1)))
+        Assert.Equal(0, Count("SELECT COUNT(*) FROM SAM_tLdgrHdr") + Count("SELECT COUNT(*) FROM FAS_tTxnDetails") + Count("SELECT COUNT(*) FROM SAM_tSequence WHERE Purpose = 'IGRP'"))
+    End Sub
+
+    ' CHQ2's account has no GL head, so its posting is refused part-way (headers are written
+    ' before the details): CHQ2 is listed in P037 and none of its rows stay; CHQ1 stays posted.
+    <Fact>
+    Public Sub RefusedInstrument_ListedInP037_AndRolledBack()
+        TestDb.Fresh()
+        Dim StrRet() As String = Post(New OM_BillsRecStat_EMP(), Instr("1", "CHQ1", "0", Acct("SB1", "S100", "5000")) & Instr("2", "CHQ2", "0", Acct("LN2", "L200", "4000")))
+        Assert.Null(StrRet(0))
+        Assert.Equal("E501,P037", TestDb.Codes(StrRet(1)))
+        Assert.Contains("instruments: CHQ2", StrRet(1))
+        Assert.Equal(0, Count("SELECT COUNT(*) FROM SAM_tLdgrHdr WHERE AcctID = 'L200' OR PrdID = 'LN2'"))
+        Assert.Equal(2, Count("SELECT COUNT(*) FROM SAM_tLdgrHdr"))
+        Assert.Equal(2, Count("SELECT COUNT(*) FROM FAS_tTxnDetails"))
+        Assert.Equal(1, Count("SELECT COUNT(*) FROM SAM_tItemDet"))
+    End Sub
+End Class
