@@ -201,10 +201,10 @@ Namespace BRS_OM
 
                         strEntType = dsnew.Tables(0).Rows(j).Item("OprtnId")
                         currentBRDID = ds.Tables(0).Rows(i).Item("BRDID")
-                        tempBRDID = ds.Tables(0).Rows(i).Item("BRDID")
+                        tempBRDID = dsnew.Tables(0).Rows(j).Item("BRDID_BRS_tInstrAcctLink")
 
                         dblAcctRealzAmt = dsnew.Tables(0).Rows(j).Item("AcctRealzAmt")
-                        blOBChrg = True
+                        blOBChrg = (currentBRDID = tempBRDID)
                         If currentBRDID = tempBRDID Then
 
                             FnRtnTxnID(strTxnID, strunqid, dsnew.Tables(0).Rows(j).Item("PrdType") & "TXN")
@@ -400,6 +400,7 @@ Namespace BRS_OM
                                 If StrRtnILP(0) <> "-1" Then
                                     Exit For
                                 End If
+                                objdal1.FnBRS_sUpdInstrStatus(strunqid, ActBrID, AcctID)
                             End If
                         End If
 
@@ -421,8 +422,6 @@ Namespace BRS_OM
                 ' by the last FnInsertInstLdgrEntry result.
                 If StrRtnILP(0) = "-1" Then
                     StrLclRet(0) = StrRtnILP(0)
-                    ' ActBrID and AcctID hold the values of the last processed pair only.
-                    objdal1.FnBRS_sUpdInstrStatus(strunqid, ActBrID, AcctID)
                     Dim strTmpMsg As String = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(StrRtnILP(1).ToString, objthedll.FNReadResource("P023", strlang, "MSG"))
 
                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P020", "Process", objthedll.FNReadResource("P020", strlang, "MSG"), "")
@@ -433,6 +432,7 @@ Namespace BRS_OM
                     objDATxn.FuncCommitTransaction(strunqid)
                 Else
                     StrErrMsg = StrRtnILP(1)
+                    StrLclRet(0) = StrRtnILP(0)
                     ProcFailedInstrNo(InstrNo)
                     objDATxn.FuncRollbackTransaction(strunqid)
                 End If

@@ -141,11 +141,11 @@ Namespace BRS_OM
                         InstrNo = CStr(ds.Tables(0).Rows(i).Item("InstrNo"))
                         strOprtnID = CStr(dsnew.Tables(0).Rows(j).Item("OprtnId"))
                         NewSchdRow = CInt(ds.Tables(0).Rows(i).Item("BRDID"))
-                        CurSchdRow = CInt(ds.Tables(0).Rows(i).Item("BRDID"))
+                        CurSchdRow = CInt(dsnew.Tables(0).Rows(j).Item("BRDID_BRS_tInstrAcctLink"))
                         dblAcctRealzAmt = CDbl(dsnew.Tables(0).Rows(j).Item("AcctRealzAmt"))
-                        blnchargeChk = True
+                        blnchargeChk = (NewSchdRow = CurSchdRow)
 
-                        ' Both values come from the same BRDID column, so this branch always runs.
+                        ' Only the account rows of the current instrument are posted in its pass.
                         If NewSchdRow = CurSchdRow Then
                             FnRtnTxnID(strTxnID, strunqid, CStr(dsnew.Tables(0).Rows(j).Item("PrdType") & "TXN"))
                             ' Exit For here and in the steps below leaves only the account loop;
@@ -265,6 +265,7 @@ Namespace BRS_OM
                             ' A failed insert leaves only the account loop. Later instruments
                             ' still run and can overwrite StrRtnILP.
                             If StrRtnILP(0) <> "-1" Then Exit For
+                            objdal1.FnBRS_sUpdInstrStatus(strunqid, strBrIDIDS, strBrDIDIDS)
                         End If
 
                         ProcClearDS(dsxml)
@@ -279,16 +280,15 @@ Namespace BRS_OM
                     Next
                 Next
                 ' Only the last StrRtnILP value decides commit or rollback for the whole batch.
-                ' The status update uses the BRID and BRDID from the last rows processed.
                 If StrRtnILP(0) = "-1" Then
                     StrLclRet(0) = StrRtnILP(0)
-                    objdal1.FnBRS_sUpdInstrStatus(strunqid, strBrIDIDS, strBrDIDIDS)
                     Dim strPrdParam1 As String = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(StrRtnILP(1).ToString(), objthedll.FNReadResource("P023", strlang, "MSG"))
                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P020", "Process", objthedll.FNReadResource("P020", strlang, "MSG"), "")
                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P023", "Process", strPrdParam1, "")
                     objDATxn.FuncCommitTransaction(strunqid)
                 Else
                     StrErrMsg = StrRtnILP(1)
+                    StrLclRet(0) = StrRtnILP(0)
                     ProcFailedInstrNo(InstrNo)
                     objDATxn.FuncRollbackTransaction(strunqid)
                 End If
