@@ -44,6 +44,28 @@ Public Class PostingTests
         Return strRow & " />"
     End Function
 
+    ' An account row of the deposit screens' account grid (their code adds OprType, PrdType and
+    ' OprtngBrID from the instrument link); with blnTyped the row as an instrument's own hdnaccdet.
+    Private Shared Function DepAcct(ByVal strBRDID As String, ByVal strAcct As String, ByVal strAmt As String, ByVal blnTyped As Boolean) As String
+        Dim strRow As String = Attrs("BRID_BRS_tInstrAcctLink", "001", "BRDID_BRS_tInstrAcctLink", strBRDID, "PrdID", "SB1", "AcctID", strAcct, "OprtnId", "BRCR", "AcctRealzAmt", strAmt)
+        If blnTyped Then Return "<NewDataSet><ITEMDET" & strRow & Attrs("OprType", "Deposit", "PrdType", "SB", "OprtngBrID", "001") & " /></NewDataSet>"
+        Return "<NewDataSet><Table" & strRow & " /></NewDataSet>"
+    End Function
+
+    ' Deposit screens: CHQ1 (commission 25) into S100, CHQ2 into S101; the account grid holds the
+    ' last instrument's accounts. Each instrument must post only into its own account.
+    Private Shared Sub DepositPostsEachInstrumentOnce(ByVal objScreen As Object)
+        TestDb.Fresh()
+        TestDb.Exec("INSERT INTO BRS_tInstrAcctLink (BrID, BRDID, AcctID, PrdID, PrdType, OprtnId, OprType, AcctRealzAmt) VALUES ('001','2','S101','SB1','SB','BRCR','Deposit','3000');" &
+                    "INSERT INTO BRS_tBillsReceivDet (BRDID, BrID, InstrNo, InstrStat) VALUES ('1','001','CHQ1','R'),('2','001','CHQ2','R')")
+        Dim StrRet() As String = Post(objScreen, Instr("1", "CHQ1", "25", DepAcct("1", "S100", "5000", True)) & Instr("2", "CHQ2", "0", Nothing),
+                                      Attrs("GrdActDet_GrdXml", DepAcct("2", "S101", "3000", False)))
+        AssertBothPosted(StrRet)
+        Assert.Equal(1, Count("SELECT COUNT(*) FROM SAM_tLdgrHdr WHERE AcctID = 'S100'"))
+        Assert.Equal(1, Count("SELECT COUNT(*) FROM SAM_tLdgrHdr WHERE AcctID = 'S101'"))
+        Assert.Equal(2, Count("SELECT COUNT(*) FROM BRS_tBillsReceivDet WHERE InstrStat = 'Posted'"))
+    End Sub
+
     Private Shared Function Post(ByVal objScreen As Object, ByVal strGrid As String, Optional ByVal strControl As String = "") As String()
         TestDb.Exec(Seed)
         objScreen.ScrXmlSchema = ""
@@ -88,6 +110,16 @@ Public Class PostingTests
     Public Sub RecStatEMP_PostsEachRealisedInstrument()
         TestDb.Fresh()
         AssertBothPosted(Post(New OM_BillsRecStat_EMP(), TwoInstr))
+    End Sub
+
+    <Fact>
+    Public Sub DepDetls_PostsEachInstrumentIntoItsOwnAccounts()
+        DepositPostsEachInstrumentOnce(New OM_BillsDepDetls())
+    End Sub
+
+    <Fact>
+    Public Sub DepDetlsBRS_PostsEachInstrumentIntoItsOwnAccounts()
+        DepositPostsEachInstrumentOnce(New OM_BillsDepDetls_BRS())
     End Sub
 
     ' A closure of L100 (dues 10000) realised at 10200 with commission 100 passes the check on
