@@ -8,7 +8,8 @@ Namespace BRValidation
     ''' Business rules of a menu and operation, kept as data in SAM_tBRRule. Each rule names a
     ''' table and column of the screen XML, an operator (REQ, =, &lt;&gt;, &lt;, &lt;=, &gt;, &gt;=) and a value,
     ''' either literal or "@Column" for another column of the same row; every row of that table
-    ''' must hold it, else the rule's message is returned.
+    ''' must hold it, else the rule's message is returned with the column and the value as its
+    ''' parameters.
     ''' </summary>
     Public Class ClsBRValidation
         Private objStr As New StrManip
@@ -25,7 +26,7 @@ Namespace BRValidation
                     Dim strOther As String = If(drRule("RuleValue") Is DBNull.Value, "", drRule("RuleValue"))
                     If strOther.StartsWith("@") AndAlso Not dicRow.TryGetValue(strOther.Substring(1), strOther) Then strOther = ""
                     If Not FnHolds(If(strVal, ""), drRule("Operator"), strOther) Then
-                        strErrMsg = objMsg.FuncAppendMessage(strErrMsg, drRule("MsgCode"), "Validation", objStr.FNReadResource(drRule("MsgCode"), strLang, "MSG"))
+                        strErrMsg = objMsg.FuncAppendMessage(strErrMsg, drRule("MsgCode"), "Validation", objStr.FNReadResource(drRule("MsgCode"), strLang, "MSG"), drRule("ColName") & "|" & strOther)
                         blnOk = False
                         Exit For
                     End If
