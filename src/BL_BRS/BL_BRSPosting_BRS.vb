@@ -1,8 +1,8 @@
 Namespace BL_BRS
+    ''' <summary>
+    ''' Business layer of the _BRS posting screen: the same status check as BL_BRSPosting.
+    ''' </summary>
     Public Class BL_BRSPosting_BRS
-        Public Function FnchkStat(ByVal p1 As Object, ByVal p2 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Property ScrXmlSchema As String
+        Inherits BL_BRSPosting
     End Class
 End Namespace

@@ -1,7 +1,33 @@
+Imports TTDataAccess.FRW.TTDataAccess
+Imports WELNONOFRW.FRW.TTDeveloper
+
 Namespace DAL_WELNONO
     Partial Public Class clsWELNONO
-        Public Function Fn_SAM_sSelOprsOptions(ByVal p1 As Object, ByVal p2 As Object, ByVal p3 As Object) As Object
-            Throw New NotImplementedException()
+        ''' <summary>
+        ''' The GL options of an operation under one settlement option (e.g. BCHK), whatever the
+        ''' product: MainHead, OptnType, OptnTypeID, GlHeadName, GLHeadId, SetlmntOptnID,
+        ''' SetlmntOptnName, GlHeadIdCD. Returns "-1" and their XML, or "0" when the operation has
+        ''' no option under it.
+        ''' </summary>
+        Public Function Fn_SAM_sSelOprsOptions(ByVal strUnqID As String, ByVal strOprtnID As String, ByVal strSetlmntOptnID As String) As String()
+            Dim StrRet(2) As String
+            Dim dsOptns As DataSet
+            Try
+                dsOptns = DAComCon.FnGetDS(strUnqID, _
+                    "SELECT MainHead, OptnType, OptnTypeID, GLHeadName AS GlHeadName, GLHeadID AS GLHeadId, SetlmntOptnID, SetlmntOptnName, GLHeadIDCD AS GlHeadIdCD " & _
+                    "FROM SAM_tOprsOptions WHERE OprtnID = @p0 AND SetlmntOptnID = @p1 ORDER BY OptnTypeID", _
+                    strOprtnID, strSetlmntOptnID)
+                If dsOptns.Tables(0).Rows.Count > 0 Then
+                    StrRet(0) = "-1"
+                    StrRet(1) = New StrManip().FnDSToXML(dsOptns)
+                Else
+                    StrRet(0) = "0"
+                    StrRet(1) = ""
+                End If
+                Return StrRet
+            Catch ex As Exception
+                Throw
+            End Try
         End Function
     End Class
 End Namespace
