@@ -48,20 +48,15 @@
 
 -- ==== BRS POSTING SCREENS (issue 6) ====
 -- (section start)
--- Cheques received for collection; "pending realisation" = InstrStat 'R' and PostStat not 'Y'.
+-- Cheques received for collection; pending realisation = InstrStat 'R' (posting sets 'Posted').
 CREATE TABLE IF NOT EXISTS BRS_tBillsReceivDet (
     BRDID INTEGER PRIMARY KEY, BrID TEXT, BRSPrdId TEXT, BRSAcctID TEXT,
     InstrNo TEXT, InstrDt TEXT, DrawnBnk TEXT, DrawnBr TEXT, InstrAmt TEXT, InstrDepDt TEXT,
-    InstrStat TEXT, InstrStatDt TEXT, CommAmt TEXT, JVNo TEXT, WaiveOthBnkChrg TEXT, OthBnkChrg TEXT,
-    PostStat TEXT);
+    InstrStat TEXT, InstrStatDt TEXT, CommAmt TEXT, JVNo TEXT, WaiveOthBnkChrg TEXT, OthBnkChrg TEXT);
 -- The accounts a cheque is realised into.
 CREATE TABLE IF NOT EXISTS BRS_tInstrAcctLink (
     BRID TEXT, BRDID INTEGER, PrdID TEXT, AcctID TEXT, PrdType TEXT, OprtnId TEXT, OprType TEXT,
     AcctRealzAmt TEXT);
--- GL options of an operation under a settlement option.
-CREATE TABLE IF NOT EXISTS SAM_tOprsOptions (
-    OprtnID TEXT, SetlmntOptnID TEXT, SetlmntOptnName TEXT, PrdID TEXT, OptnType TEXT, OptnTypeID TEXT,
-    GLHeadID TEXT, GLHeadName TEXT, GLHeadIDCD TEXT, MainHead TEXT);
 
 -- (section end)
 --

@@ -21,7 +21,7 @@ Namespace BL_BRS
 
         ''' <summary>
         ''' Status check of fetch N: the branch, BRS product and BRS account on the screen must have
-        ''' cheques pending realisation (status recorded realised, not yet posted). Returns "1" and
+        ''' cheques pending realisation (status R: recorded realised, not yet posted). Returns "1" and
         ''' the number of such cheques; otherwise "0" and the code the screen appends to V002
         ''' ("NOPEND").
         ''' </summary>
@@ -37,7 +37,7 @@ Namespace BL_BRS
                 drScr = dsScr.Tables("BRS_tBillsReceivDet").Rows(0)
                 objCnt = DAComCon.FnScalar(strUnqID, _
                     "SELECT COUNT(*) FROM BRS_tBillsReceivDet WHERE BrID = @p0 AND BRSPrdId = @p1 AND BRSAcctID = @p2 " & _
-                    "AND InstrStat = 'R' AND COALESCE(PostStat, 'N') <> 'Y'", _
+                    "AND InstrStat = 'R'", _
                     drScr("BrID"), drScr("BRSPrdId"), drScr("BRSAcctID"))
                 If CInt(objCnt) > 0 Then
                     StrRet(0) = "1"

@@ -5,7 +5,7 @@ Namespace DAL_BRS
     Partial Public Class DAL_BRSPosting
         ''' <summary>
         ''' The cheques picked in the Multiselect list (XML rows carrying Brdid) that are still
-        ''' pending realisation (status R, not yet posted). Returns "1" and the XML of three
+        ''' pending realisation (status R; posting sets Posted). Returns "1" and the XML of three
         ''' tables: Table, the cheques (BRDID_BRS_tBillsReceivDet and the columns the posting
         ''' reads); Table1, the accounts each cheque is realised into (BRID_BRS_tInstrAcctLink,
         ''' BRDID, PrdID, AcctID, PrdType, OprtnId, OprType, AcctRealzAmt); Table2, the BRDIDs of
@@ -32,7 +32,7 @@ Namespace DAL_BRS
                 If arrBRDID.Count = 0 Then Return StrRet
 
                 strIn = String.Join(",", Enumerable.Range(0, arrBRDID.Count).Select(Function(n) "@p" & n))
-                strPend = " FROM BRS_tBillsReceivDet r WHERE r.BRDID IN (" & strIn & ") AND r.InstrStat = 'R' AND COALESCE(r.PostStat, 'N') <> 'Y'"
+                strPend = " FROM BRS_tBillsReceivDet r WHERE r.BRDID IN (" & strIn & ") AND r.InstrStat = 'R'"
 
                 dsPart = DAComCon.FnGetDS(strUnqID, "SELECT r.BRDID AS BRDID_BRS_tBillsReceivDet, r.BrID, r.BRSPrdId, r.BRSAcctID, r.InstrNo, r.InstrDt, r.DrawnBnk, r.DrawnBr, r.InstrAmt, r.InstrDepDt, r.InstrStat, r.InstrStatDt, r.CommAmt, r.JVNo, r.WaiveOthBnkChrg, r.OthBnkChrg" & strPend & " ORDER BY r.BRDID", arrBRDID.ToArray())
                 If dsPart.Tables(0).Rows.Count = 0 Then Return StrRet
