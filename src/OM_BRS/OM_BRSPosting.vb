@@ -224,12 +224,12 @@ Partial Public Class OM_BRSPosting
                             If i = 0 Then
                                 dsnew = dsdet.Copy
                             Else
-                                ' str is the index the new row will take; because it is above 0,
-                                ' FnAssignToDS1 does not add the columns again.
-                                str = dsnew.Tables(0).Rows.Count
-                                Dim row As DataRow = dsnew.Tables("ITEMDET").NewRow
-                                dsnew.Tables("ITEMDET").Rows.Add(row)
                                 For k = 0 To dsdet.Tables(0).Rows.Count - 1
+                                    ' str is the index the new row will take; because it is above
+                                    ' 0, FnAssignToDS1 does not add the columns again.
+                                    str = dsnew.Tables(0).Rows.Count
+                                    Dim row As DataRow = dsnew.Tables("ITEMDET").NewRow
+                                    dsnew.Tables("ITEMDET").Rows.Add(row)
                                     For j = 0 To dsdet.Tables(0).Columns.Count - 1
                                         FnAssignToDS1(dsnew, dsnew.Tables(0).Columns(j).ColumnName, dsdet.Tables(0).Rows(k).Item(j), str)
                                     Next
@@ -291,9 +291,9 @@ Partial Public Class OM_BRSPosting
                             intBrdPID_BRS_tBillsReceivDet = ds.Tables(0).Rows(i).Item("BRDID_BRS_tBillsReceivDet")
                             IntBrdP_BRS_tBillsReceivDet = dsnew.Tables(0).Rows(j).Item("BRDID")
                             dblAcctRealzAmt = dsnew.Tables(0).Rows(j).Item("AcctRealzAmt")
-                            ' Set again for every account row. ProcFailedInstrNo clears it, and
-                            ' the posting block below runs only while it stays True.
-                            blnTxnFlag = True
+                            ' True only for the current instrument's account rows. ProcFailedInstrNo
+                            ' clears it, and the posting block below runs only while it stays True.
+                            blnTxnFlag = (intBrdPID_BRS_tBillsReceivDet = IntBrdP_BRS_tBillsReceivDet)
                             ' dsnew holds the account rows of every selected instrument. Only the
                             ' rows whose BRDID matches the current instrument are posted in this
                             ' pass.
@@ -489,6 +489,9 @@ Partial Public Class OM_BRSPosting
                                 If Not (StrRtnILP(0) = "-1") Then
                                     Exit For
                                 End If
+                                ' Each posted instrument's status is updated inside the batch
+                                ' transaction.
+                                objdal.FnBRS_sUpdInstrStatus(strunqid, strBRID_BRS_tInstrAcctLink, strBRDID_BRS_tBillsReceivDet)
                             End If
 
                             ' Buffers are reset for each account row so the next row starts with
@@ -507,10 +510,6 @@ Partial Public Class OM_BRSPosting
 
                     If StrRtnILP(0) = "-1" Then
                         StrLclRet(0) = StrRtnILP(0)
-
-                        ' The status update uses the branch and BRDID of the last account row the
-                        ' loop read.
-                        objdal.FnBRS_sUpdInstrStatus(strunqid, strBRID_BRS_tInstrAcctLink, strBRDID_BRS_tBillsReceivDet)
 
                         strOpMsgVal = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(StrRtnILP(1).ToString, objTdll.FNReadResource("P023", strlang))
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P020", "Process", objTdll.FNReadResource("P020", strlang))

@@ -246,13 +246,12 @@ Partial Public Class OM_BRSPosting_BRS
                             If i = 0 Then
                                 dsnew = dsAccDet.Copy
                             Else
-                                strrowcount = CType(dsnew.Tables(0).Rows.Count, String)
-                                ' ITEMDET must be table 0 of dsnew. One row is added per later
-                                ' instrument, and every row k of that instrument's XML is written
-                                ' into the same row, so only its last row remains.
-                                dr = dsnew.Tables("ITEMDET").NewRow
-                                dsnew.Tables("ITEMDET").Rows.Add(dr)
                                 For k = 0 To dsAccDet.Tables(0).Rows.Count - 1
+                                    strrowcount = CType(dsnew.Tables(0).Rows.Count, String)
+                                    ' ITEMDET must be table 0 of dsnew. One row is added for each
+                                    ' row k of a later instrument's XML.
+                                    dr = dsnew.Tables("ITEMDET").NewRow
+                                    dsnew.Tables("ITEMDET").Rows.Add(dr)
                                     For j = 0 To dsAccDet.Tables(0).Columns.Count - 1
                                         ' Columns are matched by position: column j of dsnew
                                         ' receives column j of dsAccDet. Every hdnaccdet XML must
@@ -315,11 +314,11 @@ Partial Public Class OM_BRSPosting_BRS
                             intSlNo = CType(ds.Tables(0).Rows(i)("BRDID_BRS_tBillsReceivDet"), Integer)
                             intBRDID = CType(dsnew.Tables(0).Rows(j)("BRDID"), Integer)
                             dblAcctRealzAmt = CType(dsnew.Tables(0).Rows(j)("AcctRealzAmt"), Double)
-                            ' blnTxnFlag is set for every dsnew row, including rows whose BRDID
-                            ' does not match this instrument. Only ProcFailedInstrNo clears it.
-                            ' While it is True, the commission, other-bank charge, validation and
-                            ' insert steps further down run for the row.
-                            blnTxnFlag = True
+                            ' blnTxnFlag is set only for dsnew rows whose BRDID matches this
+                            ' instrument, and ProcFailedInstrNo clears it. While it is True, the
+                            ' commission, other-bank charge, validation and insert steps further
+                            ' down run for the row.
+                            blnTxnFlag = (intSlNo = intBRDID)
                             ' dsnew holds the account-link rows of all instruments together. Only
                             ' link rows whose BRDID equals this grid row's BRDID build the main
                             ' and opposite ledgers.
@@ -502,6 +501,9 @@ Partial Public Class OM_BRSPosting_BRS
                                 If StrRtnILP(0) <> "-1" Then
                                     Exit For
                                 End If
+                                ' Each posted instrument's status is updated inside the batch
+                                ' transaction.
+                                objdal.FnBRS_sUpdInstrStatus(strunqid, strBRNo, BRDIDTemp)
                             End If
                             ' This clearing runs for every link row, matched or not, so the next
                             ' builder can add HeaderLdgr, DetailLdgr and TransactionDetails again.
@@ -517,12 +519,9 @@ Partial Public Class OM_BRSPosting_BRS
                         Next
                     Next
 
-                    ' This test uses StrRtnILP as left by the last FnInsertInstLdgrEntry call. The
-                    ' status update takes strBRNo and BRDIDTemp from the last rows read. The
-                    ' commit runs after that update, so the update is inside the same transaction.
+                    ' This test uses StrRtnILP as left by the last FnInsertInstLdgrEntry call.
                     If StrRtnILP(0) = "-1" Then
                         StrLclRet(0) = StrRtnILP(0)
-                        objdal.FnBRS_sUpdInstrStatus(strunqid, strBRNo, BRDIDTemp)
                         Dim strArrMsg As String = clsXMLMessage.FnAssgnMsgParam(StrRtnILP(1).ToString, objTdll.FNReadResource("P023", strlang, "MSG"))
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P020", "Process", objTdll.FNReadResource("P020", strlang, "MSG"), "")
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P023", "Process", strArrMsg, "")

@@ -292,15 +292,15 @@ Namespace OM_BRS
                                 If i = 0 Then
                                     dsnew = dsAccDet.Copy()
                                 Else
-                                    ' The row count before the add is the index the new row gets.
-                                    ' Example: with 2 rows already present, the new row is index
-                                    ' 2.
-                                    strOpFlag = dsnew.Tables(0).Rows.Count
-                                    Dim NewRow As Data.DataRow
-                                    NewRow = dsnew.Tables("ITEMDET").NewRow
-                                    dsnew.Tables("ITEMDET").Rows.Add(NewRow)
-
                                     For k = 0 To dsAccDet.Tables(0).Rows.Count - 1
+                                        ' The row count before the add is the index the new row
+                                        ' gets. Example: with 2 rows already present, the new row
+                                        ' is index 2.
+                                        strOpFlag = dsnew.Tables(0).Rows.Count
+                                        Dim NewRow As Data.DataRow
+                                        NewRow = dsnew.Tables("ITEMDET").NewRow
+                                        dsnew.Tables("ITEMDET").Rows.Add(NewRow)
+
                                         ' Values are matched by column position: column j of this
                                         ' cheque's XML goes into the dsnew column at position j.
                                         ' Each hdnaccdet must therefore list its columns in the
@@ -374,9 +374,10 @@ Namespace OM_BRS
                                 strBDID = ds.Tables(0).Rows(i).Item("BRDID_BRS_tBillsReceivDet")
                                 intBRDID = dsnew.Tables(0).Rows(j).Item("BRDID")
                                 dblAcctRealzAmt = dsnew.Tables(0).Rows(j).Item("AcctRealzAmt")
-                                ' This is set for every account row. Only ProcFailedInstrNo clears
-                                ' it, and every failing builder calls that before returning False.
-                                blnTxnFlag = True
+                                ' This is set only for the cheque's own account rows. Only
+                                ' ProcFailedInstrNo clears it, and every failing builder calls that
+                                ' before returning False.
+                                blnTxnFlag = (strBDID = intBRDID)
                                 If strBDID = intBRDID Then
                                     ' Transaction id for the customer side, drawn from the
                                     ' sequence named by the row's product type plus "TXN".
@@ -586,6 +587,9 @@ Namespace OM_BRS
                                     If StrRtnILP(0) <> "-1" Then
                                         GoTo RollBack
                                     End If
+                                    ' Each posted cheque's status is updated inside the batch
+                                    ' transaction.
+                                    Call objdal.FnBRS_sUpdInstrStatus(strunqid, strBRSID, strBrdID)
                                 End If
                                 ' Empty the working sets so the next account row can add its
                                 ' tables again by the same names.
@@ -613,9 +617,6 @@ RollBack:               Next
                         ' posted, and the last InstrNo is added to the failed list.
                         If StrRtnILP(0) = "-1" Then
                             StrLclRet(0) = StrRtnILP(0)
-                            ' strBRSID and strBrdID hold the values from the last account row the
-                            ' loop visited.
-                            Call objdal.FnBRS_sUpdInstrStatus(strunqid, strBRSID, strBrdID)
                             strDesc = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(StrRtnILP(1).ToString, objTdll.FNReadResource("P023", strlang, "MSG"))
                             StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P020", "Process", objTdll.FNReadResource("P020", strlang, "MSG"), "")
                             StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P023", "Process", strDesc, "")
