@@ -1921,8 +1921,9 @@ Partial Public Class OM_BRSPosting
                     StrRet(0) = "-1"
                     StrRet(1) = xmlstr
                 Else
+                    dsCust = objthedll.FnXMLToDS(strListid)
                     For k = 0 To dsCust.Tables(0).Rows.Count - 1
-                        strScrMVal = dsCust.Tables(0).Rows(i).Item("Brdid")
+                        strScrMVal = dsCust.Tables(0).Rows(k).Item("Brdid")
                         StrLclRet = objuna.FnFetchFrmUnAuth(strunqid, strMnuID, strScrMVal, StrOprBrId)
                         If StrLclRet(0) = "-1" Then
                             dsChkInsDet = objthedll.FnXMLToDS(StrLclRet(1))

@@ -1859,8 +1859,9 @@ Partial Public Class OM_BRSPosting_BRS
                 Else
 
 
+                    dsacmst = objthedll.FnXMLToDS(tempAction, "")
                     For j1 = 0 To dsacmst.Tables(0).Rows.Count - 1
-                        strScrMVal = CType(dsacmst.Tables(0).Rows(i)("Brdid"), String)
+                        strScrMVal = CType(dsacmst.Tables(0).Rows(j1)("Brdid"), String)
                         StrLclRet = objuna.FnFetchFrmUnAuth(strunqid, strMnuID, strScrMVal, StrOprBrId)
                         If StrLclRet(0) = "-1" Then
                             dstemp = objthedll.FnXMLToDS(StrLclRet(1), "")

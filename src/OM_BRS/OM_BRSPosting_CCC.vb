@@ -1876,7 +1876,7 @@ RollBack:               Next
                 Dim dtbrd As New DataTable
                 Dim dsFas As New DataSet
                 Dim dsItemDet As DataSet
-                Dim dsTDUnAuth As DataSet
+                Dim dsTDUnAuth As New DataSet
 
                 Dim intcntr As Integer
                 Dim drcurr As DataRow
@@ -1991,6 +1991,7 @@ RollBack:               Next
                         StrRet(1) = xmlstr
 
                     Else
+                        dtusetis = objthedll.FnXMLToDS(BrsId, "").Tables(0)
                         For intcntr = 0 To dtusetis.Rows.Count - 1
 
                             strcurrErrBrdID = dtusetis.Rows(intcntr)("Brdid")
