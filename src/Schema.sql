@@ -52,15 +52,8 @@ CREATE TABLE SAM_tBRRule (MnuId TEXT NOT NULL, Oprtn TEXT NOT NULL, RuleNo INTEG
 
 -- ==== BRS POSTING SCREENS (issue 6) ====
 -- (section start)
--- Cheques received for collection; pending realisation = InstrStat 'R' (posting sets 'Posted').
-CREATE TABLE IF NOT EXISTS BRS_tBillsReceivDet (
-    BRDID INTEGER PRIMARY KEY, BrID TEXT, BRSPrdId TEXT, BRSAcctID TEXT,
-    InstrNo TEXT, InstrDt TEXT, DrawnBnk TEXT, DrawnBr TEXT, InstrAmt TEXT, InstrDepDt TEXT,
-    InstrStat TEXT, InstrStatDt TEXT, CommAmt TEXT, JVNo TEXT, WaiveOthBnkChrg TEXT, OthBnkChrg TEXT);
--- The accounts a cheque is realised into.
-CREATE TABLE IF NOT EXISTS BRS_tInstrAcctLink (
-    BRID TEXT, BRDID INTEGER, PrdID TEXT, AcctID TEXT, PrdType TEXT, OprtnId TEXT, OprType TEXT,
-    AcctRealzAmt TEXT);
+-- The BRS posting screens copy a cheque's JVNo to its ledgers (table owned by the BILLS STATUS section).
+ALTER TABLE BRS_tBillsReceivDet ADD COLUMN JVNo TEXT;
 
 -- (section end)
 --
