@@ -25,6 +25,30 @@ CREATE TABLE SAM_tBRRule (MnuId TEXT NOT NULL, Oprtn TEXT NOT NULL, RuleNo INTEG
 
 -- ==== BILLS STATUS (issue 3) ====
 -- (section start)
+-- Bills received for collection (menu BM2). Status '0' = not yet posted by the status screen.
+CREATE TABLE BRS_tBillsReceivDet (
+    BRDID TEXT PRIMARY KEY, BrID TEXT, BRSPrdId TEXT, BRSAcctID TEXT, AccountName TEXT, CMPID TEXT,
+    InstrNo TEXT, InstrDt TEXT, InstrDepDt TEXT, InstrAmt TEXT, DrawnBnk TEXT, DrawnBr TEXT,
+    Deposited TEXT, InstrStat TEXT, InstrStatDt TEXT, Status TEXT DEFAULT '0',
+    CommAmt TEXT DEFAULT '0', WaiveOthBnkChrg TEXT, OthBnkChrg TEXT DEFAULT '0',
+    RealzApprove TEXT, RealzReject TEXT, RealzSendToEdit TEXT, RealzLstApprvdBy TEXT, RealzLstApprvdDt TEXT,
+    RealzLstModBy TEXT, RealzLstModDt TEXT, PostedBy TEXT, PostedDt TEXT);
+-- Bills payable (menu BM3).
+CREATE TABLE BRS_tBillsPayableDet (
+    BRDID TEXT PRIMARY KEY, BrID TEXT, BRSPrdId TEXT, BRSAcctID TEXT, AccountName TEXT,
+    InstrNo TEXT, InstrDt TEXT, InstrAmt TEXT, IssuedBnk TEXT, IssuedBr TEXT,
+    InstrStat TEXT, InstrStatDt TEXT, Status TEXT DEFAULT '0',
+    ColltApprove TEXT, ColltReject TEXT, ColltSendToEdit TEXT, ColltLstApprvdBy TEXT, ColltLstApprvdDt TEXT,
+    ColltLstModBy TEXT, ColltLstModDt TEXT, PostedBy TEXT, PostedDt TEXT);
+-- Accounts an instrument (bill) is realised into. RepAcctID: repatriation account of a 'Repatriation' row.
+CREATE TABLE BRS_tInstrAcctLink (
+    BrID TEXT, BRDID TEXT, AcctID TEXT, PrdID TEXT, PrdType TEXT, OprtnId TEXT, OprType TEXT,
+    AcctRealzAmt TEXT DEFAULT '0', RepAcctID TEXT,
+    RealzApprove TEXT, RealzReject TEXT, RealzSendToEdit TEXT, RealzLstApprvdBy TEXT, RealzLstApprvdDt TEXT,
+    RealzLstModBy TEXT, RealzLstModDt TEXT,
+    PRIMARY KEY (BRDID, AcctID));
+-- Group of a screen (FnFetchGroupID).
+CREATE TABLE BRS_tScrGroup (ScrID TEXT PRIMARY KEY, GroupID TEXT);
 
 -- (section end)
 --
@@ -43,7 +67,42 @@ CREATE TABLE SAM_tBRRule (MnuId TEXT NOT NULL, Oprtn TEXT NOT NULL, RuleNo INTEG
 
 -- ==== LEDGER POSTING (issue 5) ====
 -- (section start)
-
+-- GL heads of an operation by settlement option and product (DAL_BRSPosting.FnGetGLHeadDetl).
+CREATE TABLE SAM_tOprGLHead (OprtnID TEXT NOT NULL, SetlmntOptnID TEXT NOT NULL, SetlmntOptnName TEXT,
+    PrdID TEXT NOT NULL, SlNo INTEGER NOT NULL DEFAULT 1, OptnTypeID TEXT, OptnType TEXT, GLHeadID TEXT,
+    GLHeadName TEXT, GLHeadIDCD TEXT, PRIMARY KEY (OprtnID, SetlmntOptnID, PrdID, SlNo));
+-- Dues of an account in appropriation order; OptnTypeID 1 = principal (FnGetODAmt, closure check).
+CREATE TABLE LON_tAcctDues (BrID TEXT NOT NULL, PrdID TEXT NOT NULL, AcctID TEXT NOT NULL, SlNo INTEGER NOT NULL,
+    OptnTypeID TEXT, OptnType TEXT, GLHeadID TEXT, GLHeadName TEXT, GLHeadIDCD TEXT, DueAmt NUMERIC NOT NULL DEFAULT 0,
+    PRIMARY KEY (BrID, PrdID, AcctID, SlNo));
+-- The two sides (SideNo 0 customer, 1 opposite) of a commission or other-bank charge posting (FnFrameBRSComm).
+CREATE TABLE BRS_tCommDef (PrdID TEXT NOT NULL, CommCode TEXT NOT NULL, SideNo INTEGER NOT NULL, LdgrPrdID TEXT,
+    LdgrAcctID TEXT, OprType TEXT, OprID TEXT, OptnTypeID TEXT, OptnType TEXT, GLHeadID TEXT, GLHeadName TEXT,
+    SetlmntID TEXT, SetlmntOptnName TEXT, TxnType TEXT, Ldgr TEXT, PRIMARY KEY (PrdID, CommCode, SideNo));
+-- Product category and type (FnSAM_sGetPrdCatgy).
+CREATE TABLE SAM_tPrdCatgy (PrdID TEXT PRIMARY KEY, PrdName TEXT, PrdCatgy TEXT, PrdType TEXT NOT NULL);
+-- Charges that apply to a menu/operation/settlement option; '' BrID or AcctID = all (Fn_SAM_sGetChrgs).
+CREATE TABLE SAM_tChrgApplc (MnuID TEXT NOT NULL, OprtnID TEXT NOT NULL, SetlmntOptnID TEXT NOT NULL,
+    BrID TEXT NOT NULL DEFAULT '', PrdID TEXT NOT NULL, AcctID TEXT NOT NULL DEFAULT '', SlNo INTEGER NOT NULL DEFAULT 1,
+    PrdChrgID TEXT NOT NULL, Amt NUMERIC DEFAULT 0, Yrs INTEGER DEFAULT 0, Mnths INTEGER DEFAULT 0, Days INTEGER DEFAULT 0,
+    CalcDays INTEGER DEFAULT 365, EffDt TEXT);
+-- Product charge definitions: CalcType F flat, P percent of Amt, T percent a year over the period (FnChrgRoutine).
+CREATE TABLE SAM_tPrdChrg (PrdID TEXT NOT NULL, PrdChrgID TEXT NOT NULL, ChrgName TEXT, OptnTypeID TEXT, OptnType TEXT,
+    GLHeadID TEXT, GLHeadName TEXT, CalcType TEXT NOT NULL DEFAULT 'F', ChrgRate NUMERIC DEFAULT 0,
+    MinAmt NUMERIC DEFAULT 0, MaxAmt NUMERIC DEFAULT 0, PRIMARY KEY (PrdID, PrdChrgID));
+-- Posted ledgers, appropriations, FAS voucher lines and ITEMDET rows (clsInstLdgrPosting).
+CREATE TABLE SAM_tLdgrHdr (PostRef TEXT NOT NULL, LdgrSlNo INTEGER NOT NULL, BrID TEXT, PrdID TEXT, AcctID TEXT,
+    OprBrID TEXT, TxnID TEXT, FASTxnID TEXT, InsGrpID TEXT, OprType TEXT, OprID TEXT, BusnsDt TEXT, Ldgr TEXT, CyFK TEXT,
+    Approve TEXT, TxnMode TEXT, MnuID TEXT, CrtdBy TEXT, CrtdDt TEXT, RowXml TEXT);
+CREATE TABLE SAM_tLdgrDet (PostRef TEXT NOT NULL, LdgrSlNo INTEGER NOT NULL, DetSlNo INTEGER NOT NULL, TxnID TEXT,
+    TxnIDSubSlNo TEXT, OptnTypeID TEXT, OptnType TEXT, OptnID TEXT NOT NULL CHECK (OptnID <> ''), TxnType TEXT,
+    Amount NUMERIC NOT NULL, TxnBrID TEXT, TxnPrdID TEXT, TxnACNo TEXT, TxnChqNo TEXT, ValueDt TEXT, BRDID TEXT, RowXml TEXT);
+CREATE TABLE SAM_tLdgrAppr (PostRef TEXT NOT NULL, LdgrSlNo INTEGER NOT NULL, AcctID TEXT, BrID TEXT, PrdID TEXT,
+    OptnTypeID TEXT, OptnAmt NUMERIC, OverDueAmt NUMERIC, CDAmt NUMERIC, PendAmt NUMERIC);
+CREATE TABLE FAS_tTxnDetails (PostRef TEXT NOT NULL, SlNo INTEGER NOT NULL, OprtngBrID TEXT, VchType TEXT, VchNo TEXT,
+    PrdID TEXT, GLHeadID TEXT NOT NULL CHECK (GLHeadID <> ''), AcctID TEXT, AcctBrID TEXT, ValDt TEXT, TxnType TEXT,
+    DrAmt NUMERIC NOT NULL DEFAULT 0, CrAmt NUMERIC NOT NULL DEFAULT 0, CyID TEXT, Narration TEXT, InitFrom TEXT);
+CREATE TABLE SAM_tItemDet (PostRef TEXT NOT NULL, BrID TEXT, BusnDt TEXT, CrtdBy TEXT, CrtdDt TEXT, FASTxnID TEXT, Amount TEXT);
 -- (section end)
 --
 --

@@ -1,35 +1,27 @@
+Imports System.Collections.Generic
+
 Namespace BRS_DAL
+    ''' <summary>
+    ''' Data layer of the BRS variant of the deposit details screen: the bills waiting for deposit
+    ''' over a range of branches; everything else is DAL_BillsDepDetls.
+    ''' </summary>
     Public Class DAL_BillsDepDetls_BRS
-        Public Function BRS_sChequedistinct(ByVal p1 As Object, ByVal p2 As Object) As Object
-            Throw New NotImplementedException()
+        Inherits DAL_BillsDepDetls
+
+        ''' <summary>
+        ''' FnBRS_sRecStatDetls over the branches FrmBrID..ToBrID (BrID alone when the range is not
+        ''' given).
+        ''' </summary>
+        Public Overloads Function FnBRS_sRecStatDetls(ByVal strUnqID As String, ByVal strBrID As String, ByVal strBRSAcctID As String, ByVal strFrmBrID As String, ByVal strToBrID As String, ByVal strUptoDate As String, ByVal strDtOfDep As String) As DataSet
+            Dim lstCond As New List(Of String)
+            Dim lstArgs As New List(Of Object)
+            If strFrmBrID <> "" And strToBrID <> "" Then
+                FnAddCond(lstCond, lstArgs, "B.BrID >= @p{0}", strFrmBrID)
+                FnAddCond(lstCond, lstArgs, "B.BrID <= @p{0}", strToBrID)
+            Else
+                FnAddCond(lstCond, lstArgs, "B.BrID = @p{0}", strBrID)
+            End If
+            Return FnDepDetlsSel(strUnqID, strBRSAcctID, strUptoDate, strDtOfDep, lstCond, lstArgs)
         End Function
-        Public Function FnBRS_sBillsEntry_Upd(ByVal p1 As Object, ByVal p2 As Object, ByVal p3 As Object, ByVal p4 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Function FnBRS_sBillsRecevd_Sel(ByVal p1 As Object, ByVal p2 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Function FnBRS_sBillsStat_Sel_H(ByVal p1 As Object, ByVal p2 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Function FnBRS_sRecStatDetls(ByVal p1 As Object, ByVal p2 As Object, ByVal p3 As Object, ByVal p4 As Object, ByVal p5 As Object, ByVal p6 As Object, ByVal p7 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Function FnBRS_sSelBillsView(ByVal p1 As Object, ByVal p2 As Object, ByVal p3 As Object, ByVal p4 As Object, ByVal p5 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Function FnBRS_sUpdateBRSAcctID(ByVal p1 As Object, ByVal p2 As Object, ByVal p3 As Object, ByVal p4 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Function FnBRS_sfetchRecStatDetls(ByVal p1 As Object, ByVal p2 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Function FnFetchGroupID(ByVal p1 As Object, ByVal p2 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Function FnFetchIDS(ByVal p1 As Object, ByVal p2 As Object, ByVal p3 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Property ScrXmlSchema As String
     End Class
 End Namespace
