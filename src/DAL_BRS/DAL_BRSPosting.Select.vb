@@ -39,12 +39,12 @@ Namespace DAL_BRS
                 dsOut.Tables.Add(dsPart.Tables(0).Copy())
 
                 dsPart = DAComCon.FnGetDS(strUnqID, "SELECT l.BRID AS BRID_BRS_tInstrAcctLink, l.BRDID, l.PrdID, l.AcctID, l.PrdType, l.OprtnId, l.OprType, l.AcctRealzAmt FROM BRS_tInstrAcctLink l WHERE l.BRDID IN (SELECT r.BRDID" & strPend & ") ORDER BY l.BRDID, l.rowid", arrBRDID.ToArray())
+                dsPart.Tables(0).TableName = "Table1"
                 dsOut.Tables.Add(dsPart.Tables(0).Copy())
-                dsOut.Tables(1).TableName = "Table1"
 
                 dsPart = DAComCon.FnGetDS(strUnqID, "SELECT r.BRDID" & strPend & " ORDER BY r.BRDID", arrBRDID.ToArray())
+                dsPart.Tables(0).TableName = "Table2"
                 dsOut.Tables.Add(dsPart.Tables(0).Copy())
-                dsOut.Tables(2).TableName = "Table2"
 
                 StrRet(0) = "1"
                 StrRet(1) = objthedll.FnDSToXML(dsOut)

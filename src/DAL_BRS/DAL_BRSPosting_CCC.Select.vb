@@ -1,7 +1,7 @@
 Namespace DAL_BRS
+    ''' <summary>
+    ''' FnBRS_sBillsRecevdpost_Sel of the _CCC screen is DAL_BRSPosting's, inherited unchanged.
+    ''' </summary>
     Partial Public Class DAL_BRSPosting_CCC
-        Public Function FnBRS_sBillsRecevdpost_Sel(ByVal p1 As Object, ByVal p2 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
     End Class
 End Namespace
