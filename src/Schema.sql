@@ -136,6 +136,8 @@ CREATE TABLE SAM_tItemDet (PostRef TEXT NOT NULL, BrID TEXT, BusnDt TEXT, CrtdBy
 
 -- ==== BRS POSTING SCREENS (issue 6) ====
 -- (section start)
+-- The BRS posting screens copy a cheque's JVNo to its ledgers (table owned by the BILLS STATUS section).
+ALTER TABLE BRS_tBillsReceivDet ADD COLUMN JVNo TEXT;
 
 -- (section end)
 --
