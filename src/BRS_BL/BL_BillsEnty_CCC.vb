@@ -1,12 +1,6 @@
 Namespace BRS_BL
+    ''' <summary>The checks of BL_BillsEnty for the _CCC bills status screen; it adds nothing.</summary>
     Public Class BL_BillsEnty_CCC
-        Public Function FnRecordValdtion(ByVal p1 As Object, ByVal p2 As Object, ByVal p3 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Function FnchkStat(ByVal p1 As Object, ByVal p2 As Object, ByVal p3 As Object, ByVal p4 As Object) As Object
-            Throw New NotImplementedException()
-        End Function
-        Public Property ScrXmlCaption As String
-        Public Property ScrXmlSchema As String
+        Inherits BL_BillsEnty
     End Class
 End Namespace
