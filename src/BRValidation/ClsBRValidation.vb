@@ -60,15 +60,16 @@ Namespace BRValidation
 
         ''' <summary>
         ''' The rows of a table in the XML, written either with attributes or with child elements.
-        ''' The text is read as it is, since callers may hand XML whose nested grids were unescaped.
+        ''' The text is read as it is, since callers may hand XML whose nested grids were unescaped,
+    ''' where the grid's attributes stay quoted with &amp;quot;.
         ''' </summary>
         Private Shared Function FnRows(ByVal strXML As String, ByVal strTable As String) As List(Of Dictionary(Of String, String))
             Dim lstRows As New List(Of Dictionary(Of String, String))
             Dim strTag As String = Regex.Escape(strTable)
-            For Each mRow As Match In Regex.Matches(If(strXML, ""), "<" & strTag & "(?<attr>(\s+[\w.:-]+\s*=\s*""[^""]*"")*)\s*(/>|>(?<body>.*?)</" & strTag & ">)", RegexOptions.Singleline)
+            For Each mRow As Match In Regex.Matches(If(strXML, ""), "<" & strTag & "(?<attr>(\s+[\w.:-]+\s*=\s*(""[^""]*""|&quot;.*?&quot;))*)\s*(/>|>(?<body>.*?)</" & strTag & ">)", RegexOptions.Singleline)
                 Dim dicRow As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
-                For Each mAttr As Match In Regex.Matches(mRow.Groups("attr").Value, "([\w.:-]+)\s*=\s*""([^""]*)""")
-                    dicRow(mAttr.Groups(1).Value) = Net.WebUtility.HtmlDecode(mAttr.Groups(2).Value)
+                For Each mAttr As Match In Regex.Matches(mRow.Groups("attr").Value, "([\w.:-]+)\s*=\s*(?:""([^""]*)""|&quot;(.*?)&quot;)")
+                    dicRow(mAttr.Groups(1).Value) = Net.WebUtility.HtmlDecode(mAttr.Groups(2).Value & mAttr.Groups(3).Value)
                 Next
                 For Each mCol As Match In Regex.Matches(mRow.Groups("body").Value, "<([\w.:-]+)>([^<]*)</\1>")
                     If Not dicRow.ContainsKey(mCol.Groups(1).Value) Then dicRow(mCol.Groups(1).Value) = Net.WebUtility.HtmlDecode(mCol.Groups(2).Value)
