@@ -188,11 +188,12 @@ Namespace BRS_DAL
 
 #Region "Updates"
         ''' <summary>
-        ''' Writes a screen's grids to the bill tables: every row of DataGrid1/GrdPayDet_GrdXml and of
-        ''' GrdActDet_GrdXml/GrdAccDet_GrdXml updates the bill it names (BRDID; the table is the one the
-        ''' screen XML carries, BRS_tBillsPayableDet or else BRS_tBillsReceivDet) or, for a row
-        ''' carrying BRDID_BRS_tInstrAcctLink, its account link (BRDID, AcctID). Only the columns the
-        ''' table has are written. (0) "-1".
+        ''' Writes a screen's grids to the bill tables: every row of the bill grid (DataGrid1 or
+        ''' GrdPayDet_GrdXml) updates the bill it names by BRDID, in BRS_tBillsPayableDet when the screen
+        ''' XML carries that table, else in BRS_tBillsReceivDet; every row of the account grid
+        ''' (GrdActDet_GrdXml or GrdAccDet_GrdXml) updates the bill's account links in BRS_tInstrAcctLink
+        ''' (by BRDID, and AcctID when the row has one). Only the columns the table has are written.
+        ''' (0) "-1", (1) the number of rows written.
         ''' </summary>
         Public Function FnBRS_sBillsEntry_Upd(ByVal strUnqID As String, ByVal strScreenXML As String, ByVal strGroupID As String, Optional ByVal blnAllowOverride As Boolean = False) As String()
             Try
@@ -207,8 +208,11 @@ Namespace BRS_DAL
                 If dsScreen.Tables.Contains(TblPay) Then strTable = TblPay
                 If dsScreen.Tables.Contains("TBLCONTROL") AndAlso dsScreen.Tables("TBLCONTROL").Rows.Count > 0 Then
                     Dim drCtl As DataRow = dsScreen.Tables("TBLCONTROL").Rows(0)
-                    For Each strGrid As String In New String() {"DataGrid1", "GrdPayDet_GrdXml", "GrdActDet_GrdXml", "GrdAccDet_GrdXml"}
+                    For Each strGrid As String In New String() {"DataGrid1", "GrdPayDet_GrdXml"}
                         intRows += FnUpdGrid(strUnqID, strTable, FnCol(drCtl, strGrid))
+                    Next
+                    For Each strGrid As String In New String() {"GrdActDet_GrdXml", "GrdAccDet_GrdXml"}
+                        intRows += FnUpdGrid(strUnqID, TblLink, FnCol(drCtl, strGrid))
                     Next
                 End If
                 Return FnResult("-1", CStr(intRows))
@@ -345,38 +349,45 @@ Namespace BRS_DAL
             End Try
         End Function
 
-        ''' <summary>Updates the bill (or account link) each grid row names; returns the rows written.</summary>
+        ''' <summary>
+        ''' Updates the row each grid row names in strTable: a bill by BRDID or, for BRS_tInstrAcctLink,
+        ''' the links of BRDID (BRDID_BRS_tInstrAcctLink or BRDID) and AcctID when given. Returns the rows written.
+        ''' </summary>
         Protected Function FnUpdGrid(ByVal strUnqID As String, ByVal strTable As String, ByVal strGridXML As String) As Integer
             Dim dsGrid As DataSet = FnGridDS(strGridXML)
             Dim intRows As Integer = 0
             If dsGrid.Tables.Count = 0 Then Return 0
             Dim dtGrid As DataTable = dsGrid.Tables(0)
-            Dim blnLink As Boolean = dtGrid.Columns.Contains("BRDID" & LinkSuffix)
-            If Not blnLink AndAlso Not dtGrid.Columns.Contains("BRDID") Then Return 0
-            Dim strTarget As String = If(blnLink, TblLink, strTable)
-            Dim lstTblCols As List(Of String) = FnTableCols(strUnqID, strTarget)
+            Dim blnLink As Boolean = (strTable = TblLink)
+            Dim strKeyCol As String = "BRDID"
+            If blnLink AndAlso dtGrid.Columns.Contains("BRDID" & LinkSuffix) Then strKeyCol = "BRDID" & LinkSuffix
+            If Not dtGrid.Columns.Contains(strKeyCol) Then Return 0
+            Dim lstTblCols As List(Of String) = FnTableCols(strUnqID, strTable)
             For Each drRow As DataRow In dtGrid.Rows
                 Dim lstSet As New List(Of String)
                 Dim lstArgs As New List(Of Object)
+                ' A rejected row keeps the bill's recorded status; only its flags are written.
+                Dim blnRejected As Boolean = FnCol(drRow, "RealzReject") = "Y" OrElse FnCol(drRow, "ColltReject") = "Y"
                 For Each dcCol As DataColumn In dtGrid.Columns
                     Dim strCol As String = dcCol.ColumnName
-                    If blnLink AndAlso strCol.EndsWith(LinkSuffix, StringComparison.OrdinalIgnoreCase) Then strCol = strCol.Substring(0, strCol.Length - LinkSuffix.Length)
+                    If strCol.EndsWith(LinkSuffix, StringComparison.OrdinalIgnoreCase) Then
+                        If Not blnLink Then Continue For
+                        strCol = strCol.Substring(0, strCol.Length - LinkSuffix.Length)
+                    End If
                     Dim strTblCol As String = lstTblCols.Find(Function(c) String.Equals(c, strCol, StringComparison.OrdinalIgnoreCase))
                     If strTblCol Is Nothing OrElse Array.Exists(NotWritten, Function(c) String.Equals(c, strTblCol, StringComparison.OrdinalIgnoreCase)) Then Continue For
                     If blnLink AndAlso (strTblCol = "BrID" OrElse strTblCol = "AcctID") Then Continue For
+                    If blnRejected AndAlso (strTblCol = "InstrStat" OrElse strTblCol = "InstrStatDt") Then Continue For
                     FnAddCond(lstSet, lstArgs, strTblCol & " = @p{0}", FnCol(drRow, dcCol.ColumnName))
                 Next
                 If lstSet.Count = 0 Then Continue For
-                Dim strWhere As String
-                If blnLink Then
-                    strWhere = " WHERE BRDID = @p" & lstArgs.Count & " AND AcctID = @p" & (lstArgs.Count + 1)
-                    lstArgs.Add(FnCol(drRow, "BRDID" & LinkSuffix))
+                Dim strWhere As String = " WHERE BRDID = @p" & lstArgs.Count
+                lstArgs.Add(FnCol(drRow, strKeyCol))
+                If blnLink AndAlso FnCol(drRow, "AcctID") <> "" Then
+                    strWhere &= " AND AcctID = @p" & lstArgs.Count
                     lstArgs.Add(FnCol(drRow, "AcctID"))
-                Else
-                    strWhere = " WHERE BRDID = @p" & lstArgs.Count
-                    lstArgs.Add(FnCol(drRow, "BRDID"))
                 End If
-                intRows += DAComCon.FnExecute(strUnqID, "UPDATE " & strTarget & " SET " & String.Join(", ", lstSet) & strWhere, lstArgs.ToArray())
+                intRows += DAComCon.FnExecute(strUnqID, "UPDATE " & strTable & " SET " & String.Join(", ", lstSet) & strWhere, lstArgs.ToArray())
             Next
             Return intRows
         End Function
