@@ -71,17 +71,17 @@ Namespace BRS_DAL
         End Function
 
         ''' <summary>
-        ''' Bills of one account whose status is already recorded (Status not '0') with status date up
+        ''' Bills of one account whose status is already recorded (InstrStat given) with status date up
         ''' to UptoDate: (0) "-1", (1) Table, Table1, Table2 as in FnBRS_sBillsRecevd_Sel.
         ''' </summary>
         Public Function FnBRS_sSelBillsView(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strUptoDate As String) As String()
-            Return FnSelBills(strUnqID, TblRecv, "BrID = @p0 AND BRSPrdId = @p1 AND BRSAcctID = @p2 AND IFNULL(Status, '0') <> '0' AND InstrStatDt <= @p3", _
+            Return FnSelBills(strUnqID, TblRecv, "BrID = @p0 AND BRSPrdId = @p1 AND BRSAcctID = @p2 AND IFNULL(InstrStat, '') <> '' AND InstrStatDt <= @p3", _
                               New Object() {strBrID, strPrdID, strAcctID, strUptoDate}, "-1")
         End Function
 
         ''' <summary>Bills payable of one account with status recorded between FromDate and ToDate.</summary>
         Public Function FnBRS_sSelBillsPayView(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strFromDate As String, ByVal strToDate As String) As String()
-            Return FnSelBills(strUnqID, TblPay, "BrID = @p0 AND BRSPrdId = @p1 AND BRSAcctID = @p2 AND IFNULL(Status, '0') <> '0' AND InstrStatDt BETWEEN @p3 AND @p4", _
+            Return FnSelBills(strUnqID, TblPay, "BrID = @p0 AND BRSPrdId = @p1 AND BRSAcctID = @p2 AND IFNULL(InstrStat, '') <> '' AND InstrStatDt BETWEEN @p3 AND @p4", _
                               New Object() {strBrID, strPrdID, strAcctID, strFromDate, strToDate}, "-1")
         End Function
 
@@ -192,7 +192,8 @@ Namespace BRS_DAL
         ''' GrdPayDet_GrdXml) updates the bill it names by BRDID, in BRS_tBillsPayableDet when the screen
         ''' XML carries that table, else in BRS_tBillsReceivDet; every row of the account grid
         ''' (GrdActDet_GrdXml or GrdAccDet_GrdXml) updates the bill's account links in BRS_tInstrAcctLink
-        ''' (by BRDID, and AcctID when the row has one). Only the columns the table has are written.
+        ''' (by BRDID, and AcctID when the row has one). Only the columns the table has are written, the
+        ''' status (InstrStat, InstrStatDt) only on a row approved (RealzApprove or ColltApprove "Y").
         ''' (0) "-1", (1) the number of rows written.
         ''' </summary>
         Public Function FnBRS_sBillsEntry_Upd(ByVal strUnqID As String, ByVal strScreenXML As String, ByVal strGroupID As String, Optional ByVal blnAllowOverride As Boolean = False) As String()
@@ -366,8 +367,8 @@ Namespace BRS_DAL
             For Each drRow As DataRow In dtGrid.Rows
                 Dim lstSet As New List(Of String)
                 Dim lstArgs As New List(Of Object)
-                ' A rejected row keeps the bill's recorded status; only its flags are written.
-                Dim blnRejected As Boolean = FnCol(drRow, "RealzReject") = "Y" OrElse FnCol(drRow, "ColltReject") = "Y"
+                ' The status (InstrStat, InstrStatDt) is written only with the approval of the row.
+                Dim blnApproved As Boolean = FnCol(drRow, "RealzApprove") = "Y" OrElse FnCol(drRow, "ColltApprove") = "Y"
                 For Each dcCol As DataColumn In dtGrid.Columns
                     Dim strCol As String = dcCol.ColumnName
                     If strCol.EndsWith(LinkSuffix, StringComparison.OrdinalIgnoreCase) Then
@@ -377,7 +378,7 @@ Namespace BRS_DAL
                     Dim strTblCol As String = lstTblCols.Find(Function(c) String.Equals(c, strCol, StringComparison.OrdinalIgnoreCase))
                     If strTblCol Is Nothing OrElse Array.Exists(NotWritten, Function(c) String.Equals(c, strTblCol, StringComparison.OrdinalIgnoreCase)) Then Continue For
                     If blnLink AndAlso (strTblCol = "BrID" OrElse strTblCol = "AcctID") Then Continue For
-                    If blnRejected AndAlso (strTblCol = "InstrStat" OrElse strTblCol = "InstrStatDt") Then Continue For
+                    If Not blnApproved AndAlso (strTblCol = "InstrStat" OrElse strTblCol = "InstrStatDt") Then Continue For
                     FnAddCond(lstSet, lstArgs, strTblCol & " = @p{0}", FnCol(drRow, dcCol.ColumnName))
                 Next
                 If lstSet.Count = 0 Then Continue For
