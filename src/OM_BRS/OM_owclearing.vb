@@ -83,7 +83,7 @@ Public Class OM_owclearing
     Private _ParentScrId As String
     Private _ParentXML As String
     Private strOprBrID As String
-    Private strTName As String
+    Private strTName As String = "BRS_tOWClrEntrydtl"
     Private strUniqueID As String
     Private strstringxml As String
     Private strUserID As String
@@ -294,8 +294,9 @@ Public Class OM_owclearing
                     'BR32 end
                     objTxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.ReadCommitted)
                     TxnFlag = True
-                    ' FnApprove code "1" continues and applies the return. Codes 2 to 5 only
-                    ' select the message P003, P009, P010 or P007 below.
+                    ' FnApprove code "1" continues and applies the return. Codes 2 to 5 (checker is
+                    ' the maker, no record, already processed, already processed and checker is the
+                    ' maker) only select the message P014, P007, P009 or P008 below.
                     strRetQ = objUnAuth.FnApprove(strUnqID, strMnuID, strScrMVal, stropbrid, strUsrID, strLogDt)
                     If strRetQ(0) = "1" Then
                         objDAL.ScrXmlSchema = _ScrXmlSchema
@@ -335,13 +336,13 @@ Public Class OM_owclearing
                             Return StrLclRet
                         End If
                     ElseIf strRetQ(0) = "2" Then
-                        strTemp = "P003"
+                        strTemp = "P014"
                     ElseIf strRetQ(0) = "3" Then
-                        strTemp = "P009"
-                    ElseIf strRetQ(0) = "4" Then
-                        strTemp = "P010"
-                    ElseIf strRetQ(0) = "5" Then
                         strTemp = "P007"
+                    ElseIf strRetQ(0) = "4" Then
+                        strTemp = "P009"
+                    ElseIf strRetQ(0) = "5" Then
+                        strTemp = "P008"
                     End If
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, strTemp, "PROCESS", objthedll.FNReadResource(strTemp, strLang, "MSG"), "")
                     StrLclRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, ds, StrErrMsg)
@@ -504,7 +505,7 @@ Public Class OM_owclearing
                 ' Walks from the last row down, so a Delete that removes a row from the collection
                 ' does not shift rows still to be checked. Column 0 holds the selection flag, and
                 ' rows whose flag is not "Y" are dropped before the grid is saved.
-                While iRow > 0
+                While iRow >= 0
                     If dsItr.Tables(0).Rows(iRow).Item(0) <> "Y" Then
                         dsItr.Tables(0).Rows(iRow).Delete()
                     End If
@@ -733,7 +734,7 @@ Public Class OM_owclearing
                 sFrmdt = CStr(dsOM.Tables("TBLCONTROL").Rows(0).Item("FrmDt"))
                 sTodt = CStr(dsOM.Tables("TBLCONTROL").Rows(0).Item("ToDt"))
                 strRetnQ = objDAL.FnBRS_sSelBillsPayView(strUnqID, sbrid, sprdid, sacctid, sFrmdt, sTodt)
-                If Not strRetnQ(0) = "-1" Then
+                If strRetnQ(0) = "-1" Then
 
                     ' Result tables: 0 holds the items, 1 the account links, and 2 the BRDID list
                     ' used to match items to links.
