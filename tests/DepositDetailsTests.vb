@@ -125,12 +125,15 @@ Public Class DepositDetailsTests
     End Sub
 
     <Fact>
-    Public Sub UIEvent_LoadsSelectedBillsWithTheirAccounts()
+    Public Sub UIEvent_LoadsSelectedBillsAndTheirPendingEntries()
         Seed()
+        SaveMC()
         Dim strRet() As String = New OM_BillsDepDetls().FnCallFrmUIEvent(Req("M", strMulti:=Grid("Brdid=B1", "Brdid=B2")), "Multiselect", "onchange", False)
         Assert.Equal("-1", strRet(0))
         Dim dt As DataTable = GridOf(strRet(1))
-        Assert.Equal("B1,B2", Ids(dt))
+        ' The pending entry of B1 is appended after the stored bills, which stay as they are.
+        Assert.Equal("B1,B2,B1", Ids(dt))
+        Assert.Equal("100002", CStr(dt.Rows(1)("InstrNo")))
         Assert.Contains("AcctID=""C2""", CStr(dt.Rows(1)("hdnaccdet")))
     End Sub
 

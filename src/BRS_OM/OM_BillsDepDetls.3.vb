@@ -132,7 +132,7 @@ Partial Public Class OM_BillsDepDetls
                             drbrdpot = strdet.Tables("ITEMDET").NewRow()
                             strdet.Tables("ITEMDET").Rows.Add(drbrdpot)
                             For ClCnt = 0 To ds.Tables(0).Columns.Count - 1
-                                FnAssignToDS1(strdet, ds.Tables(0).Columns(ClCnt).ColumnName, ds.Tables(0).Rows(0)(ClCnt), 1)
+                                FnAssignToDS1(strdet, ds.Tables(0).Columns(ClCnt).ColumnName, ds.Tables(0).Rows(0)(ClCnt), strdet.Tables("ITEMDET").Rows.Count - 1)
                             Next
 
                         End If

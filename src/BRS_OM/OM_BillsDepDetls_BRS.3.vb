@@ -119,7 +119,7 @@ Partial Public Class OM_BillsDepDetls_BRS
                             rownew = dsobj1.Tables("ITEMDET").NewRow()
                             dsobj1.Tables("ITEMDET").Rows.Add(rownew)
                             For k = 0 To ds.Tables(0).Columns.Count - 1
-                                FnAssignToDS1(dsobj1, ds.Tables(0).Columns(k).ColumnName, ds.Tables(0).Rows(0).Item(k), 1)
+                                FnAssignToDS1(dsobj1, ds.Tables(0).Columns(k).ColumnName, ds.Tables(0).Rows(0).Item(k), dsobj1.Tables("ITEMDET").Rows.Count - 1)
                             Next k
 
                         End If
