@@ -1,0 +1,317 @@
+''' <summary>
+''' The bills status screens (OM_BillsRecStat, _CCC, _EMP on bills received BM2, OM_BillsPayStat on
+''' bills payable BM3) as the host calls them: one test per job, then the maker-checker branches and
+''' the checks FnSetToDB rests on.
+''' </summary>
+Public Class BillsStatusTests
+    Private Const Rec As String = "BRS_OM.OM_BillsRecStat"
+    Private Const Pay As String = "BRS_OM.OM_BillsPayStat"
+
+    Public Sub New()
+        TestDb.Fresh()
+        ' Bills 1 and 2 deposited up to 2026-12-15, bill 3 after; bill 1 has an account link.
+        For Each strBill As String In {"'1','100001','2026-12-10','SBI'", "'2','100002','2026-12-12','HDFC'", "'3','100003','2026-12-20','SBI'"}
+            TestDb.Exec("INSERT INTO BRS_tBillsReceivDet (BRDID, InstrNo, InstrDepDt, DrawnBnk, BrID, BRSPrdId, BRSAcctID, AccountName, CMPID, InstrAmt, DrawnBr, Status) VALUES (" & strBill & ", '001', 'BP1', 'A1', 'Ravi', 'C1', '5000', 'MAIN', '0')")
+        Next
+        TestDb.Exec("INSERT INTO BRS_tInstrAcctLink (BrID, BRDID, AcctID, PrdID, PrdType, OprtnId, OprType, AcctRealzAmt) VALUES ('001', '1', 'SB10', 'SB', 'SB', 'OP1', 'Credit', '5000')")
+        TestDb.Exec("INSERT INTO BRS_tBillsPayableDet (BRDID, BrID, BRSPrdId, BRSAcctID, AccountName, InstrNo, InstrDt, InstrAmt, IssuedBnk, IssuedBr, Status) VALUES ('11', '001', 'PP1', 'B1', 'Asha', '200001', '2026-12-05', '1200', 'SBI', 'MAIN', '0')")
+        TestDb.Exec("INSERT INTO BRS_tInstrAcctLink (BrID, BRDID, AcctID, PrdID, PrdType, OprtnId, OprType, AcctRealzAmt) VALUES ('001', '11', 'CA20', 'CA', 'CA', 'OP2', 'Debit', '1200')")
+    End Sub
+
+    ' ---- requests ----
+
+    Private Shared Function Screen(ByVal strName As String) As Object
+        Dim objScreen As Object = Activator.CreateInstance(GetType(TTDataAccess.FRW.TTDataAccess.DAComCon).Assembly.GetType("WELNONO." & strName, True))
+        objScreen.ScrXmlSchema = ""
+        objScreen.ScrXmlCaption = ""
+        Return objScreen
+    End Function
+
+    Private Shared Function Row(ByVal strTag As String, ByVal ParamArray Cols() As String) As String
+        Dim sb As New Text.StringBuilder("<" & strTag)
+        For i As Integer = 0 To Cols.Length - 1 Step 2
+            sb.Append(" " & Cols(i) & "=""" & Security.SecurityElement.Escape(Cols(i + 1)) & """")
+        Next
+        Return sb.Append(" />").ToString()
+    End Function
+
+    Private Shared Function Grid(ByVal ParamArray Rows() As String) As String
+        Return "<NewDataSet>" & String.Join("", Rows) & "</NewDataSet>"
+    End Function
+
+    Private Shared Function Link(ByVal strBRDID As String, ByVal strAcct As String) As String
+        Return Grid(Row("ITEMDET", "BRID_BRS_tInstrAcctLink", "001", "BRDID_BRS_tInstrAcctLink", strBRDID, "AcctID", strAcct, "OprType", "Credit", "AcctRealzAmt", "5000"))
+    End Function
+
+    ''' <summary>A received bill of the grid with the status the user gives it.</summary>
+    Private Shared Function Bill(ByVal strBRDID As String, ByVal strInstrNo As String, Optional ByVal strDepDt As String = "2026-12-10", Optional ByVal strBnk As String = "SBI") As String
+        Return Row("ITEMDET", "BRDID", strBRDID, "BRSPrdId", "BP1", "BRSAcctID", "A1", "AccountName", "Ravi", "InstrNo", strInstrNo, "InstrDepDt", strDepDt, "InstrAmt", "5000", "DrawnBnk", strBnk, "DrawnBr", "MAIN", "Instrstat", "Realised", "InstrStatDt", "2026-12-15")
+    End Function
+
+    ''' <summary>The screen data of a received-bills screen (the _CCC range and _EMP company included).</summary>
+    Private Shared Function RecDetail(Optional ByVal strGrid As String = "", Optional ByVal strValueDate As String = "2026-12-15", Optional ByVal strMulti As String = "", Optional ByVal strActs As String = "", Optional ByVal strPK As String = "1") As String
+        Return Row("BRS_tBillsReceivDet", "BrID", "001", "BRSPrdId", "BP1", "BRSAcctID", "A1", "UptoDate", "2026-12-15", "FrmBrID", "001", "ToBrID", "009", "CMPID", "C1", "Valuedate", strValueDate) &
+               Row("TBLCONTROL", "UptoDate", "2026-12-15", "ValueDate", strValueDate, "FromDate", "2026-12-01", "ToDate", "2026-12-31", "DataGrid1", strGrid, "Multiselect", strMulti, "GrdActDet_GrdXml", If(strActs = "", Link("1", "SB10"), strActs)) &
+               Row("TBLCONTROLDEF", "HDU_PK_ID", strPK) & Row("BRS_tInstrAcctLink", "BRDID", "")
+    End Function
+
+    Private Shared Function PayDetail(Optional ByVal strGrid As String = "", Optional ByVal strMulti As String = "") As String
+        Return Row("BRS_tBillsPayableDet", "BrID", "001", "BRSPrdId", "PP1", "BRSAcctID", "B1") &
+               Row("TBLCONTROL", "FromDate", "2026-12-01", "ToDate", "2026-12-31", "OprBrID", "", "GrdPayDet_GrdXml", strGrid, "GrdAccDet_GrdXml", "", "Multiselect", strMulti) &
+               Row("TBLCONTROLDEF", "HDU_PK_ID", "11")
+    End Function
+
+    Private Shared Function PayGrid() As String
+        Return Grid(Row("ITEMDET", "BRDID", "11", "InstrNo", "200001", "InstrDt", "2026-12-05", "InstrAmt", "1200", "IssuedBnk", "SBI", "IssuedBr", "MAIN", "InstrStat", "Paid", "InstrStatDt", "2026-12-15", "hdnaccdet", Link("11", "CA20")))
+    End Function
+
+    ''' <summary>
+    ''' FnCallFrmUIEvent leaves its connection open; the host's next request has another unique id,
+    ''' the tests reuse theirs, so the test closes it.
+    ''' </summary>
+    Private Shared Function UIEvent(ByVal strScreen As String, ByVal strDetail As String) As String()
+        Dim r As String() = Screen(strScreen).FnCallFrmUIEvent(TestDb.Request("E", Mnu(strScreen), strDetail), "Multiselect", "change", False)
+        Call New TTDataAccess.FRW.TTDataAccess.DAComCon().FuncCloseConnection("MAKER" & Mnu(strScreen) & "2026-12-15 10:00:00")
+        Return r
+    End Function
+
+    Private Shared Function Mnu(ByVal strScreen As String) As String
+        Return If(strScreen = Pay, "BM3", "BM2")
+    End Function
+
+    ''' <summary>FnSetToDB as the host calls it after the user confirmed.</summary>
+    Private Shared Function SetToDB(ByVal strScreen As String, ByVal strOprtn As String, ByVal strDetail As String, Optional ByVal strUsr As String = "MAKER") As String()
+        Return Screen(strScreen).FnSetToDB(TestDb.Request(strOprtn, Mnu(strScreen), strDetail, strUsr), True)
+    End Function
+
+    ''' <summary>A column of a grid held in TBLCONTROL of a response, joined over its rows.</summary>
+    Private Shared Function GridCol(ByVal strResponse As String, ByVal strGridCol As String, ByVal strCol As String) As String
+        Dim xd As New XmlDocument
+        xd.LoadXml(strResponse)
+        Dim ds As DataSet = New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(CType(xd.SelectSingleNode("//DETAIL/TBLCONTROL"), XmlElement).GetAttribute(strGridCol))
+        If ds.Tables.Count = 0 Then Return ""
+        Return String.Join(",", ds.Tables(0).Rows.Cast(Of DataRow)().Select(Function(r) r(strCol).ToString()))
+    End Function
+
+    Private Shared Function Scalar(ByVal strSql As String) As String
+        Dim dt As DataTable = TestDb.Query(strSql)
+        Return If(dt.Rows.Count = 0, "", String.Join(",", dt.Rows.Cast(Of DataRow)().Select(Function(r) String.Join("|", r.ItemArray))))
+    End Function
+
+    Private Shared Function RecScreens() As IEnumerable(Of Object())
+        Return {New Object() {Rec}, New Object() {Rec & "_CCC"}, New Object() {Rec & "_EMP"}}
+    End Function
+
+    ' ---- one test per job ----
+
+    <Theory>
+    <MemberData(NameOf(RecScreens))>
+    Public Sub InitPage_DatesFromBusinessDateAndBranchFromOperator(ByVal strScreen As String)
+        Dim r As String() = Screen(strScreen).FnInitPage(TestDb.Request("I", "BM2", Row("BRS_tBillsReceivDet", "BrID", "") & Row("TBLCONTROL", "OpBrID", "", "TransDate", "", "UptoDate", ""), strBrID:="007", strBusnsDt:="2026-12-14"), False)
+        Assert.Equal("-1", r(0))
+        Assert.Contains("<BRS_tBillsReceivDet BrID=""007"" />", r(1))
+        Assert.Contains("OpBrID=""007"" TransDate=""2026-12-14"" UptoDate=""2026-12-14""", r(1))
+    End Sub
+
+    <Fact>
+    Public Sub InitPage_PayStatSetsTheOperatorBranch()
+        Dim r As String() = Screen(Pay).FnInitPage(TestDb.Request("I", "BM3", Row("BRS_tBillsPayableDet", "BrID", "") & Row("TBLCONTROL", "OprBrID", ""), strBrID:="007"), False)
+        Assert.Equal("-1", r(0))
+        Assert.Contains("<BRS_tBillsPayableDet BrID=""007"" />", r(1))
+    End Sub
+
+    <Theory>
+    <MemberData(NameOf(RecScreens))>
+    Public Sub FetchM_ListsTheAccountsBillsWaitingUpToUptoDate(ByVal strScreen As String)
+        Dim r As String() = Screen(strScreen).FnFetchFrmDB(TestDb.Request("M", "BM2", RecDetail()), False)
+        Assert.Equal("-1", r(0))
+        Assert.Equal("1,2", GridCol(r(1), "DataGrid1", "BRDID"))
+    End Sub
+
+    <Theory>
+    <MemberData(NameOf(RecScreens))>
+    Public Sub FetchVAndH_ShowRecordedStatusAndTheBillsAccounts(ByVal strScreen As String)
+        TestDb.Exec("UPDATE BRS_tBillsReceivDet SET InstrStat = 'Realised', InstrStatDt = '2026-12-14' WHERE BRDID = '1'")
+        Dim rV As String() = Screen(strScreen).FnFetchFrmDB(TestDb.Request("V", "BM2", RecDetail()), False)
+        Dim rH As String() = Screen(strScreen).FnFetchFrmDB(TestDb.Request("H", "BM2", RecDetail()), False)
+        Assert.Equal("1|Realised", String.Join("|", GridCol(rV(1), "DataGrid1", "BRDID"), GridCol(rV(1), "DataGrid1", "InstrStat")))
+        Assert.Equal("-1", rH(0))
+        Assert.Contains("SB10", GridCol(rH(1), "DataGrid1", "hdnaccdet"))
+    End Sub
+
+    <Fact>
+    Public Sub FetchVAndH_PayStat()
+        TestDb.Exec("UPDATE BRS_tBillsPayableDet SET InstrStat = 'Paid', InstrStatDt = '2026-12-14' WHERE BRDID = '11'")
+        Dim rV As String() = Screen(Pay).FnFetchFrmDB(TestDb.Request("V", "BM3", PayDetail()), False)
+        Dim rH As String() = Screen(Pay).FnFetchFrmDB(TestDb.Request("H", "BM3", PayDetail()), False)
+        Assert.Contains("CA20", GridCol(rV(1), "GrdPayDet_GrdXml", "hdnaccdet"))
+        Assert.Equal("11", GridCol(rH(1), "GrdPayDet_GrdXml", "BRDID"))
+    End Sub
+
+    <Theory>
+    <MemberData(NameOf(RecScreens))>
+    Public Sub CallFrmUIEvent_LoadsTheSelectedBillsWithTheirAccounts(ByVal strScreen As String)
+        Dim r As String() = UIEvent(strScreen, RecDetail(strMulti:=Grid(Row("Table", "Brdid", "1", "AccountID", "A1"))))
+        Assert.Equal("1", GridCol(r(1), "DataGrid1", "BRDID"))
+        Assert.Contains("SB10", GridCol(r(1), "DataGrid1", "hdnaccdet"))
+    End Sub
+
+    <Fact>
+    Public Sub CallFrmUIEvent_PayStat()
+        Dim r As String() = UIEvent(Pay, PayDetail(strMulti:=Grid(Row("Table", "Brdid", "11"))))
+        Assert.Contains("CA20", GridCol(r(1), "GrdPayDet_GrdXml", "hdnaccdet"))
+    End Sub
+
+    <Theory>
+    <MemberData(NameOf(RecScreens))>
+    Public Sub MakerSaveThenCheckerApprove_WritesTheStatusAndClearsThePending(ByVal strScreen As String)
+        Dim rMC As String() = SetToDB(strScreen, "MC", RecDetail(Grid(Bill("1", "100001"))))
+        Assert.Equal("P001", TestDb.Codes(rMC(1)))
+        Assert.Equal("001|BP1|A1|2026-12-15|MAKER|P", Scalar("SELECT KeyVal, MakerId, Status FROM SAM_tUnAuth"))
+        Assert.Equal("|0", Scalar("SELECT IFNULL(InstrStat, ''), Status FROM BRS_tBillsReceivDet WHERE BRDID = '1'"))
+        Dim rA As String() = SetToDB(strScreen, "A", RecDetail(Grid(Bill("1", "100001"))), "CHECKER")
+        Assert.Equal("-1", rA(0))
+        Assert.Equal("Realised|2026-12-15|1|Y|CHECKER", Scalar("SELECT InstrStat, InstrStatDt, Status, RealzApprove, RealzLstApprvdBy FROM BRS_tBillsReceivDet WHERE BRDID = '1'"))
+        Assert.Equal("Y|CHECKER", Scalar("SELECT RealzApprove, RealzLstModBy FROM BRS_tInstrAcctLink WHERE BRDID = '1'"))
+        Assert.Equal("", Scalar("SELECT * FROM SAM_tUnAuth"))
+    End Sub
+
+    <Theory>
+    <MemberData(NameOf(RecScreens))>
+    Public Sub Reject_DropsThePendingAndLeavesTheStatusUnrecorded(ByVal strScreen As String)
+        SetToDB(strScreen, "MC", RecDetail(Grid(Bill("1", "100001"))))
+        Dim r As String() = SetToDB(strScreen, "R", RecDetail(Grid(Bill("1", "100001"))), "CHECKER")
+        Assert.Equal("P004", TestDb.Codes(r(1)))
+        Assert.Equal("", Scalar("SELECT * FROM SAM_tUnAuth"))
+        Assert.Equal("|0|N|Y", Scalar("SELECT IFNULL(InstrStat, ''), Status, RealzApprove, RealzReject FROM BRS_tBillsReceivDet WHERE BRDID = '1'"))
+    End Sub
+
+    <Theory>
+    <MemberData(NameOf(RecScreens))>
+    Public Sub FetchU_LoadsThePendingScreen(ByVal strScreen As String)
+        SetToDB(strScreen, "MC", RecDetail(Grid(Bill("2", "100002", "2026-12-12", "HDFC"))))
+        Dim strPK As String = Scalar("SELECT PK_ID FROM SAM_tUnAuth")
+        Dim r As String() = Screen(strScreen).FnFetchFrmDB(TestDb.Request("U", "BM2", RecDetail(strMulti:=Grid(Row("Table", "PK_ID", strPK)), strPK:=strPK), "CHECKER"), False)
+        Assert.Equal("-1", r(0))
+        Assert.Equal("100002", GridCol(r(1), "DataGrid1", "InstrNo"))
+    End Sub
+
+    <Fact>
+    Public Sub PayStat_MakerSaveApproveAndReject()
+        Assert.Equal("P001", TestDb.Codes(SetToDB(Pay, "MC", PayDetail(PayGrid()))(1)))
+        Assert.Equal("11|P", Scalar("SELECT KeyVal, Status FROM SAM_tUnAuth"))
+        Assert.Equal("||N|Y", Scalar("SELECT IFNULL(InstrStat, ''), IFNULL(ColltLstApprvdBy, ''), ColltApprove, ColltSendToEdit FROM BRS_tBillsPayableDet WHERE BRDID = '11'"))
+        Dim strPK As String = Scalar("SELECT PK_ID FROM SAM_tUnAuth")
+        Dim rU As String() = Screen(Pay).FnFetchFrmDB(TestDb.Request("U", "BM3", PayDetail(strMulti:=Grid(Row("Table", "PK_ID", strPK))), "CHECKER"), False)
+        Assert.Equal("200001", GridCol(rU(1), "GrdPayDet_GrdXml", "InstrNo"))
+        Assert.Equal("P003", TestDb.Codes(SetToDB(Pay, "A", PayDetail(PayGrid()), "CHECKER")(1)))
+        Assert.Equal("Paid|Y|CHECKER", Scalar("SELECT InstrStat, ColltApprove, ColltLstApprvdBy FROM BRS_tBillsPayableDet WHERE BRDID = '11'"))
+        Assert.Equal("", Scalar("SELECT * FROM SAM_tUnAuth"))
+        SetToDB(Pay, "MC", PayDetail(PayGrid()))
+        Assert.Equal("P004", TestDb.Codes(SetToDB(Pay, "R", PayDetail(PayGrid()), "CHECKER")(1)))
+        Assert.Equal("", Scalar("SELECT * FROM SAM_tUnAuth"))
+        Assert.Equal("Y", Scalar("SELECT ColltReject FROM BRS_tBillsPayableDet WHERE BRDID = '11'"))
+    End Sub
+
+    <Theory>
+    <InlineData(Rec)>
+    <InlineData(Pay)>
+    Public Sub RtnListItem_ListsThePurposesItems(ByVal strScreen As String)
+        TestDb.Exec("INSERT INTO SAM_tListItem (Purpose, ItemCode, ItemDesc, SortOrder) VALUES ('INSTRSTAT', 'R', 'Realised', 1)")
+        Assert.Contains("Realised", CStr(Screen(strScreen).FnRtnListItem("INSTRSTAT", "")))
+    End Sub
+
+    <Theory>
+    <InlineData(Rec)>
+    <InlineData(Pay)>
+    Public Sub TaskGroup_AddsARowWithTheGivenFlags(ByVal strScreen As String)
+        Dim ds As DataSet = New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(Grid(Row("TBLOMTASK", "CTLID", "x", "ENABLE", "", "VISIBLE", "", "READONLY", "", "ROWHIDE", "", "CLEARCTL", "", "FOCUSTOCTRL", "")))
+        Screen(strScreen).FnTaskGroup(ds, "DataGrid1", "Y"c, "N"c, Chr(0), Chr(0), Chr(0), "UptoDate", True)
+        Assert.Equal("DataGrid1|Y|N||||UptoDate", String.Join("|", ds.Tables(0).Rows(1).ItemArray))
+    End Sub
+
+    ' ---- maker-checker branches ----
+
+    <Theory>
+    <MemberData(NameOf(RecScreens))>
+    Public Sub NoCheckerForTheMenu_SavePostsTheStatusAtOnce(ByVal strScreen As String)
+        TestDb.Exec("INSERT INTO SAM_tMnuAuth (MnuId, AuthReqd) VALUES ('BM2', 'N')")
+        Dim r As String() = SetToDB(strScreen, "MC", RecDetail(Grid(Bill("1", "100001"))))
+        Assert.Equal("-1", r(0))
+        Assert.Equal("Realised|1|MAKER", Scalar("SELECT InstrStat, Status, PostedBy FROM BRS_tBillsReceivDet WHERE BRDID = '1'"))
+        Assert.Equal("", Scalar("SELECT * FROM SAM_tUnAuth"))
+    End Sub
+
+    <Fact>
+    Public Sub SameUserApproving_PayStatAnswersP014AndKeepsThePending()
+        SetToDB(Pay, "MC", PayDetail(PayGrid()))
+        Dim r As String() = SetToDB(Pay, "A", PayDetail(PayGrid()), "MAKER")
+        Assert.Equal("0", r(0))
+        Assert.Contains("P014", TestDb.Codes(r(1)))
+        Assert.Equal("P", Scalar("SELECT Status FROM SAM_tUnAuth"))
+    End Sub
+
+    <Fact>
+    Public Sub SameUserApproving_RecStatApprovesNothing()
+        SetToDB(Rec, "MC", RecDetail(Grid(Bill("1", "100001"))))
+        SetToDB(Rec, "A", RecDetail(Grid(Bill("1", "100001"))), "MAKER")
+        Assert.Equal("P", Scalar("SELECT Status FROM SAM_tUnAuth"))
+        Assert.Equal("|0", Scalar("SELECT IFNULL(InstrStat, ''), Status FROM BRS_tBillsReceivDet WHERE BRDID = '1'"))
+    End Sub
+
+    ' ---- checks of FnSetToDB ----
+
+    <Theory>
+    <InlineData(Rec)>
+    <InlineData(Rec & "_CCC")>
+    Public Sub ValueDateBeforeTheDeposit_AnswersV002WithTheInstrument(ByVal strScreen As String)
+        Dim r As String() = SetToDB(strScreen, "MC", RecDetail(Grid(Bill("1", "100001")), strValueDate:="2026-12-09"))
+        Assert.Equal("0", r(0))
+        Assert.Contains("TEXT=""Value Date For Instrument No 100001 is not valid.""", r(1))
+        Assert.Equal("", Scalar("SELECT * FROM SAM_tUnAuth"))
+    End Sub
+
+    <Fact>
+    Public Sub WithoutOverride_AsksForConfirmationAndWritesNothing()
+        Dim r As String() = Screen(Rec).FnSetToDB(TestDb.Request("MC", "BM2", RecDetail(Grid(Bill("1", "100001")))), False)
+        Assert.Equal("P002", TestDb.Codes(r(1)))
+        Assert.Equal("", Scalar("SELECT * FROM SAM_tUnAuth"))
+    End Sub
+
+    ''' <summary>
+    ''' The checks of the save without checker, each answering with its message and posting nothing:
+    ''' a cheque already on another bill, no principal account, a bill already posted, a
+    ''' repatriation row without its account.
+    ''' </summary>
+    <Theory>
+    <InlineData("2", "100001", "INSERT INTO BRS_tInstrAcctLink (BRDID, AcctID) VALUES ('2', 'SB11')", "")>
+    <InlineData("2", "100002", "", "V717")>
+    <InlineData("1", "100001", "UPDATE BRS_tBillsReceivDet SET Status = '1' WHERE BRDID = '1'", "V709")>
+    <InlineData("1", "100001", "UPDATE BRS_tInstrAcctLink SET OprType = 'Repatriation' WHERE BRDID = '1'", "V716")>
+    Public Sub SaveChecks_AnswerWithTheirMessage(ByVal strBRDID As String, ByVal strInstrNo As String, ByVal strSeed As String, ByVal strCode As String)
+        TestDb.Exec("INSERT INTO SAM_tMnuAuth (MnuId, AuthReqd) VALUES ('BM2', 'N')")
+        If strSeed <> "" Then TestDb.Exec(strSeed)
+        Dim r As String() = SetToDB(Rec, "MC", RecDetail(Grid(Bill(strBRDID, strInstrNo))))
+        Assert.Equal("0", r(0))
+        Assert.Equal(strCode, TestDb.Codes(r(1)))
+        If strCode = "" Then Assert.Contains("Cheque number 100001 is already entered on another bill.", r(1))
+        Assert.Equal("", Scalar("SELECT BRDID FROM BRS_tBillsReceivDet WHERE PostedBy IS NOT NULL"))
+    End Sub
+
+    <Fact>
+    Public Sub EmpSave_NeedsTheBillsCompany()
+        TestDb.Exec("INSERT INTO SAM_tMnuAuth (MnuId, AuthReqd) VALUES ('BM2', 'N')")
+        TestDb.Exec("UPDATE BRS_tBillsReceivDet SET CMPID = '' WHERE BRDID = '1'")
+        Assert.Equal("V717", TestDb.Codes(SetToDB(Rec & "_EMP", "MC", RecDetail(Grid(Bill("1", "100001"))))(1)))
+    End Sub
+
+    <Theory>
+    <InlineData(Rec, "BM2")>
+    <InlineData(Pay, "BM3")>
+    Public Sub StatusCheckRule_StopsTheFetchWithItsMessage(ByVal strScreen As String, ByVal strMnu As String)
+        TestDb.Exec("INSERT INTO SAM_tBRRule (MnuId, Oprtn, RuleNo, TblName, ColName, Operator, RuleValue, MsgCode) VALUES (@p0, 'M', 1, 'TBLCONTROL', 'FromDate', '=', 'x', 'V002')", strMnu)
+        Dim r As String() = Screen(strScreen).FnFetchFrmDB(TestDb.Request("M", strMnu, If(strScreen = Pay, PayDetail(), RecDetail())), False)
+        Assert.Equal("1", r(0))
+        Assert.Equal("V002", TestDb.Codes(r(1)))
+    End Sub
+End Class
