@@ -5,7 +5,8 @@ Namespace BRS_BL
     ''' <summary>
     ''' Checks of the bills status screens. Both run the screen's business rules
     ''' (ClsBRValidation, rules kept as data per menu and operation) on the screen XML and answer
-    ''' "-1" when they hold, else "0" with the ERRMSG fragment in (1).
+    ''' "-1" when they hold, else "0" with the ERRMSG fragment in (1). The screen's group is taken as
+    ''' the screens pass it; the rules are kept per menu.
     ''' The _CCC/_EMP classes inherit from this one.
     ''' </summary>
     Public Class BL_BillsEnty

@@ -194,7 +194,8 @@ Namespace BRS_DAL
         ''' (GrdActDet_GrdXml or GrdAccDet_GrdXml) updates the bill's account links in BRS_tInstrAcctLink
         ''' (by BRDID, and AcctID when the row has one). Only the columns the table has are written, the
         ''' status (InstrStat, InstrStatDt) only on a row approved (RealzApprove or ColltApprove "Y").
-        ''' (0) "-1", (1) the number of rows written.
+        ''' (0) "-1", (1) the number of rows written. The group and the override flag are taken as the
+        ''' screens pass them; the update does not depend on them.
         ''' </summary>
         Public Function FnBRS_sBillsEntry_Upd(ByVal strUnqID As String, ByVal strScreenXML As String, ByVal strGroupID As String, Optional ByVal blnAllowOverride As Boolean = False) As String()
             Try
@@ -234,7 +235,8 @@ Namespace BRS_DAL
         ''' <summary>
         ''' Posts the status of the bills of the grid that are still at Status '0': Status '1', the
         ''' grid's Instrstat, status date strStatDt, posted by/on. The menu picks the table; only bills
-        ''' of the given product and account are touched. (0) "-1", (1) the instrument numbers posted.
+        ''' of the given product and account are touched (strBrID is the operating branch, not a filter:
+        ''' the collection centre posts other branches' bills). (0) "-1", (1) the instrument numbers posted.
         ''' </summary>
         Public Function FnBRS_sPosting1(ByVal strUnqID As String, ByVal strBrID As String, ByVal strBusnDt As String, ByVal strUsrID As String, ByVal strStatDt As String, ByVal strMnuID As String, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strGridXML As String) As String()
             Return FnPostStatus(strUnqID, strBusnDt, strUsrID, strStatDt, strMnuID, strPrdID, strAcctID, strGridXML, True)
