@@ -9,7 +9,8 @@ Namespace Global.WELNONOFRW.FRW.TTDeveloper
 
         ''' <summary>
         ''' Reads XML into a DataSet with string columns. A schema (XSD) given fixes the tables and
-        ''' columns; without one the shape is read from the XML. Empty XML gives an empty DataSet.
+        ''' columns; without one the XML's own inline schema, or else its shape, does. Empty XML gives
+        ''' an empty DataSet.
         ''' </summary>
         Public Function FnXMLToDS(ByVal strXML As String, Optional ByVal strSchema As String = "") As DataSet
             Dim ds As New DataSet
@@ -18,7 +19,7 @@ Namespace Global.WELNONOFRW.FRW.TTDeveloper
                 ds.ReadXmlSchema(New StringReader(strSchema))
                 ds.ReadXml(New StringReader(strXML), XmlReadMode.IgnoreSchema)
             Else
-                ds.ReadXml(New StringReader(strXML), XmlReadMode.InferSchema)
+                ds.ReadXml(New StringReader(strXML), XmlReadMode.Auto)
             End If
             Return ds
         End Function
