@@ -157,6 +157,15 @@ Public Class BillsStatusTests
     End Sub
 
     <Fact>
+    Public Sub EmptyResultTables_KeepTheirPlace()
+        ' Bill 2 has no account link, and no status is recorded yet for the view.
+        Assert.Equal("2", GridCol(UIEvent(Rec, RecDetail(strMulti:=Grid(Row("Table", "Brdid", "2", "AccountID", "A1"))))(1), "DataGrid1", "BRDID"))
+        Dim r As String() = Screen(Rec).FnFetchFrmDB(TestDb.Request("V", "BM2", RecDetail()), False)
+        Assert.Equal("-1", r(0))
+        Assert.Equal("", GridCol(r(1), "DataGrid1", "BRDID"))
+    End Sub
+
+    <Fact>
     Public Sub CallFrmUIEvent_PayStat()
         Dim r As String() = UIEvent(Pay, PayDetail(strMulti:=Grid(Row("Table", "Brdid", "11"))))
         Assert.Contains("CA20", GridCol(r(1), "GrdPayDet_GrdXml", "hdnaccdet"))
