@@ -1,21 +1,14 @@
 -- WELNONO schema for the SQLite stand-in of the product database.
 -- Applied by DAComCon when it opens a database that holds no tables yet.
 
--- ==== FRAMEWORK (lead) ====
--- (section start)
+-- ==== FRAMEWORK ====
 CREATE TABLE SAM_tSequence (Purpose TEXT NOT NULL, BrID TEXT NOT NULL DEFAULT '', NextValue INTEGER NOT NULL, PRIMARY KEY (Purpose, BrID));
 CREATE TABLE SAM_tUnAuth (PK_ID INTEGER PRIMARY KEY AUTOINCREMENT, MnuId TEXT, KeyVal TEXT, BrId TEXT, DispFld TEXT, ScrXML TEXT, MakerId TEXT, MakerDt TEXT, Status TEXT NOT NULL DEFAULT 'P', CheckerId TEXT, CheckerDt TEXT);
 CREATE TABLE SAM_tMnuAuth (MnuId TEXT PRIMARY KEY, AuthReqd TEXT NOT NULL DEFAULT 'Y');
 CREATE TABLE SAM_tListItem (Purpose TEXT NOT NULL, ItemCode TEXT NOT NULL, ItemDesc TEXT, SortOrder INTEGER NOT NULL DEFAULT 0, PRIMARY KEY (Purpose, ItemCode));
 CREATE TABLE SAM_tBRRule (MnuId TEXT NOT NULL, Oprtn TEXT NOT NULL, RuleNo INTEGER NOT NULL, TblName TEXT NOT NULL, ColName TEXT NOT NULL, Operator TEXT NOT NULL, RuleValue TEXT, MsgCode TEXT NOT NULL, PRIMARY KEY (MnuId, Oprtn, RuleNo));
--- (section end)
---
---
---
---
 
 -- ==== BATCH OPEN/CLOSE (issue 2) ====
--- (section start)
 CREATE TABLE SAM_tCountryMaster (
     CouCode     TEXT NOT NULL PRIMARY KEY,
     CouName     TEXT,
@@ -42,14 +35,7 @@ CREATE TABLE BRS_tClearing (
     ClrStatus  TEXT NOT NULL
 );
 
--- (section end)
---
---
---
---
-
 -- ==== BILLS STATUS (issue 3) ====
--- (section start)
 -- Bills received for collection (menu BM2). Status '0' = not yet posted by the status screen.
 CREATE TABLE BRS_tBillsReceivDet (
     BRDID TEXT PRIMARY KEY, BrID TEXT, BRSPrdId TEXT, BRSAcctID TEXT, AccountName TEXT, CMPID TEXT,
@@ -57,7 +43,7 @@ CREATE TABLE BRS_tBillsReceivDet (
     Deposited TEXT, InstrStat TEXT, InstrStatDt TEXT, Status TEXT DEFAULT '0',
     CommAmt TEXT DEFAULT '0', WaiveOthBnkChrg TEXT, OthBnkChrg TEXT DEFAULT '0',
     RealzApprove TEXT, RealzReject TEXT, RealzSendToEdit TEXT, RealzLstApprvdBy TEXT, RealzLstApprvdDt TEXT,
-    RealzLstModBy TEXT, RealzLstModDt TEXT, PostedBy TEXT, PostedDt TEXT);
+    RealzLstModBy TEXT, RealzLstModDt TEXT, PostedBy TEXT, PostedDt TEXT, JVNo TEXT);
 -- Bills payable (menu BM3).
 CREATE TABLE BRS_tBillsPayableDet (
     BRDID TEXT PRIMARY KEY, BrID TEXT, BRSPrdId TEXT, BRSAcctID TEXT, AccountName TEXT,
@@ -75,25 +61,11 @@ CREATE TABLE BRS_tInstrAcctLink (
 -- Group of a screen (FnFetchGroupID).
 CREATE TABLE BRS_tScrGroup (ScrID TEXT PRIMARY KEY, GroupID TEXT);
 
--- (section end)
---
---
---
---
-
 -- ==== DEPOSIT DETAILS (issue 4) ====
--- (section start)
 -- The deposit screens work on the bills family's tables (BRS_tBillsReceivDet, BRS_tInstrAcctLink,
 -- BRS_tScrGroup, section BILLS STATUS) and the maker-checker store; they need no table of their own.
 
--- (section end)
---
---
---
---
-
 -- ==== LEDGER POSTING (issue 5) ====
--- (section start)
 -- GL heads of an operation by settlement option and product (DAL_BRSPosting.FnGetGLHeadDetl).
 CREATE TABLE SAM_tOprGLHead (OprtnID TEXT NOT NULL, SetlmntOptnID TEXT NOT NULL, SetlmntOptnName TEXT,
     PrdID TEXT NOT NULL, SlNo INTEGER NOT NULL DEFAULT 1, OptnTypeID TEXT, OptnType TEXT, GLHeadID TEXT,
@@ -130,25 +102,12 @@ CREATE TABLE FAS_tTxnDetails (PostRef TEXT NOT NULL, SlNo INTEGER NOT NULL, Oprt
     PrdID TEXT, GLHeadID TEXT NOT NULL CHECK (GLHeadID <> ''), AcctID TEXT, AcctBrID TEXT, ValDt TEXT, TxnType TEXT,
     DrAmt NUMERIC NOT NULL DEFAULT 0, CrAmt NUMERIC NOT NULL DEFAULT 0, CyID TEXT, Narration TEXT, InitFrom TEXT);
 CREATE TABLE SAM_tItemDet (PostRef TEXT NOT NULL, BrID TEXT, BusnDt TEXT, CrtdBy TEXT, CrtdDt TEXT, FASTxnID TEXT, Amount TEXT);
--- (section end)
---
---
---
---
 
 -- ==== BRS POSTING SCREENS (issue 6) ====
--- (section start)
--- The BRS posting screens copy a cheque's JVNo to its ledgers (table owned by the BILLS STATUS section).
-ALTER TABLE BRS_tBillsReceivDet ADD COLUMN JVNo TEXT;
-
--- (section end)
---
---
---
---
+-- The BRS posting screens work on the bills family's tables (BRS_tBillsReceivDet with the JVNo
+-- they copy to a cheque's ledgers, BRS_tInstrAcctLink) and the posting tables; none of their own.
 
 -- ==== OUTWARD CLEARING (issue 7) ====
--- (section start)
 -- Clearing types and other coded descriptions (Purpose 'CLRTYPE': Descr is the clearing type, e.g. GeneralClearing).
 CREATE TABLE SAM_tGeneral (
     GenID    TEXT PRIMARY KEY,
@@ -223,17 +182,5 @@ CREATE TABLE BRS_tClrLdgr (
     CrtdBy     TEXT
 );
 
--- (section end)
---
---
---
---
-
 -- ==== ECS (issue 8) ====
--- (section start)
 
--- (section end)
---
---
---
---
