@@ -3,7 +3,7 @@ Namespace DAL_BRS
     ''' Posting lookups for the cash-credit screens. Their callers need nothing beyond
     ''' DAL_BRSPosting, so every member is inherited.
     ''' </summary>
-    Partial Public Class DAL_BRSPosting_CCC
+    Public Class DAL_BRSPosting_CCC
         Inherits DAL_BRSPosting
     End Class
 End Namespace
