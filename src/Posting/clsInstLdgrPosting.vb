@@ -42,50 +42,31 @@ Public Class clsInstLdgrPosting
             For Each nodeLdgr As XmlNode In xmlLdgr.DocumentElement.SelectNodes("Ledger")
                 intLdgr += 1
                 For Each hdr As XmlElement In nodeLdgr.SelectNodes(".//HeaderLdgr")
-                    DAComCon.FnExecute(strUnqID,
-                        "INSERT INTO SAM_tLdgrHdr (PostRef, LdgrSlNo, BrID, PrdID, AcctID, OprBrID, TxnID, FASTxnID, InsGrpID, OprType, OprID, " &
-                        "BusnsDt, Ldgr, CyFK, Approve, TxnMode, MnuID, CrtdBy, CrtdDt, RowXml) VALUES " &
-                        "(@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9, @p10, @p11, @p12, @p13, @p14, @p15, @p16, @p17, @p18, @p19)",
-                        strPostRef, intLdgr, A(hdr, "BrID"), A(hdr, "PrdID"), A(hdr, "AcctID"), A(hdr, "OprBrID"), A(hdr, "TxnID"),
-                        A(hdr, "FASTxnID"), A(hdr, "InsGrpID"), A(hdr, "OprType"), A(hdr, "OprID"), A(hdr, "BusnsDt"), A(hdr, "Ldgr"),
-                        A(hdr, "CyFK"), strApprove, strTxnMode, strMnuID, A(hdr, "CrtdBy"), A(hdr, "CrtdDt"), hdr.OuterXml)
+                    FnInsertRow(strUnqID, "SAM_tLdgrHdr", "PostRef, LdgrSlNo, Approve, TxnMode, MnuID, RowXml",
+                                New Object() {strPostRef, intLdgr, strApprove, strTxnMode, strMnuID, hdr.OuterXml}, hdr,
+                                "BrID,PrdID,AcctID,OprBrID,TxnID,FASTxnID,InsGrpID,OprType,OprID,BusnsDt,Ldgr,CyFK,CrtdBy,CrtdDt")
                 Next
                 Dim intDet As Integer = 0
                 For Each det As XmlElement In nodeLdgr.SelectNodes(".//DetailLdgr")
                     intDet += 1
-                    DAComCon.FnExecute(strUnqID,
-                        "INSERT INTO SAM_tLdgrDet (PostRef, LdgrSlNo, DetSlNo, TxnID, TxnIDSubSlNo, OptnTypeID, OptnType, OptnID, TxnType, Amount, " &
-                        "TxnBrID, TxnPrdID, TxnACNo, TxnChqNo, ValueDt, BRDID, RowXml) VALUES " &
-                        "(@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9, @p10, @p11, @p12, @p13, @p14, @p15, @p16)",
-                        strPostRef, intLdgr, intDet, A(det, "TxnID"), A(det, "TxnIDSubSlNo"), A(det, "OptnTypeID"), A(det, "OptnType"),
-                        A(det, "OptnID"), A(det, "TxnType"), A(det, "Amount"), A(det, "TxnBrID"), A(det, "TxnPrdID"), A(det, "TxnACNo"),
-                        A(det, "TxnChqNo"), A(det, "ValueDt"), A(det, "BRDID"), det.OuterXml)
+                    FnInsertRow(strUnqID, "SAM_tLdgrDet", "PostRef, LdgrSlNo, DetSlNo, RowXml", New Object() {strPostRef, intLdgr, intDet, det.OuterXml}, det,
+                                "TxnID,TxnIDSubSlNo,OptnTypeID,OptnType,OptnID,TxnType,Amount,TxnBrID,TxnPrdID,TxnACNo,TxnChqNo,ValueDt,BRDID")
                 Next
                 For Each appr As XmlElement In nodeLdgr.SelectNodes(".//ApprRec")
-                    DAComCon.FnExecute(strUnqID,
-                        "INSERT INTO SAM_tLdgrAppr (PostRef, LdgrSlNo, AcctID, BrID, PrdID, OptnTypeID, OptnAmt, OverDueAmt, CDAmt, PendAmt) " &
-                        "VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9)",
-                        strPostRef, intLdgr, A(appr, "AcctID"), A(appr, "BrID"), A(appr, "PrdID"), A(appr, "OptnTypeID"),
-                        A(appr, "OptnAmt"), A(appr, "OverDueAmt"), A(appr, "CDAmt"), A(appr, "PendAmt"))
+                    FnInsertRow(strUnqID, "SAM_tLdgrAppr", "PostRef, LdgrSlNo", New Object() {strPostRef, intLdgr}, appr,
+                                "AcctID,BrID,PrdID,OptnTypeID,OptnAmt,OverDueAmt,CDAmt,PendAmt")
                 Next
             Next
 
             Dim intFAS As Integer = 0
             For Each fas As XmlElement In xmlFAS.SelectNodes("//TransactionDetails")
                 intFAS += 1
-                DAComCon.FnExecute(strUnqID,
-                    "INSERT INTO FAS_tTxnDetails (PostRef, SlNo, OprtngBrID, VchType, VchNo, PrdID, GLHeadID, AcctID, AcctBrID, ValDt, " &
-                    "TxnType, DrAmt, CrAmt, CyID, Narration, InitFrom) VALUES " &
-                    "(@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7, @p8, @p9, @p10, @p11, @p12, @p13, @p14, @p15)",
-                    strPostRef, intFAS, A(fas, "OprtngBrID"), A(fas, "VchType"), A(fas, "VchNo"), A(fas, "PrdID"), A(fas, "GLHeadID"),
-                    A(fas, "AcctID"), A(fas, "AcctBrID"), A(fas, "ValDt"), A(fas, "TxnType"), A(fas, "DrAmt"), A(fas, "CrAmt"),
-                    A(fas, "CyID"), A(fas, "Narration"), A(fas, "InitFrom"))
+                FnInsertRow(strUnqID, "FAS_tTxnDetails", "PostRef, SlNo", New Object() {strPostRef, intFAS}, fas,
+                            "OprtngBrID,VchType,VchNo,PrdID,GLHeadID,AcctID,AcctBrID,ValDt,TxnType,DrAmt,CrAmt,CyID,Narration,InitFrom")
             Next
 
             For Each item As XmlElement In xmlItem.SelectNodes("//ITEMDET")
-                DAComCon.FnExecute(strUnqID,
-                    "INSERT INTO SAM_tItemDet (PostRef, BrID, BusnDt, CrtdBy, CrtdDt, FASTxnID, Amount) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6)",
-                    strPostRef, A(item, "BrID"), A(item, "BusnDt"), A(item, "CrtdBy"), A(item, "CrtdDt"), A(item, "FASTxnID"), If(strAmount, ""))
+                FnInsertRow(strUnqID, "SAM_tItemDet", "PostRef, Amount", New Object() {strPostRef, If(strAmount, "")}, item, "BrID,BusnDt,CrtdBy,CrtdDt,FASTxnID")
             Next
 
             DAComCon.FnExecute(strUnqID, "RELEASE InstLdgrPost")
@@ -106,10 +87,16 @@ Public Class clsInstLdgrPosting
         End Try
     End Function
 
-    ' Attribute value, "" when absent.
-    Private Function A(ByVal el As XmlElement, ByVal strName As String) As String
-        Return el.GetAttribute(strName)
-    End Function
+    ' Inserts one row into strTable: the columns of strCols take objVals in order, and each
+    ' column of strAttrCols takes the attribute of that name of el ("" when absent).
+    Private Sub FnInsertRow(ByVal strUnqID As String, ByVal strTable As String, ByVal strCols As String, ByVal objVals() As Object, ByVal el As XmlElement, ByVal strAttrCols As String)
+        Dim lstVals As New List(Of Object)(objVals)
+        For Each strAttr As String In strAttrCols.Split(","c)
+            lstVals.Add(el.GetAttribute(strAttr))
+        Next
+        DAComCon.FnExecute(strUnqID, "INSERT INTO " & strTable & " (" & strCols & ", " & strAttrCols.Replace(",", ", ") & ") VALUES (" &
+                           String.Join(", ", Enumerable.Range(0, lstVals.Count).Select(Function(n) "@p" & n)) & ")", lstVals.ToArray())
+    End Sub
 
     ' Next posting reference from sequence LDGRPOST of the branch, recorded as used.
     Private Function FnNextPostRef(ByVal strUnqID As String, ByVal strBrID As String) As String
