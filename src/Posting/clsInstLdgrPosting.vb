@@ -5,7 +5,6 @@ Imports System.Xml
 Imports TTDataAccess.FRW.TTDataAccess
 Imports WELNONOFRW.FRW.TTDeveloper
 Imports WELNONOFRW.FRW.TTXMLMessage
-Imports WELNONOFRW.FRW.TTSeqCreator
 
 Public Class clsInstLdgrPosting
     ''' <summary>
@@ -100,14 +99,7 @@ Public Class clsInstLdgrPosting
 
     ' Next posting reference from sequence LDGRPOST of the branch, recorded as used.
     Private Function FnNextPostRef(ByVal strUnqID As String, ByVal strBrID As String) As String
-        Dim objSeq As New DAComCon_SeqCreator
-        Dim objthedll As New StrManip()
-        Dim dsSeq As DataSet = objthedll.FnXMLToDS(objSeq.GetNextValue(strUnqID, "LDGRPOST", strBrID), "")
-        Dim strValue As String = CStr(dsSeq.Tables(0).Rows(0)("Value"))
-        Dim dsSet As DataSet = objthedll.FnXMLToDS(objSeq.SetNextValue(strUnqID, strValue, "LDGRPOST", "", strBrID), "")
-        If dsSet.Tables.Count > 0 AndAlso dsSet.Tables(0).Columns.Contains("Changed") AndAlso CStr(dsSet.Tables(0).Rows(0)("Changed")) <> "0" Then
-            strValue = CStr(dsSet.Tables(0).Rows(0)("Value"))
-        End If
-        Return strValue
+        Dim objBnkSys As New DAL_WELNONO.clsWELNONO()
+        Return objBnkSys.FuncSetTxnID(strUnqID, "LDGRPOST", strBrID, objBnkSys.FuncGetTxnID(strUnqID, "LDGRPOST", strBrID, "")(1), "")(1)
     End Function
 End Class
