@@ -117,12 +117,7 @@ Namespace DAL_BRS
                     Dim drDef As DataRow = dsDef.Tables(0).Rows(intSide)
                     Dim drOther As DataRow = dsDef.Tables(0).Rows(1 - intSide)
                     Dim strLdgr As String = CStr(drDef("Ldgr"))
-                    Dim strTxnID As String = ""
-                    Dim StrTxn() As String = objBnkSys.FuncGetTxnID(strUnqID, strLdgr & "TXN", strBrID, strBusnDt)
-                    If StrTxn(0) = "-1" Then
-                        StrTxn = objBnkSys.FuncSetTxnID(strUnqID, strLdgr & "TXN", strBrID, StrTxn(1), strBusnDt)
-                        If StrTxn(0) = "-1" Then strTxnID = StrTxn(1)
-                    End If
+                    Dim strTxnID As String = objBnkSys.FuncSetTxnID(strUnqID, strLdgr & "TXN", strBrID, objBnkSys.FuncGetTxnID(strUnqID, strLdgr & "TXN", strBrID, strBusnDt)(1), strBusnDt)(1)
 
                     dtHdr.Rows.Add(strBrID, drDef("LdgrPrdID"), drDef("LdgrAcctID"), strBrID, strTxnID, strInsGrpID, strInsGrpID,
                                    drDef("OprType"), drDef("OprID"), strInsGrpID, "0", "N", strLdgr, "M")
