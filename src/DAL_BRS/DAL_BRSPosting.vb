@@ -45,10 +45,7 @@ Namespace DAL_BRS
                     "SELECT OptnTypeID, OptnType, GLHeadID, GLHeadName, GLHeadIDCD, DueAmt FROM LON_tAcctDues " &
                     "WHERE BrID = @p0 AND PrdID = @p1 AND AcctID = @p2 ORDER BY SlNo", strBrID, strPrdID, strAcctID)
                 Dim dsAppr As New DataSet("Apprptn")
-                Dim dt As DataTable = dsAppr.Tables.Add("ApprRec")
-                For Each col As String In New String() {"AcctID", "BrID", "PrdID", "OptnTypeID", "OptnType", "GLHeadID", "GLHeadName", "GLHeadIDCD", "OptnAmt", "OverDueAmt", "CDAmt", "PendAmt"}
-                    dt.Columns.Add(col, GetType(String))
-                Next
+                Dim dt As DataTable = FnNewTable(dsAppr, "ApprRec", "AcctID,BrID,PrdID,OptnTypeID,OptnType,GLHeadID,GLHeadName,GLHeadIDCD,OptnAmt,OverDueAmt,CDAmt,PendAmt")
                 Dim dblLeft As Double = dblAmt
                 If dsDues.Tables(0).Rows.Count > 0 Then
                     For Each drDue As DataRow In dsDues.Tables(0).Rows
