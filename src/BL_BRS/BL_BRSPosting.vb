@@ -7,17 +7,9 @@ Namespace BL_BRS
     ''' FnchkStat, so the screen XML is read with the declared columns.
     ''' </summary>
     Public Class BL_BRSPosting
-        Private _ScrXmlSchema As String
         Private objxmlmsg As New clsXMLMessage
 
-        Public Property ScrXmlSchema() As String
-            Get
-                Return _ScrXmlSchema
-            End Get
-            Set(ByVal Value As String)
-                _ScrXmlSchema = Value
-            End Set
-        End Property
+        Public Property ScrXmlSchema As String
 
         ''' <summary>
         ''' Status check of fetch N: the branch, BRS product and BRS account on the screen must have
@@ -33,7 +25,7 @@ Namespace BL_BRS
             Dim drScr As DataRow
             Dim objCnt As Object
             Try
-                objxmlmsg.FuncGetXMLString(strXML, colnEntVar, dsScr, strErrMsg, _ScrXmlSchema)
+                objxmlmsg.FuncGetXMLString(strXML, colnEntVar, dsScr, strErrMsg, ScrXmlSchema)
                 drScr = dsScr.Tables("BRS_tBillsReceivDet").Rows(0)
                 objCnt = DAComCon.FnScalar(strUnqID, _
                     "SELECT COUNT(*) FROM BRS_tBillsReceivDet WHERE BrID = @p0 AND BRSPrdId = @p1 AND BRSAcctID = @p2 " & _
