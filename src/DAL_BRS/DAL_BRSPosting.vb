@@ -45,10 +45,7 @@ Namespace DAL_BRS
                     "SELECT OptnTypeID, OptnType, GLHeadID, GLHeadName, GLHeadIDCD, DueAmt FROM LON_tAcctDues " &
                     "WHERE BrID = @p0 AND PrdID = @p1 AND AcctID = @p2 ORDER BY SlNo", strBrID, strPrdID, strAcctID)
                 Dim dsAppr As New DataSet("Apprptn")
-                Dim dt As DataTable = dsAppr.Tables.Add("ApprRec")
-                For Each col As String In New String() {"AcctID", "BrID", "PrdID", "OptnTypeID", "OptnType", "GLHeadID", "GLHeadName", "GLHeadIDCD", "OptnAmt", "OverDueAmt", "CDAmt", "PendAmt"}
-                    dt.Columns.Add(col, GetType(String))
-                Next
+                Dim dt As DataTable = FnNewTable(dsAppr, "ApprRec", "AcctID,BrID,PrdID,OptnTypeID,OptnType,GLHeadID,GLHeadName,GLHeadIDCD,OptnAmt,OverDueAmt,CDAmt,PendAmt")
                 Dim dblLeft As Double = dblAmt
                 If dsDues.Tables(0).Rows.Count > 0 Then
                     For Each drDue As DataRow In dsDues.Tables(0).Rows
@@ -117,12 +114,7 @@ Namespace DAL_BRS
                     Dim drDef As DataRow = dsDef.Tables(0).Rows(intSide)
                     Dim drOther As DataRow = dsDef.Tables(0).Rows(1 - intSide)
                     Dim strLdgr As String = CStr(drDef("Ldgr"))
-                    Dim strTxnID As String = ""
-                    Dim StrTxn() As String = objBnkSys.FuncGetTxnID(strUnqID, strLdgr & "TXN", strBrID, strBusnDt)
-                    If StrTxn(0) = "-1" Then
-                        StrTxn = objBnkSys.FuncSetTxnID(strUnqID, strLdgr & "TXN", strBrID, StrTxn(1), strBusnDt)
-                        If StrTxn(0) = "-1" Then strTxnID = StrTxn(1)
-                    End If
+                    Dim strTxnID As String = objBnkSys.FuncSetTxnID(strUnqID, strLdgr & "TXN", strBrID, objBnkSys.FuncGetTxnID(strUnqID, strLdgr & "TXN", strBrID, strBusnDt)(1), strBusnDt)(1)
 
                     dtHdr.Rows.Add(strBrID, drDef("LdgrPrdID"), drDef("LdgrAcctID"), strBrID, strTxnID, strInsGrpID, strInsGrpID,
                                    drDef("OprType"), drDef("OprID"), strInsGrpID, "0", "N", strLdgr, "M")
