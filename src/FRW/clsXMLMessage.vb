@@ -10,7 +10,6 @@ Namespace Global.WELNONOFRW.FRW.TTXMLMessage
     Public Class clsXMLMessage
         Private Const EventTag As String = "EVENTVAR"
         Private Const ErrTag As String = "ERRMSG"
-        Private objStr As New StrManip
 
         ''' <summary>
         ''' Fills Coln(0) with the event variables (each item a {name, value} pair keyed by its name) and DS with the data block, read through
