@@ -120,14 +120,7 @@ Namespace BRS_DAL
         ''' AcctID). "0" when one has none.
         ''' </summary>
         Public Function BRS_schkpostaccount(ByVal strUnqID As String, ByVal strGridXML As String) As String()
-            Try
-                For Each strBRDID As String In FnGridBRDIDs(strGridXML)
-                    If FnCount(strUnqID, "SELECT COUNT(*) FROM BRS_tInstrAcctLink WHERE BRDID = @p0 AND IFNULL(AcctID, '') <> ''", strBRDID) = 0 Then Return FnResult("0", strBRDID)
-                Next
-                Return FnResult("-1", "")
-            Catch ex As Exception
-                Throw
-            End Try
+            Return FnChkEachBill(strUnqID, strGridXML, "SELECT COUNT(*) FROM BRS_tInstrAcctLink WHERE BRDID = @p0 AND IFNULL(AcctID, '') <> ''")
         End Function
 
         ''' <summary>
@@ -135,14 +128,7 @@ Namespace BRS_DAL
         ''' account (RepAcctID). "0" when one lacks it.
         ''' </summary>
         Public Function BRS_schkrepaccount(ByVal strUnqID As String, ByVal strGridXML As String) As String()
-            Try
-                For Each strBRDID As String In FnGridBRDIDs(strGridXML)
-                    If FnCount(strUnqID, "SELECT COUNT(*) FROM BRS_tInstrAcctLink WHERE BRDID = @p0 AND OprType = 'Repatriation' AND IFNULL(RepAcctID, '') = ''", strBRDID) > 0 Then Return FnResult("0", strBRDID)
-                Next
-                Return FnResult("-1", "")
-            Catch ex As Exception
-                Throw
-            End Try
+            Return FnChkEachBill(strUnqID, strGridXML, "SELECT NOT EXISTS (SELECT 1 FROM BRS_tInstrAcctLink WHERE BRDID = @p0 AND OprType = 'Repatriation' AND IFNULL(RepAcctID, '') = '')")
         End Function
 
         ''' <summary>
@@ -150,14 +136,7 @@ Namespace BRS_DAL
         ''' posted or unknown.
         ''' </summary>
         Public Function FnBRS_schkstatus(ByVal strUnqID As String, ByVal strGridXML As String) As String()
-            Try
-                For Each strBRDID As String In FnGridBRDIDs(strGridXML)
-                    If FnCount(strUnqID, "SELECT COUNT(*) FROM BRS_tBillsReceivDet WHERE BRDID = @p0 AND IFNULL(Status, '0') = '0'", strBRDID) = 0 Then Return FnResult("0", strBRDID)
-                Next
-                Return FnResult("-1", "")
-            Catch ex As Exception
-                Throw
-            End Try
+            Return FnChkEachBill(strUnqID, strGridXML, "SELECT COUNT(*) FROM BRS_tBillsReceivDet WHERE BRDID = @p0 AND IFNULL(Status, '0') = '0'")
         End Function
 
         ''' <summary>
@@ -404,6 +383,21 @@ Namespace BRS_DAL
                 Next
             End If
             Return lstCols
+        End Function
+
+        ''' <summary>
+        ''' A check of every bill of the grid: strSql (the BRDID as @p0) must count a row for each.
+        ''' "0" with the first BRDID it counts none for, else "-1".
+        ''' </summary>
+        Protected Function FnChkEachBill(ByVal strUnqID As String, ByVal strGridXML As String, ByVal strSql As String) As String()
+            Try
+                For Each strBRDID As String In FnGridBRDIDs(strGridXML)
+                    If FnCount(strUnqID, strSql, strBRDID) = 0 Then Return FnResult("0", strBRDID)
+                Next
+                Return FnResult("-1", "")
+            Catch ex As Exception
+                Throw
+            End Try
         End Function
 
         ''' <summary>The BRDIDs of a grid (column BRDID or Brdid).</summary>

@@ -25,10 +25,7 @@ Namespace BRS_DAL
             Try
                 Dim strRet() As String = BRS_schkpostaccount(strUnqID, strGridXML)
                 If strRet(0) <> "-1" Then Return strRet
-                For Each strBRDID As String In FnGridBRDIDs(strGridXML)
-                    If FnCount(strUnqID, "SELECT COUNT(*) FROM BRS_tBillsReceivDet WHERE BRDID = @p0 AND IFNULL(CMPID, '') <> ''", strBRDID) = 0 Then Return FnResult("0", strBRDID)
-                Next
-                Return strRet
+                Return FnChkEachBill(strUnqID, strGridXML, "SELECT COUNT(*) FROM BRS_tBillsReceivDet WHERE BRDID = @p0 AND IFNULL(CMPID, '') <> ''")
             Catch ex As Exception
                 Throw
             End Try
