@@ -66,8 +66,7 @@ Namespace BRS_DAL
         ''' </summary>
         Public Function FnBRS_sfetchRecStatDetls(ByVal strUnqID As String, ByVal strSelXML As String) As DataSet
             Dim objuna As New TTUnAuthorized
-            Dim lstPrm As New List(Of String)
-            Dim lstIDs As New List(Of Object)
+            Dim lstIDs As New List(Of String)
             Try
                 Dim dsSel As DataSet = FnGridDS(strSelXML)
                 If dsSel.Tables.Count > 0 Then
@@ -77,14 +76,12 @@ Namespace BRS_DAL
                         Dim dsEntry As DataSet = objthedll.FnXMLToDS(StrRetUnAuth(1), "")
                         Dim dsScr As DataSet = objthedll.FnXMLToDS(CStr(dsEntry.Tables(0).Rows(0)(0)), "")
                         For Each strBRDID As String In FnGridBRDIDs(FnCol(dsScr.Tables("TBLCONTROL").Rows(0), "DataGrid1"))
-                            If lstIDs.Contains(strBRDID) Then Continue For
-                            lstPrm.Add("@p" & lstIDs.Count)
-                            lstIDs.Add(strBRDID)
+                            If Not lstIDs.Contains(strBRDID) Then lstIDs.Add(strBRDID)
                         Next
                     Next
                 End If
                 If lstIDs.Count = 0 Then Return New DataSet
-                Dim dsRet As DataSet = DAComCon.FnGetDS(strUnqID, DepGridSql & "B.BRDID IN (" & String.Join(", ", lstPrm) & ") ORDER BY B.BRDID", lstIDs.ToArray())
+                Dim dsRet As DataSet = DAComCon.FnGetDS(strUnqID, DepGridSql & "B.BRDID IN (" & FnParamList(lstIDs.Count) & ") ORDER BY B.BRDID", lstIDs.ToArray())
                 FnNoNulls(dsRet)
                 Return FnAsGrid(dsRet)
             Catch ex As Exception
@@ -122,13 +119,6 @@ Namespace BRS_DAL
             Catch ex As Exception
                 Throw
             End Try
-        End Function
-
-        ''' <summary>The first table as the grid's ITEMDET rows of a NewDataSet.</summary>
-        Private Shared Function FnAsGrid(ByVal dsRet As DataSet) As DataSet
-            dsRet.DataSetName = "NewDataSet"
-            If dsRet.Tables.Count > 0 Then dsRet.Tables(0).TableName = "ITEMDET"
-            Return dsRet
         End Function
     End Class
 End Namespace

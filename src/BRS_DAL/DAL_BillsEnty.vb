@@ -257,26 +257,28 @@ Namespace BRS_DAL
                 lstCond.Add("IFNULL(Status, '0') = '0'")
                 Dim dsRet As DataSet = DAComCon.FnGetDS(strUnqID, "SELECT *, BRSAcctID AS AccountID FROM " & strTable & " WHERE " & String.Join(" AND ", lstCond) & " ORDER BY BRDID", lstArgs.ToArray())
                 FnNoNulls(dsRet)
-                dsRet.DataSetName = "NewDataSet"
-                If dsRet.Tables.Count > 0 Then dsRet.Tables(0).TableName = "ITEMDET"
-                Return dsRet
+                Return FnAsGrid(dsRet)
             Catch ex As Exception
                 Throw
             End Try
         End Function
 
         Private Function FnSelMultiSel(ByVal strUnqID As String, ByVal strTable As String, ByVal strMultiSelXML As String) As String()
-            Dim dsSel As DataSet = FnGridDS(strMultiSelXML)
-            Dim lstIDs As New List(Of Object)
-            Dim lstPrm As New List(Of String)
-            If dsSel.Tables.Count > 0 Then
-                For Each drRow As DataRow In dsSel.Tables(0).Rows
-                    lstPrm.Add("@p" & lstIDs.Count)
-                    lstIDs.Add(FnCol(drRow, "BRDID"))
-                Next
-            End If
+            Dim lstIDs As List(Of String) = FnGridBRDIDs(strMultiSelXML)
             If lstIDs.Count = 0 Then Return FnResult("0", "")
-            Return FnSelBills(strUnqID, strTable, "BRDID IN (" & String.Join(", ", lstPrm) & ")", lstIDs.ToArray(), "1")
+            Return FnSelBills(strUnqID, strTable, "BRDID IN (" & FnParamList(lstIDs.Count) & ")", lstIDs.ToArray(), "1")
+        End Function
+
+        ''' <summary>"@p0, @p1, ..." for intCount values (an IN list).</summary>
+        Protected Shared Function FnParamList(ByVal intCount As Integer) As String
+            Return String.Join(", ", Enumerable.Range(0, intCount).Select(Function(i) "@p" & i))
+        End Function
+
+        ''' <summary>The first table as the grid's ITEMDET rows of a NewDataSet.</summary>
+        Protected Shared Function FnAsGrid(ByVal dsRet As DataSet) As DataSet
+            dsRet.DataSetName = "NewDataSet"
+            If dsRet.Tables.Count > 0 Then dsRet.Tables(0).TableName = "ITEMDET"
+            Return dsRet
         End Function
 
         ''' <summary>
