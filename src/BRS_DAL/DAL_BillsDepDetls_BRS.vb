@@ -15,12 +15,7 @@ Namespace BRS_DAL
         Public Overloads Function FnBRS_sRecStatDetls(ByVal strUnqID As String, ByVal strBrID As String, ByVal strBRSAcctID As String, ByVal strFrmBrID As String, ByVal strToBrID As String, ByVal strUptoDate As String, ByVal strDtOfDep As String) As DataSet
             Dim lstCond As New List(Of String)
             Dim lstArgs As New List(Of Object)
-            If strFrmBrID <> "" And strToBrID <> "" Then
-                FnAddCond(lstCond, lstArgs, "B.BrID >= @p{0}", strFrmBrID)
-                FnAddCond(lstCond, lstArgs, "B.BrID <= @p{0}", strToBrID)
-            Else
-                FnAddCond(lstCond, lstArgs, "B.BrID = @p{0}", strBrID)
-            End If
+            FnAddBrCond(lstCond, lstArgs, "B.BrID", strBrID, strFrmBrID, strToBrID)
             Return FnDepDetlsSel(strUnqID, strBRSAcctID, strUptoDate, strDtOfDep, lstCond, lstArgs)
         End Function
     End Class

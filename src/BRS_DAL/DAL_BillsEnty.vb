@@ -244,6 +244,16 @@ Namespace BRS_DAL
             lstArgs.Add(objVal)
         End Sub
 
+        ''' <summary>The branch filter on strCol: FrmBrID..ToBrID when both are given, else BrID alone.</summary>
+        Protected Shared Sub FnAddBrCond(ByVal lstCond As List(Of String), ByVal lstArgs As List(Of Object), ByVal strCol As String, ByVal strBrID As String, ByVal strFrmBrID As String, ByVal strToBrID As String)
+            If strFrmBrID <> "" And strToBrID <> "" Then
+                FnAddCond(lstCond, lstArgs, strCol & " >= @p{0}", strFrmBrID)
+                FnAddCond(lstCond, lstArgs, strCol & " <= @p{0}", strToBrID)
+            Else
+                FnAddCond(lstCond, lstArgs, strCol & " = @p{0}", strBrID)
+            End If
+        End Sub
+
         ''' <summary>
         ''' The select behind FnBRS_sRecStatDetls; lstCond/lstArgs carry the caller's own filters
         ''' (branch, ranges), product/account/date/status are added here.

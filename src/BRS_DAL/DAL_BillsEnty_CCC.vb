@@ -15,12 +15,7 @@ Namespace BRS_DAL
         Public Overloads Function FnBRS_sRecStatDetls(ByVal strUnqID As String, ByVal strBrID As String, ByVal strFrmBrID As String, ByVal strToBrID As String, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strUptoDate As String, ByVal strFromDate As String, ByVal strToDate As String, ByVal strMnuID As String) As DataSet
             Dim lstCond As New List(Of String)
             Dim lstArgs As New List(Of Object)
-            If strFrmBrID <> "" And strToBrID <> "" Then
-                FnAddCond(lstCond, lstArgs, "BrID >= @p{0}", strFrmBrID)
-                FnAddCond(lstCond, lstArgs, "BrID <= @p{0}", strToBrID)
-            Else
-                FnAddCond(lstCond, lstArgs, "BrID = @p{0}", strBrID)
-            End If
+            FnAddBrCond(lstCond, lstArgs, "BrID", strBrID, strFrmBrID, strToBrID)
             If strFromDate <> "" And strToDate <> "" Then
                 FnAddCond(lstCond, lstArgs, "InstrDepDt >= @p{0}", strFromDate)
                 FnAddCond(lstCond, lstArgs, "InstrDepDt <= @p{0}", strToDate)
