@@ -10,26 +10,8 @@ Namespace BRS_BL
     ''' The _CCC/_EMP classes inherit from this one.
     ''' </summary>
     Public Class BL_BillsEnty
-        Private _ScrXmlSchema As String
-        Private _ScrXmlCaption As String
-
-        Public Property ScrXmlSchema() As String
-            Get
-                Return _ScrXmlSchema
-            End Get
-            Set(ByVal val As String)
-                _ScrXmlSchema = val
-            End Set
-        End Property
-
-        Public Property ScrXmlCaption() As String
-            Get
-                Return _ScrXmlCaption
-            End Get
-            Set(ByVal val As String)
-                _ScrXmlCaption = val
-            End Set
-        End Property
+        Public Property ScrXmlSchema As String
+        Public Property ScrXmlCaption As String
 
         ''' <summary>
         ''' Status check before a fetch: the rules of the fetch mode (M when the caller passes "",

@@ -21,16 +21,8 @@ Namespace BRS_DAL
         Private Shared ReadOnly NotWritten As String() = {"BRDID", "hdnaccdet", "Status", "PostedBy", "PostedDt"}
 
         Protected objthedll As New StrManip()
-        Private _ScrXmlSchema As String
 
-        Public Property ScrXmlSchema() As String
-            Get
-                Return _ScrXmlSchema
-            End Get
-            Set(ByVal val As String)
-                _ScrXmlSchema = val
-            End Set
-        End Property
+        Public Property ScrXmlSchema As String
 
 #Region "Selects"
         ''' <summary>The group of a screen (BRS_tScrGroup); "" when the screen has none.</summary>
@@ -176,7 +168,7 @@ Namespace BRS_DAL
         ''' (0) "-1", (1) the number of rows written. The group and the override flag are taken as the
         ''' screens pass them; the update does not depend on them.
         ''' </summary>
-        Public Function FnBRS_sBillsEntry_Upd(ByVal strUnqID As String, ByVal strScreenXML As String, ByVal strGroupID As String, Optional ByVal blnAllowOverride As Boolean = False) As String()
+        Public Function FnBRS_sBillsEntry_Upd(ByVal strUnqID As String, ByVal strScreenXML As String, ByVal strGroupID As String, ByVal blnAllowOverride As Boolean) As String()
             Try
                 Dim colnEnt() As Collection = Nothing
                 Dim dsScreen As New DataSet
@@ -185,7 +177,7 @@ Namespace BRS_DAL
                 Dim strTable As String = TblRecv
                 Dim intRows As Integer = 0
 
-                objxmlmsg.FuncGetXMLString(strScreenXML, colnEnt, dsScreen, strErr, _ScrXmlSchema)
+                objxmlmsg.FuncGetXMLString(strScreenXML, colnEnt, dsScreen, strErr, ScrXmlSchema)
                 If dsScreen.Tables.Contains(TblPay) Then strTable = TblPay
                 If dsScreen.Tables.Contains("TBLCONTROL") AndAlso dsScreen.Tables("TBLCONTROL").Rows.Count > 0 Then
                     Dim drCtl As DataRow = dsScreen.Tables("TBLCONTROL").Rows(0)
