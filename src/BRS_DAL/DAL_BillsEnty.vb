@@ -290,12 +290,13 @@ Namespace BRS_DAL
         ''' </summary>
         Protected Function FnSelBills(ByVal strUnqID As String, ByVal strTable As String, ByVal strWhere As String, ByVal objArgs() As Object, ByVal strFound As String) As String()
             Try
-                Dim dsRet As New DataSet("NewDataSet")
-                Dim strIn As String = "(SELECT BRDID FROM " & strTable & " WHERE " & strWhere & ")"
-                FnAddTable(dsRet, "Table", DAComCon.FnGetDS(strUnqID, "SELECT * FROM " & strTable & " WHERE " & strWhere & " ORDER BY BRDID", objArgs))
-                FnAddTable(dsRet, "Table1", DAComCon.FnGetDS(strUnqID, "SELECT BrID AS BRID" & LinkSuffix & ", BRDID AS BRDID" & LinkSuffix & _
-                           ", AcctID, PrdID, PrdType, OprtnId, OprType, AcctRealzAmt, RepAcctID FROM " & TblLink & " WHERE BRDID IN " & strIn & " ORDER BY BRDID, AcctID", objArgs))
-                FnAddTable(dsRet, "Table2", DAComCon.FnGetDS(strUnqID, strIn.Substring(1, strIn.Length - 2) & " ORDER BY BRDID", objArgs))
+                Dim strIDs As String = "SELECT BRDID FROM " & strTable & " WHERE " & strWhere
+                Dim dsRet As DataSet = DAComCon.FnGetDS(strUnqID, "SELECT * FROM " & strTable & " WHERE " & strWhere & " ORDER BY BRDID;" & _
+                           "SELECT BrID AS BRID" & LinkSuffix & ", BRDID AS BRDID" & LinkSuffix & _
+                           ", AcctID, PrdID, PrdType, OprtnId, OprType, AcctRealzAmt, RepAcctID FROM " & TblLink & " WHERE BRDID IN (" & strIDs & ") ORDER BY BRDID, AcctID;" & _
+                           strIDs & " ORDER BY BRDID", objArgs)
+                dsRet.DataSetName = "NewDataSet"
+                FnNoNulls(dsRet)
                 Dim strStat As String = strFound
                 If dsRet.Tables("Table").Rows.Count = 0 AndAlso strFound = "1" Then strStat = "0"
                 Dim swXml As New StringWriter()
@@ -305,14 +306,6 @@ Namespace BRS_DAL
                 Throw
             End Try
         End Function
-
-        Private Shared Sub FnAddTable(ByVal dsTo As DataSet, ByVal strName As String, ByVal dsFrom As DataSet)
-            Dim dtTable As DataTable
-            If dsFrom.Tables.Count > 0 Then dtTable = dsFrom.Tables(0).Copy() Else dtTable = New DataTable()
-            dtTable.TableName = strName
-            dsTo.Tables.Add(dtTable)
-            FnNoNulls(dsTo)
-        End Sub
 
         Private Function FnPostStatus(ByVal strUnqID As String, ByVal strBusnDt As String, ByVal strUsrID As String, ByVal strStatDt As String, ByVal strMnuID As String, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strGridXML As String, ByVal blnOnlyNew As Boolean) As String()
             Try
