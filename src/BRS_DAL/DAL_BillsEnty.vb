@@ -21,16 +21,8 @@ Namespace BRS_DAL
         Private Shared ReadOnly NotWritten As String() = {"BRDID", "hdnaccdet", "Status", "PostedBy", "PostedDt"}
 
         Protected objthedll As New StrManip()
-        Private _ScrXmlSchema As String
 
-        Public Property ScrXmlSchema() As String
-            Get
-                Return _ScrXmlSchema
-            End Get
-            Set(ByVal val As String)
-                _ScrXmlSchema = val
-            End Set
-        End Property
+        Public Property ScrXmlSchema As String
 
 #Region "Selects"
         ''' <summary>The group of a screen (BRS_tScrGroup); "" when the screen has none.</summary>
@@ -120,14 +112,7 @@ Namespace BRS_DAL
         ''' AcctID). "0" when one has none.
         ''' </summary>
         Public Function BRS_schkpostaccount(ByVal strUnqID As String, ByVal strGridXML As String) As String()
-            Try
-                For Each strBRDID As String In FnGridBRDIDs(strGridXML)
-                    If FnCount(strUnqID, "SELECT COUNT(*) FROM BRS_tInstrAcctLink WHERE BRDID = @p0 AND IFNULL(AcctID, '') <> ''", strBRDID) = 0 Then Return FnResult("0", strBRDID)
-                Next
-                Return FnResult("-1", "")
-            Catch ex As Exception
-                Throw
-            End Try
+            Return FnChkEachBill(strUnqID, strGridXML, "SELECT COUNT(*) FROM BRS_tInstrAcctLink WHERE BRDID = @p0 AND IFNULL(AcctID, '') <> ''")
         End Function
 
         ''' <summary>
@@ -135,14 +120,7 @@ Namespace BRS_DAL
         ''' account (RepAcctID). "0" when one lacks it.
         ''' </summary>
         Public Function BRS_schkrepaccount(ByVal strUnqID As String, ByVal strGridXML As String) As String()
-            Try
-                For Each strBRDID As String In FnGridBRDIDs(strGridXML)
-                    If FnCount(strUnqID, "SELECT COUNT(*) FROM BRS_tInstrAcctLink WHERE BRDID = @p0 AND OprType = 'Repatriation' AND IFNULL(RepAcctID, '') = ''", strBRDID) > 0 Then Return FnResult("0", strBRDID)
-                Next
-                Return FnResult("-1", "")
-            Catch ex As Exception
-                Throw
-            End Try
+            Return FnChkEachBill(strUnqID, strGridXML, "SELECT NOT EXISTS (SELECT 1 FROM BRS_tInstrAcctLink WHERE BRDID = @p0 AND OprType = 'Repatriation' AND IFNULL(RepAcctID, '') = '')")
         End Function
 
         ''' <summary>
@@ -150,14 +128,7 @@ Namespace BRS_DAL
         ''' posted or unknown.
         ''' </summary>
         Public Function FnBRS_schkstatus(ByVal strUnqID As String, ByVal strGridXML As String) As String()
-            Try
-                For Each strBRDID As String In FnGridBRDIDs(strGridXML)
-                    If FnCount(strUnqID, "SELECT COUNT(*) FROM BRS_tBillsReceivDet WHERE BRDID = @p0 AND IFNULL(Status, '0') = '0'", strBRDID) = 0 Then Return FnResult("0", strBRDID)
-                Next
-                Return FnResult("-1", "")
-            Catch ex As Exception
-                Throw
-            End Try
+            Return FnChkEachBill(strUnqID, strGridXML, "SELECT COUNT(*) FROM BRS_tBillsReceivDet WHERE BRDID = @p0 AND IFNULL(Status, '0') = '0'")
         End Function
 
         ''' <summary>
@@ -197,7 +168,7 @@ Namespace BRS_DAL
         ''' (0) "-1", (1) the number of rows written. The group and the override flag are taken as the
         ''' screens pass them; the update does not depend on them.
         ''' </summary>
-        Public Function FnBRS_sBillsEntry_Upd(ByVal strUnqID As String, ByVal strScreenXML As String, ByVal strGroupID As String, Optional ByVal blnAllowOverride As Boolean = False) As String()
+        Public Function FnBRS_sBillsEntry_Upd(ByVal strUnqID As String, ByVal strScreenXML As String, ByVal strGroupID As String, ByVal blnAllowOverride As Boolean) As String()
             Try
                 Dim colnEnt() As Collection = Nothing
                 Dim dsScreen As New DataSet
@@ -206,7 +177,7 @@ Namespace BRS_DAL
                 Dim strTable As String = TblRecv
                 Dim intRows As Integer = 0
 
-                objxmlmsg.FuncGetXMLString(strScreenXML, colnEnt, dsScreen, strErr, _ScrXmlSchema)
+                objxmlmsg.FuncGetXMLString(strScreenXML, colnEnt, dsScreen, strErr, ScrXmlSchema)
                 If dsScreen.Tables.Contains(TblPay) Then strTable = TblPay
                 If dsScreen.Tables.Contains("TBLCONTROL") AndAlso dsScreen.Tables("TBLCONTROL").Rows.Count > 0 Then
                     Dim drCtl As DataRow = dsScreen.Tables("TBLCONTROL").Rows(0)
@@ -265,6 +236,16 @@ Namespace BRS_DAL
             lstArgs.Add(objVal)
         End Sub
 
+        ''' <summary>The branch filter on strCol: FrmBrID..ToBrID when both are given, else BrID alone.</summary>
+        Protected Shared Sub FnAddBrCond(ByVal lstCond As List(Of String), ByVal lstArgs As List(Of Object), ByVal strCol As String, ByVal strBrID As String, ByVal strFrmBrID As String, ByVal strToBrID As String)
+            If strFrmBrID <> "" And strToBrID <> "" Then
+                FnAddCond(lstCond, lstArgs, strCol & " >= @p{0}", strFrmBrID)
+                FnAddCond(lstCond, lstArgs, strCol & " <= @p{0}", strToBrID)
+            Else
+                FnAddCond(lstCond, lstArgs, strCol & " = @p{0}", strBrID)
+            End If
+        End Sub
+
         ''' <summary>
         ''' The select behind FnBRS_sRecStatDetls; lstCond/lstArgs carry the caller's own filters
         ''' (branch, ranges), product/account/date/status are added here.
@@ -278,26 +259,28 @@ Namespace BRS_DAL
                 lstCond.Add("IFNULL(Status, '0') = '0'")
                 Dim dsRet As DataSet = DAComCon.FnGetDS(strUnqID, "SELECT *, BRSAcctID AS AccountID FROM " & strTable & " WHERE " & String.Join(" AND ", lstCond) & " ORDER BY BRDID", lstArgs.ToArray())
                 FnNoNulls(dsRet)
-                dsRet.DataSetName = "NewDataSet"
-                If dsRet.Tables.Count > 0 Then dsRet.Tables(0).TableName = "ITEMDET"
-                Return dsRet
+                Return FnAsGrid(dsRet)
             Catch ex As Exception
                 Throw
             End Try
         End Function
 
         Private Function FnSelMultiSel(ByVal strUnqID As String, ByVal strTable As String, ByVal strMultiSelXML As String) As String()
-            Dim dsSel As DataSet = FnGridDS(strMultiSelXML)
-            Dim lstIDs As New List(Of Object)
-            Dim lstPrm As New List(Of String)
-            If dsSel.Tables.Count > 0 Then
-                For Each drRow As DataRow In dsSel.Tables(0).Rows
-                    lstPrm.Add("@p" & lstIDs.Count)
-                    lstIDs.Add(FnCol(drRow, "BRDID"))
-                Next
-            End If
+            Dim lstIDs As List(Of String) = FnGridBRDIDs(strMultiSelXML)
             If lstIDs.Count = 0 Then Return FnResult("0", "")
-            Return FnSelBills(strUnqID, strTable, "BRDID IN (" & String.Join(", ", lstPrm) & ")", lstIDs.ToArray(), "1")
+            Return FnSelBills(strUnqID, strTable, "BRDID IN (" & FnParamList(lstIDs.Count) & ")", lstIDs.ToArray(), "1")
+        End Function
+
+        ''' <summary>"@p0, @p1, ..." for intCount values (an IN list).</summary>
+        Protected Shared Function FnParamList(ByVal intCount As Integer) As String
+            Return String.Join(", ", Enumerable.Range(0, intCount).Select(Function(i) "@p" & i))
+        End Function
+
+        ''' <summary>The first table as the grid's ITEMDET rows of a NewDataSet.</summary>
+        Protected Shared Function FnAsGrid(ByVal dsRet As DataSet) As DataSet
+            dsRet.DataSetName = "NewDataSet"
+            If dsRet.Tables.Count > 0 Then dsRet.Tables(0).TableName = "ITEMDET"
+            Return dsRet
         End Function
 
         ''' <summary>
@@ -307,12 +290,13 @@ Namespace BRS_DAL
         ''' </summary>
         Protected Function FnSelBills(ByVal strUnqID As String, ByVal strTable As String, ByVal strWhere As String, ByVal objArgs() As Object, ByVal strFound As String) As String()
             Try
-                Dim dsRet As New DataSet("NewDataSet")
-                Dim strIn As String = "(SELECT BRDID FROM " & strTable & " WHERE " & strWhere & ")"
-                FnAddTable(dsRet, "Table", DAComCon.FnGetDS(strUnqID, "SELECT * FROM " & strTable & " WHERE " & strWhere & " ORDER BY BRDID", objArgs))
-                FnAddTable(dsRet, "Table1", DAComCon.FnGetDS(strUnqID, "SELECT BrID AS BRID" & LinkSuffix & ", BRDID AS BRDID" & LinkSuffix & _
-                           ", AcctID, PrdID, PrdType, OprtnId, OprType, AcctRealzAmt, RepAcctID FROM " & TblLink & " WHERE BRDID IN " & strIn & " ORDER BY BRDID, AcctID", objArgs))
-                FnAddTable(dsRet, "Table2", DAComCon.FnGetDS(strUnqID, strIn.Substring(1, strIn.Length - 2) & " ORDER BY BRDID", objArgs))
+                Dim strIDs As String = "SELECT BRDID FROM " & strTable & " WHERE " & strWhere
+                Dim dsRet As DataSet = DAComCon.FnGetDS(strUnqID, "SELECT * FROM " & strTable & " WHERE " & strWhere & " ORDER BY BRDID;" & _
+                           "SELECT BrID AS BRID" & LinkSuffix & ", BRDID AS BRDID" & LinkSuffix & _
+                           ", AcctID, PrdID, PrdType, OprtnId, OprType, AcctRealzAmt, RepAcctID FROM " & TblLink & " WHERE BRDID IN (" & strIDs & ") ORDER BY BRDID, AcctID;" & _
+                           strIDs & " ORDER BY BRDID", objArgs)
+                dsRet.DataSetName = "NewDataSet"
+                FnNoNulls(dsRet)
                 Dim strStat As String = strFound
                 If dsRet.Tables("Table").Rows.Count = 0 AndAlso strFound = "1" Then strStat = "0"
                 Dim swXml As New StringWriter()
@@ -322,14 +306,6 @@ Namespace BRS_DAL
                 Throw
             End Try
         End Function
-
-        Private Shared Sub FnAddTable(ByVal dsTo As DataSet, ByVal strName As String, ByVal dsFrom As DataSet)
-            Dim dtTable As DataTable
-            If dsFrom.Tables.Count > 0 Then dtTable = dsFrom.Tables(0).Copy() Else dtTable = New DataTable()
-            dtTable.TableName = strName
-            dsTo.Tables.Add(dtTable)
-            FnNoNulls(dsTo)
-        End Sub
 
         Private Function FnPostStatus(ByVal strUnqID As String, ByVal strBusnDt As String, ByVal strUsrID As String, ByVal strStatDt As String, ByVal strMnuID As String, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strGridXML As String, ByVal blnOnlyNew As Boolean) As String()
             Try
@@ -404,6 +380,21 @@ Namespace BRS_DAL
                 Next
             End If
             Return lstCols
+        End Function
+
+        ''' <summary>
+        ''' A check of every bill of the grid: strSql (the BRDID as @p0) must count a row for each.
+        ''' "0" with the first BRDID it counts none for, else "-1".
+        ''' </summary>
+        Protected Function FnChkEachBill(ByVal strUnqID As String, ByVal strGridXML As String, ByVal strSql As String) As String()
+            Try
+                For Each strBRDID As String In FnGridBRDIDs(strGridXML)
+                    If FnCount(strUnqID, strSql, strBRDID) = 0 Then Return FnResult("0", strBRDID)
+                Next
+                Return FnResult("-1", "")
+            Catch ex As Exception
+                Throw
+            End Try
         End Function
 
         ''' <summary>The BRDIDs of a grid (column BRDID or Brdid).</summary>
