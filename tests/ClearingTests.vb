@@ -1,35 +1,5 @@
 Imports WELNONO.OM_BRS
 
-''' <summary>Request pieces shared by the clearing and ECS tests.</summary>
-Public Module ClrKit
-    ''' <summary>An XSD of the DETAIL block: "Table:col,col;Table:col", every column a string attribute.</summary>
-    Public Function Xsd(ByVal strSpec As String) As String
-        Dim sb As New Text.StringBuilder("<xs:schema id=""DETAIL"" xmlns:xs=""http://www.w3.org/2001/XMLSchema"" xmlns:msdata=""urn:schemas-microsoft-com:xml-msdata""><xs:element name=""DETAIL"" msdata:IsDataSet=""true""><xs:complexType><xs:choice minOccurs=""0"" maxOccurs=""unbounded"">")
-        For Each strTbl As String In strSpec.Split(";"c)
-            Dim arr() As String = strTbl.Split(":"c)
-            sb.Append("<xs:element name=""" & arr(0) & """><xs:complexType>")
-            For Each strCol As String In arr(1).Split(","c)
-                sb.Append("<xs:attribute name=""" & strCol & """ type=""xs:string""/>")
-            Next
-            sb.Append("</xs:complexType></xs:element>")
-        Next
-        Return sb.Append("</xs:choice></xs:complexType></xs:element></xs:schema>").ToString()
-    End Function
-
-    Public Const TaskRow As String = "<TBLOMTASK CTLID="""" ENABLE="""" VISIBLE="""" READONLY="""" ROWHIDE="""" CLEARCTL="""" FOCUSTOCTRL="""" />"
-
-    Public Function Esc(ByVal strXml As String) As String
-        Return Net.WebUtility.HtmlEncode(strXml)
-    End Function
-
-    ''' <summary>The value of a column of the first row of a table in a response.</summary>
-    Public Function Col(ByVal strResponse As String, ByVal strTable As String, ByVal strCol As String) As String
-        Dim xd As New XmlDocument
-        xd.LoadXml(strResponse)
-        Return CType(xd.SelectSingleNode("//DETAIL/" & strTable), XmlElement).GetAttribute(strCol)
-    End Function
-End Module
-
 Public Class ClearingTests
     Private Const Hdr As String = "<BRS_tOWClrEntryHdr Lodgementdate=""2026-12-14"" /><SAM_tGeneral Descr=""GeneralClearing"" />"
     Private Const Key As String = "2026-12-14|GeneralClearing|001|7|2026-12-15"
@@ -46,6 +16,10 @@ Public Class ClearingTests
     ' The screen reads evLogTime besides the usual event variables.
     Private Function Req(ByVal strOprtn As String, ByVal strDetail As String, Optional ByVal strUsrID As String = "MAKER") As String
         Return TestDb.Request(strOprtn, "OWC", strDetail, strUsrID).Replace(" evBrId=", " evLogTime=""2026-12-15 10:00:00"" evBrId=")
+    End Function
+
+    Private Function ViewReq(ByVal strAcct As String) As String
+        Return Req("V", "<BRS_tOWClrEntrydtl BrID=""001"" BRSPrdID=""SB"" BRSAcctId=""" & strAcct & """ /><TBLCONTROL FrmDt=""2026-12-01"" ToDt=""2026-12-31"" PayDet_GrdXml="""" /><TBLCONTROLDEF HDU_PK_ID="""" />")
     End Function
 
     ' Two cheques of account SB lodged on 2026-12-14 in general clearing; D1's cheque is dated 2026-12-01.
@@ -89,7 +63,7 @@ Public Class ClearingTests
     <Fact>
     Public Sub FetchV_ListsTheAccountsChequesWithTheirDetails()
         Seed()
-        Dim strRet() As String = Screen().FnFetchFrmDB(Req("V", "<BRS_tOWClrEntrydtl BrID=""001"" BRSPrdID=""SB"" BRSAcctId=""A1"" /><TBLCONTROL FrmDt=""2026-12-01"" ToDt=""2026-12-31"" PayDet_GrdXml="""" /><TBLCONTROLDEF HDU_PK_ID="""" />"))
+        Dim strRet() As String = Screen().FnFetchFrmDB(ViewReq("A1"))
         Assert.Equal("-1", strRet(0))
         Dim strGrid As String = Col(strRet(1), "TBLCONTROL", "PayDet_GrdXml")
         Assert.Contains("BRDID=""D1""", strGrid)
@@ -100,10 +74,10 @@ Public Class ClearingTests
     <Fact>
     Public Sub FetchV_EmptyKeyFieldAnswersV780AndNoAccountV017()
         Seed()
-        Dim strNoAcct() As String = Screen().FnFetchFrmDB(Req("V", "<BRS_tOWClrEntrydtl BrID=""001"" BRSPrdID=""SB"" BRSAcctId="""" /><TBLCONTROL FrmDt=""2026-12-01"" ToDt=""2026-12-31"" /><TBLCONTROLDEF HDU_PK_ID="""" />"))
+        Dim strNoAcct() As String = Screen().FnFetchFrmDB(ViewReq(""))
         Assert.Equal("0", strNoAcct(0))
         Assert.Contains("Account must be given.", strNoAcct(1))
-        Dim strNone() As String = Screen().FnFetchFrmDB(Req("V", "<BRS_tOWClrEntrydtl BrID=""001"" BRSPrdID=""SB"" BRSAcctId=""A9"" /><TBLCONTROL FrmDt=""2026-12-01"" ToDt=""2026-12-31"" /><TBLCONTROLDEF HDU_PK_ID="""" />"))
+        Dim strNone() As String = Screen().FnFetchFrmDB(ViewReq("A9"))
         Assert.Equal("0", strNone(0))
         Assert.Equal("V017", Codes(strNone(1)))
     End Sub
@@ -113,7 +87,7 @@ Public Class ClearingTests
         Seed()
         TestDb.Exec("INSERT INTO SAM_tUnAuth (MnuId, KeyVal, BrId, ScrXML, MakerId, Status) VALUES ('OWC', @p0, '001', @p1, 'MAKER', 'P')", Key,
                     "<DETAIL><TBLCONTROL><GenNum>7</GenNum></TBLCONTROL></DETAIL>")
-        Dim strPK As String = TestDb.Query("SELECT PK_ID FROM SAM_tUnAuth").Rows(0)(0)
+        Dim strPK As String = TestDb.Scalar("SELECT PK_ID FROM SAM_tUnAuth")
         Dim strRet() As String = Screen().FnFetchFrmDB(Req("U", "<TBLCONTROLDEF HDU_PK_ID=""" & strPK & """ />", "CHECKER"))
         Assert.Equal("-1", strRet(0))
         Assert.Equal("7", Col(strRet(1), "TBLCONTROL", "GenNum"))
@@ -169,8 +143,8 @@ Public Class ClearingTests
         Assert.Equal("0", strRet(0))
         Assert.Equal("V007", Codes(strRet(1)))
         Assert.Contains("Cheque Date must be within six months from current date.", strRet(1))
-        Assert.Equal("M", CStr(TestDb.Query("SELECT RtnStatus FROM BRS_tOWClrEntrydtl WHERE OWClrDtlID = 'D1'").Rows(0)(0)))
-        Assert.Equal("P", CStr(TestDb.Query("SELECT Status FROM SAM_tUnAuth").Rows(0)(0)))
+        Assert.Equal("M", TestDb.Scalar("SELECT RtnStatus FROM BRS_tOWClrEntrydtl WHERE OWClrDtlID = 'D1'"))
+        Assert.Equal("P", TestDb.Scalar("SELECT Status FROM SAM_tUnAuth"))
     End Sub
 
     <Fact>
@@ -190,7 +164,7 @@ Public Class ClearingTests
         TestDb.Exec("UPDATE SAM_tUnAuth SET Status = @p0", strUnaStatus)
         Dim strRet() As String = Screen().FnSetToDB(strReq, False)
         Assert.Equal(strCode, Codes(strRet(1)))
-        Assert.Equal("M", CStr(TestDb.Query("SELECT RtnStatus FROM BRS_tOWClrEntrydtl WHERE OWClrDtlID = 'D1'").Rows(0)(0)))
+        Assert.Equal("M", TestDb.Scalar("SELECT RtnStatus FROM BRS_tOWClrEntrydtl WHERE OWClrDtlID = 'D1'"))
         Assert.Equal(0, TestDb.Query("SELECT * FROM BRS_tClrLdgr").Rows.Count)
     End Sub
 
@@ -209,7 +183,7 @@ Public Class ClearingTests
         Dim strRet() As String = Screen().FnSetToDB(ApproveReq("CHECKER"), False)
         Assert.Equal("0", strRet(0))
         Assert.Equal("E001", Codes(strRet(1)))
-        Assert.Equal("P", CStr(TestDb.Query("SELECT Status FROM SAM_tUnAuth").Rows(0)(0)))
+        Assert.Equal("P", TestDb.Scalar("SELECT Status FROM SAM_tUnAuth"))
         Assert.Equal(0, TestDb.Query("SELECT * FROM BRS_tClrLdgr").Rows.Count)
     End Sub
 End Class

@@ -10,7 +10,7 @@ Public Class ECSTests
     End Function
 
     ' Branch 001 has two salary records on 2026-12-15 and one on the 16th; branch 002 has none.
-    Private Sub Seed()
+    Public Sub New()
         TestDb.Fresh()
         TestDb.Exec("INSERT INTO BRS_tBillsReceivDet (BRDID, BrID, BRSPrdId, BRSAcctID, InstrNo, InstrDepDt, InstrAmt, Status) VALUES " &
                     "('E1','001','SAL','A1','1','2026-12-15','1000.50','0'), ('E2','001','SAL','A2','2','2026-12-15','2000','0'), ('E3','001','SAL','A3','3','2026-12-16','700','0')")
@@ -35,7 +35,6 @@ Public Class ECSTests
 
     <Fact>
     Public Sub FetchM_ListsRecordsOfTheValueDateWithTotalAndCount()
-        Seed()
         Dim strRet() As String = Screen().FnFetchFrmDB(Req("M"), False)
         Assert.Equal("-1", strRet(0))
         Assert.Equal("3000.5", Col(strRet(1), "BRS_tBillsReceivDet", "TotAmt"))
@@ -47,7 +46,6 @@ Public Class ECSTests
 
     <Fact>
     Public Sub FetchM_BranchWithoutRecordsAnswersV017()
-        Seed()
         Dim strRet() As String = Screen().FnFetchFrmDB(Req("M", "002"), False)
         Assert.Equal("0", strRet(0))
         Assert.Equal("V017", Codes(strRet(1)))
@@ -55,7 +53,6 @@ Public Class ECSTests
 
     <Fact>
     Public Sub SaveMC_AsksToConfirmThenUpdatesTheBranchsRecords()
-        Seed()
         Dim strAsk() As String = Screen().FnSetToDB(Req("MC"), False)
         Assert.Equal("0", strAsk(0))
         Assert.Equal("P002", Codes(strAsk(1)))
@@ -69,7 +66,6 @@ Public Class ECSTests
 
     <Fact>
     Public Sub SaveMC_NothingToUpdateAnswersP037()
-        Seed()
         Dim strRet() As String = Screen().FnSetToDB(Req("MC", "002"), True)
         Assert.Equal("0", strRet(0))
         Assert.Equal("P037", Codes(strRet(1)))
@@ -77,7 +73,6 @@ Public Class ECSTests
 
     <Fact>
     Public Sub SaveMC_RejectedValueDateAnswersV002BeforeAnyPrompt()
-        Seed()
         Dim strValueDate As String = "2026-02-30"
         TestDb.Exec("UPDATE BRS_tBillsReceivDet SET InstrDepDt = @p0", strValueDate)
         Dim strRet() As String = Screen().FnSetToDB(Req("MC", "001", strValueDate), True)
@@ -89,7 +84,6 @@ Public Class ECSTests
 
     <Fact>
     Public Sub RtnListItem_ReturnsThePurposesItems()
-        Seed()
         TestDb.Exec("INSERT INTO SAM_tListItem (Purpose, ItemCode, ItemDesc) VALUES ('ECSPURPOSE','SAL','Salary credit')")
         Assert.Contains("<ItemCode>SAL</ItemCode>", Screen().FnRtnListItem("ECSPURPOSE", Req("N")))
     End Sub

@@ -34,4 +34,50 @@ Public Module TestDb
         xd.LoadXml(strResponse)
         Return String.Join(",", xd.SelectNodes("//ERRMSG/MSG").Cast(Of XmlElement)().Select(Function(x) x.GetAttribute("CODE")))
     End Function
+
+    ''' <summary>The first column of the first row of a query, as text.</summary>
+    Public Function Scalar(ByVal strSql As String, ByVal ParamArray Args() As Object) As String
+        Return Convert.ToString(Query(strSql, Args).Rows(0)(0))
+    End Function
+
+    ''' <summary>A new screen object (type name below WELNONO), as the host makes one per request.</summary>
+    Public Function NewScreen(ByVal strType As String) As Object
+        Dim objScreen As Object = Activator.CreateInstance(GetType(DAComCon).Assembly.GetType("WELNONO." & strType, True))
+        objScreen.ScrXmlSchema = ""
+        objScreen.ScrXmlCaption = ""
+        Return objScreen
+    End Function
+
+    ''' <summary>An XSD of the DETAIL block: "Table:col,col;Table:col", every column a string attribute.</summary>
+    Public Function Xsd(ByVal strSpec As String) As String
+        Dim sb As New Text.StringBuilder("<xs:schema id=""DETAIL"" xmlns:xs=""http://www.w3.org/2001/XMLSchema"" xmlns:msdata=""urn:schemas-microsoft-com:xml-msdata""><xs:element name=""DETAIL"" msdata:IsDataSet=""true""><xs:complexType><xs:choice minOccurs=""0"" maxOccurs=""unbounded"">")
+        For Each strTbl As String In strSpec.Split(";"c)
+            Dim arr() As String = strTbl.Split(":"c)
+            sb.Append("<xs:element name=""" & arr(0) & """><xs:complexType>")
+            For Each strCol As String In arr(1).Split(","c)
+                sb.Append("<xs:attribute name=""" & strCol & """ type=""xs:string""/>")
+            Next
+            sb.Append("</xs:complexType></xs:element>")
+        Next
+        Return sb.Append("</xs:choice></xs:complexType></xs:element></xs:schema>").ToString()
+    End Function
+
+    Public Const TaskRow As String = "<TBLOMTASK CTLID="""" ENABLE="""" VISIBLE="""" READONLY="""" ROWHIDE="""" CLEARCTL="""" FOCUSTOCTRL="""" />"
+
+    Public Function Esc(ByVal strXml As String) As String
+        Return Net.WebUtility.HtmlEncode(strXml)
+    End Function
+
+    ''' <summary>The value of a column of the first row of a table in a response.</summary>
+    Public Function Col(ByVal strResponse As String, ByVal strTable As String, ByVal strCol As String) As String
+        Dim xd As New XmlDocument
+        xd.LoadXml(strResponse)
+        Return CType(xd.SelectSingleNode("//DETAIL/" & strTable), XmlElement).GetAttribute(strCol)
+    End Function
+
+    ''' <summary>The rows of a grid column of TBLCONTROL in a response (none when it is empty).</summary>
+    Public Function GridOf(ByVal strResponse As String, Optional ByVal strGridCol As String = "DataGrid1") As DataTable
+        Dim ds As DataSet = New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(Col(strResponse, "TBLCONTROL", strGridCol))
+        Return If(ds.Tables.Count = 0, New DataTable(), ds.Tables(0))
+    End Function
 End Module
