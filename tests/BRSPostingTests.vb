@@ -23,14 +23,15 @@ Public Class BRSPostingTests
 
     Private Shared intCall As Integer
 
+    Public Sub New()
+        TestDb.Fresh()
+        TestDb.Exec(Seed)
+    End Sub
+
     Public Shared ReadOnly Screens As New TheoryData(Of String) From {"OM_BRSPosting", "OM_BRSPosting_BRS", "OM_BRSPosting_CCC"}
 
-    ' A new screen object per call, as the host makes one per request.
     Private Shared Function Screen(ByVal strName As String) As Object
-        Dim objScreen As Object = Activator.CreateInstance(GetType(WELNONO.OM_BRS.OM_BRSPosting).Assembly.GetType("WELNONO.OM_BRS." & strName, True))
-        objScreen.ScrXmlSchema = ""
-        objScreen.ScrXmlCaption = ""
-        Return objScreen
+        Return TestDb.NewScreen("OM_BRS." & strName)
     End Function
 
     ' The screen's request; every call gets its own time, so its own connection key.
@@ -39,61 +40,41 @@ Public Class BRSPostingTests
         Dim strMulti As String = ""
         If strPicked <> "" Then strMulti = "<NewDataSet>" & String.Concat(strPicked.Split(","c).Select(Function(b) "<Table Brdid=""" & b & """ />")) & "</NewDataSet>"
         Dim strDetail As String = "<BRS_tBillsReceivDet BrID=""001"" BRSPrdId=""BRS1"" BRSAcctID=""" & strAcct & """ InstrDepDt=""2026-12-15"" />" &
-            "<TBLCONTROL OprBrID=""001"" Multiselect=""" & Net.WebUtility.HtmlEncode(strMulti) & """ GrdStatUpd_GrdXml=""" & Net.WebUtility.HtmlEncode(strGrid) & """ />" &
+            "<TBLCONTROL OprBrID=""001"" Multiselect=""" & Esc(strMulti) & """ GrdStatUpd_GrdXml=""" & Esc(strGrid) & """ />" &
             "<TBLCONTROLDEF HDU_PK_ID="""" />"
         Return TestDb.Request(strOprtn, "BRSMPost", strDetail, "U1", "001", "2026-12-15", "2026-12-15 10:" & intCall.ToString("00000"))
-    End Function
-
-    Private Shared Function Fresh() As Integer
-        TestDb.Fresh()
-        TestDb.Exec(Seed)
-        Return 0
-    End Function
-
-    ' A value of the first row of a table of the returned screen.
-    Private Shared Function Field(ByVal strXml As String, ByVal strTable As String, ByVal strCol As String) As String
-        Dim xd As New XmlDocument
-        xd.LoadXml(strXml)
-        Return CType(xd.SelectSingleNode("//DETAIL/" & strTable), XmlElement).GetAttribute(strCol)
     End Function
 
     ' The grid the UI event builds for the picked cheques.
     Private Shared Function LoadGrid(ByVal strName As String, ByVal strPicked As String) As String
         Dim StrRet() As String = Screen(strName).FnCallFrmUIEvent(Req("N", "BRSPOOL", strPicked), "Multiselect", "onchange", False)
         Assert.Equal("-1", StrRet(0))
-        Return Field(StrRet(1), "TBLCONTROL", "GrdStatUpd_GrdXml")
+        Return Col(StrRet(1), "TBLCONTROL", "GrdStatUpd_GrdXml")
     End Function
 
     Private Shared Function Post(ByVal strName As String, ByVal strPicked As String) As String()
         Return Screen(strName).FnSetToDB(Req("E", "BRSPOOL", strPicked, LoadGrid(strName, strPicked)), False)
     End Function
 
-    Private Shared Function Scalar(ByVal strSql As String) As String
-        Return CStr(TestDb.Query(strSql).Rows(0)(0))
-    End Function
-
     <Theory, MemberData(NameOf(Screens))>
     Public Sub InitPage_FillsBranchFromUser(ByVal strName As String)
-        Fresh()
         Dim StrRet() As String = Screen(strName).FnInitPage(Req("N", ""), False)
         Assert.Equal("-1", StrRet(0))
-        Assert.Equal("001", Field(StrRet(1), "BRS_tBillsReceivDet", "BrID"))
-        Assert.Equal("001", Field(StrRet(1), "TBLCONTROL", "OprBrID"))
+        Assert.Equal("001", Col(StrRet(1), "BRS_tBillsReceivDet", "BrID"))
+        Assert.Equal("001", Col(StrRet(1), "TBLCONTROL", "OprBrID"))
     End Sub
 
     <Theory, MemberData(NameOf(Screens))>
     Public Sub FetchN_AccountWithPendingCheques_ReturnsScreen(ByVal strName As String)
-        Fresh()
         Dim StrRet() As String = Screen(strName).FnFetchFrmDB(Req("N", "BRSPOOL"), False)
         Assert.Equal("-1", StrRet(0))
         Assert.Equal("", TestDb.Codes(StrRet(1)))
-        Assert.Equal("BRSPOOL", Field(StrRet(1), "BRS_tBillsReceivDet", "BRSAcctID"))
+        Assert.Equal("BRSPOOL", Col(StrRet(1), "BRS_tBillsReceivDet", "BRSAcctID"))
     End Sub
 
     ' Posted or other accounts' cheques do not count: the status check fails with V002.
     <Theory, MemberData(NameOf(Screens))>
     Public Sub FetchN_NoChequePendingRealisation_AnswersV002(ByVal strName As String)
-        Fresh()
         TestDb.Exec("UPDATE BRS_tBillsReceivDet SET InstrStat = 'Posted'")
         Dim StrRet() As String = Screen(strName).FnFetchFrmDB(Req("N", "BRSPOOL"), False)
         Assert.Equal("1", StrRet(0))
@@ -104,7 +85,6 @@ Public Class BRSPostingTests
     ' The picked cheques still pending come back as grid rows, each carrying its own accounts.
     <Theory, MemberData(NameOf(Screens))>
     Public Sub UIEvent_LoadsPickedPendingChequesWithTheirAccounts(ByVal strName As String)
-        Fresh()
         Dim ds As DataSet = New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(LoadGrid(strName, "1,2,3"))
         Assert.Equal({"CHQ1", "CHQ2"}, ds.Tables("ITEMDET").Rows.Cast(Of DataRow).Select(Function(r) CStr(r("InstrNo"))).ToArray())
         Dim dsAcct As DataSet = New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(CStr(ds.Tables("ITEMDET").Rows(1)("hdnaccdet")))
@@ -114,58 +94,53 @@ Public Class BRSPostingTests
     ' A picked cheque no longer pending is looked up among the unauthorised records by its BRDID.
     <Theory, MemberData(NameOf(Screens))>
     Public Sub UIEvent_NoPickedChequePending_LoadsItsUnauthorisedRecord(ByVal strName As String)
-        Fresh()
         Dim strStored As String = Req("N", "STORED")
         TestDb.Exec("INSERT INTO SAM_tUnAuth (MnuId, KeyVal, BrId, ScrXML, MakerId, Status) VALUES ('BRSMPost','3','001',@p0,'U2','P')",
                     strStored.Substring(strStored.IndexOf("<DETAIL>")).Replace("<ERRMSG /></WELNONO>", ""))
         Dim StrRet() As String = Screen(strName).FnCallFrmUIEvent(Req("N", "BRSPOOL", "3"), "Multiselect", "onchange", False)
         Assert.Equal("-1", StrRet(0))
-        Assert.Equal("STORED", Field(StrRet(1), "BRS_tBillsReceivDet", "BRSAcctID"))
+        Assert.Equal("STORED", Col(StrRet(1), "BRS_tBillsReceivDet", "BRSAcctID"))
     End Sub
 
     ' Both cheques post every account of their own (cheque 2 into S101 and S102) once, with the
     ' reference in P023, their status is Posted and the screen is cleared.
     <Theory, MemberData(NameOf(Screens))>
     Public Sub SetToDB_E_PostsEachChequeIntoItsAccounts(ByVal strName As String)
-        Fresh()
         Dim StrRet() As String = Post(strName, "1,2")
         Assert.Equal("-1", StrRet(0))
         Assert.Equal("P020,P023", TestDb.Codes(StrRet(1)))
-        Assert.Equal("S100,S101,S102", Scalar("SELECT group_concat(AcctID) FROM (SELECT AcctID FROM SAM_tLdgrHdr WHERE AcctID LIKE 'S%' ORDER BY AcctID)"))
-        Assert.Equal("3", Scalar("SELECT COUNT(*) FROM SAM_tLdgrHdr WHERE AcctID = 'BRSPOOL'"))
-        Assert.Equal("1=Posted,2=Posted", Scalar("SELECT group_concat(BRDID || '=' || InstrStat) FROM BRS_tBillsReceivDet WHERE BRDID IN ('1','2')"))
-        Assert.Equal("", Field(StrRet(1), "BRS_tBillsReceivDet", "BRSAcctID"))
-        Assert.Contains("Posting reference: " & Scalar("SELECT MAX(PostRef) FROM SAM_tLdgrHdr"), StrRet(1))
+        Assert.Equal("S100,S101,S102", TestDb.Scalar("SELECT group_concat(AcctID) FROM (SELECT AcctID FROM SAM_tLdgrHdr WHERE AcctID LIKE 'S%' ORDER BY AcctID)"))
+        Assert.Equal("3", TestDb.Scalar("SELECT COUNT(*) FROM SAM_tLdgrHdr WHERE AcctID = 'BRSPOOL'"))
+        Assert.Equal("1=Posted,2=Posted", TestDb.Scalar("SELECT group_concat(BRDID || '=' || InstrStat) FROM BRS_tBillsReceivDet WHERE BRDID IN ('1','2')"))
+        Assert.Equal("", Col(StrRet(1), "BRS_tBillsReceivDet", "BRSAcctID"))
+        Assert.Contains("Posting reference: " & TestDb.Scalar("SELECT MAX(PostRef) FROM SAM_tLdgrHdr"), StrRet(1))
     End Sub
 
     ' Cheque 4 cannot form its ledger (no GL head): it is listed in P037 and left pending, while
     ' cheque 1 posts.
     <Theory, MemberData(NameOf(Screens))>
     Public Sub SetToDB_E_FailingChequeListedOthersPosted(ByVal strName As String)
-        Fresh()
         Dim StrRet() As String = Post(strName, "1,4")
         Assert.Equal("P020,P023,P037", TestDb.Codes(StrRet(1)))
         Assert.Contains("CHQ4", StrRet(1))
-        Assert.Equal("1=Posted,4=R", Scalar("SELECT group_concat(BRDID || '=' || InstrStat) FROM BRS_tBillsReceivDet WHERE BRDID IN ('1','4')"))
-        Assert.Equal("0", Scalar("SELECT COUNT(*) FROM SAM_tLdgrHdr WHERE AcctID = 'S200'"))
+        Assert.Equal("1=Posted,4=R", TestDb.Scalar("SELECT group_concat(BRDID || '=' || InstrStat) FROM BRS_tBillsReceivDet WHERE BRDID IN ('1','4')"))
+        Assert.Equal("0", TestDb.Scalar("SELECT COUNT(*) FROM SAM_tLdgrHdr WHERE AcctID = 'S200'"))
     End Sub
 
     ' The ledger of the last cheque is refused (empty GL head): the whole batch is rolled back,
     ' nothing is posted, the answer is not -1 and the cheque is listed.
     <Theory, MemberData(NameOf(Screens))>
     Public Sub SetToDB_E_RefusedLastPostingRollsBackBatch(ByVal strName As String)
-        Fresh()
         TestDb.Exec("INSERT INTO SAM_tOprGLHead VALUES ('BRCR','BCHK','Bills cheque','SB9',1,'1','Deposit','','Old savings','C')")
         Dim StrRet() As String = Post(strName, "1,4")
         Assert.NotEqual("-1", StrRet(0))
         Assert.Equal("E501,P037", TestDb.Codes(StrRet(1)))
-        Assert.Equal("0", Scalar("SELECT COUNT(*) FROM SAM_tLdgrHdr"))
-        Assert.Equal("0", Scalar("SELECT COUNT(*) FROM BRS_tBillsReceivDet WHERE InstrStat = 'Posted' AND BRDID <> '3'"))
+        Assert.Equal("0", TestDb.Scalar("SELECT COUNT(*) FROM SAM_tLdgrHdr"))
+        Assert.Equal("0", TestDb.Scalar("SELECT COUNT(*) FROM BRS_tBillsReceivDet WHERE InstrStat = 'Posted' AND BRDID <> '3'"))
     End Sub
 
     <Theory, MemberData(NameOf(Screens))>
     Public Sub RtnListItem_ReturnsThePurposeItems(ByVal strName As String)
-        Fresh()
         TestDb.Exec("INSERT INTO SAM_tListItem (Purpose, ItemCode, ItemDesc, SortOrder) VALUES ('INSTRSTAT','R','Realised',1),('INSTRSTAT','D','Dishonoured',2)")
         Dim strXml As String = Screen(strName).FnRtnListItem("INSTRSTAT", Req("N", ""))
         Assert.Contains("<ItemCode>R</ItemCode>", strXml)
