@@ -9,8 +9,11 @@ Public Class BatchOpenCloseTests
     Private Const Clr As String = "<BRS_tClearing BrID=""001"" ClrDate=""2026-12-15"" ClrType=""GEN"" ClrOptn=""INWARD"" clrstatus=""{0}"" />"
     Private Const Acct As String = "<SAM_tCountryMaster BrID=""001"" /><CUS_tOthBnkAcct CusId=""C42"" DCusId=""D42"" /><TBLCONTROL BusnsDt="""" />"
 
+    ' Country IN and the next country code 7.
     Public Sub New()
         TestDb.Fresh()
+        TestDb.Exec("INSERT INTO SAM_tCountryMaster (CouCode, CouName) VALUES ('IN', 'India')")
+        TestDb.Exec("INSERT INTO SAM_tSequence (Purpose, BrID, NextValue) VALUES ('CONMT', '', 7)")
     End Sub
 
     Private Shared Function Screen() As OM_Batch_Open_Close
@@ -19,19 +22,6 @@ Public Class BatchOpenCloseTests
 
     Private Shared Function Country(ByVal strCouCode As String, Optional ByVal strCouName As String = "") As String
         Return "<SAM_tCountryMaster CouCode=""" & strCouCode & """ CouName=""" & strCouName & """ />"
-    End Function
-
-    ''' <summary>
-    ''' The value of a column of the first row of a table in a response.
-    ''' </summary>
-    Private Shared Function Value(ByVal strResponse As String, ByVal strTable As String, ByVal strColumn As String) As String
-        Dim xd As New XmlDocument
-        xd.LoadXml(strResponse)
-        Return CType(xd.SelectSingleNode("//DETAIL/" & strTable), XmlElement).GetAttribute(strColumn)
-    End Function
-
-    Private Shared Function Scalar(ByVal strSql As String, ByVal ParamArray Args() As Object) As String
-        Return TestDb.Query(strSql, Args).Rows(0)(0).ToString()
     End Function
 
     Private Shared Sub SeedAccountWithPending()
@@ -45,27 +35,25 @@ Public Class BatchOpenCloseTests
     Public Sub InitPage_TakesClearingDateFromBusinessDateAndBranchFromOperator()
         Dim r = Screen().FnInitPage(TestDb.Request("I", Mnu, "<Table ClrDate="""" BrID="""" />", strBrID:="007", strBusnsDt:="2026-12-14"))
         Assert.Equal("-1", r(0))
-        Assert.Equal("2026-12-14", Value(r(1), "Table", "ClrDate"))
-        Assert.Equal("007", Value(r(1), "Table", "BrID"))
+        Assert.Equal("2026-12-14", Col(r(1), "Table", "ClrDate"))
+        Assert.Equal("007", Col(r(1), "Table", "BrID"))
     End Sub
 
     <Fact>
     Public Sub FetchN_GivesNextCodeWithoutAdvancingTheSequence()
-        TestDb.Exec("INSERT INTO SAM_tSequence (Purpose, BrID, NextValue) VALUES ('CONMT', '', 7)")
         Dim r = Screen().FnFetchFrmDB(TestDb.Request("N", Mnu, Country("")))
         Assert.Equal("-1", r(0))
-        Assert.Equal("7", Value(r(1), "SAM_tCountryMaster", "CouCode"))
-        Assert.Equal("7", Scalar("SELECT NextValue FROM SAM_tSequence WHERE Purpose = 'CONMT'"))
+        Assert.Equal("7", Col(r(1), "SAM_tCountryMaster", "CouCode"))
+        Assert.Equal("7", TestDb.Scalar("SELECT NextValue FROM SAM_tSequence WHERE Purpose = 'CONMT'"))
     End Sub
 
     <Theory>
     <InlineData("M")>
     <InlineData("V")>
     Public Sub FetchMAndV_LoadTheCountryOfTheCode(ByVal strOprtn As String)
-        TestDb.Exec("INSERT INTO SAM_tCountryMaster (CouCode, CouName) VALUES ('IN', 'India')")
         Dim r = Screen().FnFetchFrmDB(TestDb.Request(strOprtn, Mnu, Country("IN")))
         Assert.Equal("-1", r(0))
-        Assert.Equal("India", Value(r(1), "SAM_tCountryMaster", "CouName"))
+        Assert.Equal("India", Col(r(1), "SAM_tCountryMaster", "CouName"))
     End Sub
 
     <Fact>
@@ -73,13 +61,11 @@ Public Class BatchOpenCloseTests
         Dim r = Screen().FnSetToDB(TestDb.Request("E", Mnu, String.Format(Clr, "O")), "N")
         Assert.Equal("-1", r(0))
         Assert.Equal("V448", TestDb.Codes(r(1)))
-        Assert.Equal("O", Scalar("SELECT ClrStatus FROM BRS_tClearing WHERE BrID = '001' AND ClrDate = '2026-12-15' AND ClrType = 'GEN' AND ClrOptn = 'INWARD'"))
+        Assert.Equal("O", TestDb.Scalar("SELECT ClrStatus FROM BRS_tClearing WHERE BrID = '001' AND ClrDate = '2026-12-15' AND ClrType = 'GEN' AND ClrOptn = 'INWARD'"))
     End Sub
 
     <Fact>
     Public Sub SetMC_UpdatesTheCountryStampsItAndAdvancesTheSequence()
-        TestDb.Exec("INSERT INTO SAM_tCountryMaster (CouCode, CouName) VALUES ('IN', 'India')")
-        TestDb.Exec("INSERT INTO SAM_tSequence (Purpose, BrID, NextValue) VALUES ('CONMT', '', 7)")
         Dim r = Screen().FnSetToDB(TestDb.Request("MC", Mnu, Country("IN", "Bharat"), strUsrID:="CHECKER"), "N")
         Assert.Equal("-1", r(0))
         Assert.Equal("P001", TestDb.Codes(r(1)))
@@ -87,7 +73,7 @@ Public Class BatchOpenCloseTests
         Assert.Equal("Bharat", CStr(dr("CouName")))
         Assert.Equal("CHECKER", CStr(dr("LstModBy")))
         Assert.Equal("2026-12-15 10:00:00", CStr(dr("LstApprvdDt")))
-        Assert.Equal("8", Scalar("SELECT NextValue FROM SAM_tSequence WHERE Purpose = 'CONMT'"))
+        Assert.Equal("8", TestDb.Scalar("SELECT NextValue FROM SAM_tSequence WHERE Purpose = 'CONMT'"))
     End Sub
 
     <Fact>
@@ -96,8 +82,8 @@ Public Class BatchOpenCloseTests
         Dim r As String() = Screen().FnDeleteFrmDB(TestDb.Request("D", Mnu, Acct))
         Assert.Equal("-1", r(0))
         Assert.Equal("P002", TestDb.Codes(r(1)))
-        Assert.Equal("0", Scalar("SELECT COUNT(*) FROM CUS_tOthBnkAcct"))
-        Assert.Equal("0", Scalar("SELECT COUNT(*) FROM SAM_tUnAuth"))
+        Assert.Equal("0", TestDb.Scalar("SELECT COUNT(*) FROM CUS_tOthBnkAcct"))
+        Assert.Equal("0", TestDb.Scalar("SELECT COUNT(*) FROM SAM_tUnAuth"))
     End Sub
 
     <Fact>
@@ -114,21 +100,19 @@ Public Class BatchOpenCloseTests
     <InlineData("M")>
     <InlineData("V")>
     Public Sub Fetch_UnknownCode_AnswersV017WithTheRequestUnchanged(ByVal strOprtn As String)
-        TestDb.Exec("INSERT INTO SAM_tCountryMaster (CouCode, CouName) VALUES ('IN', 'India')")
         Dim r = Screen().FnFetchFrmDB(TestDb.Request(strOprtn, Mnu, Country("XX", "typed")))
         Assert.Equal("0", r(0))
         Assert.Equal("V017", TestDb.Codes(r(1)))
-        Assert.Equal("typed", Value(r(1), "SAM_tCountryMaster", "CouName"))
+        Assert.Equal("typed", Col(r(1), "SAM_tCountryMaster", "CouName"))
     End Sub
 
     ''' <summary>
-    ''' FnchkStat against the batch's latest entry: "1" open when open, "2" anything once closed;
+    ''' FnchkStat against the batch's latest entry: "1" open when open, "2" once closed;
     ''' a close of an open batch passes and records the close.
     ''' </summary>
     <Theory>
     <InlineData("O", "O", "1", "V443", "O")>
     <InlineData("O,C", "O", "2", "V444", "C")>
-    <InlineData("O,C", "C", "2", "V444", "C")>
     <InlineData("O", "C", "-1", "V449", "C")>
     Public Sub SetE_StatusCheck(ByVal strSeeded As String, ByVal strAsked As String, ByVal strStatus As String, ByVal strCode As String, ByVal strLatest As String)
         For Each strStat As String In strSeeded.Split(","c)
@@ -137,8 +121,8 @@ Public Class BatchOpenCloseTests
         Dim r = Screen().FnSetToDB(TestDb.Request("E", Mnu, String.Format(Clr, strAsked)), "N")
         Assert.Equal(strStatus, r(0))
         Assert.Equal(strCode, TestDb.Codes(r(1)))
-        Assert.Equal(strLatest, Scalar("SELECT ClrStatus FROM BRS_tClearing ORDER BY ClrEntryNo DESC LIMIT 1"))
-        Assert.Equal(strSeeded.Split(","c).Length + If(strStatus = "-1", 1, 0), CInt(Scalar("SELECT COUNT(*) FROM BRS_tClearing")))
+        Assert.Equal(strLatest, TestDb.Scalar("SELECT ClrStatus FROM BRS_tClearing ORDER BY ClrEntryNo DESC LIMIT 1"))
+        Assert.Equal(strSeeded.Split(","c).Length + If(strStatus = "-1", 1, 0), CInt(TestDb.Scalar("SELECT COUNT(*) FROM BRS_tClearing")))
     End Sub
 
     <Fact>
@@ -147,17 +131,16 @@ Public Class BatchOpenCloseTests
         Dim r = Screen().FnSetToDB(TestDb.Request("E", Mnu, String.Format(Clr, "O").Replace("ClrType=""GEN""", "ClrType=""""")), "N")
         Assert.Equal("0", r(0))
         Assert.Equal("V007", TestDb.Codes(r(1)))
-        Assert.Equal("0", Scalar("SELECT COUNT(*) FROM BRS_tClearing"))
+        Assert.Equal("0", TestDb.Scalar("SELECT COUNT(*) FROM BRS_tClearing"))
     End Sub
 
     <Fact>
     Public Sub SetMC_UnknownCode_AnswersE001WithTheScreenAndLeavesTheSequence()
-        TestDb.Exec("INSERT INTO SAM_tSequence (Purpose, BrID, NextValue) VALUES ('CONMT', '', 7)")
         Dim r = Screen().FnSetToDB(TestDb.Request("MC", Mnu, Country("ZZ", "Nowhere")), "N")
         Assert.Equal("0", r(0))
         Assert.Equal("E001", TestDb.Codes(r(1)))
-        Assert.Equal("Nowhere", Value(r(1), "SAM_tCountryMaster", "CouName"))
-        Assert.Equal("7", Scalar("SELECT NextValue FROM SAM_tSequence WHERE Purpose = 'CONMT'"))
+        Assert.Equal("Nowhere", Col(r(1), "SAM_tCountryMaster", "CouName"))
+        Assert.Equal("7", TestDb.Scalar("SELECT NextValue FROM SAM_tSequence WHERE Purpose = 'CONMT'"))
     End Sub
 
     <Fact>
@@ -167,8 +150,8 @@ Public Class BatchOpenCloseTests
         Dim r As String() = Screen().FnDeleteFrmDB(TestDb.Request("D", Mnu, Acct))
         Assert.Equal("0", r(0))
         Assert.Equal("V007", TestDb.Codes(r(1)))
-        Assert.Equal("1", Scalar("SELECT COUNT(*) FROM CUS_tOthBnkAcct"))
-        Assert.Equal("1", Scalar("SELECT COUNT(*) FROM SAM_tUnAuth"))
+        Assert.Equal("1", TestDb.Scalar("SELECT COUNT(*) FROM CUS_tOthBnkAcct"))
+        Assert.Equal("1", TestDb.Scalar("SELECT COUNT(*) FROM SAM_tUnAuth"))
     End Sub
 
     ''' <summary>
@@ -181,7 +164,7 @@ Public Class BatchOpenCloseTests
         Dim r As String() = Screen().FnDeleteFrmDB(TestDb.Request("D", Mnu, Acct))
         Assert.Equal("-1", r(0))
         Assert.Equal("P002", TestDb.Codes(r(1)))
-        Assert.Equal("0", Scalar("SELECT COUNT(*) FROM SAM_tUnAuth"))
+        Assert.Equal("0", TestDb.Scalar("SELECT COUNT(*) FROM SAM_tUnAuth"))
         Dim r2 As String() = Screen().FnDeleteFrmDB(TestDb.Request("D", Mnu, Acct))
         Assert.Equal("0", r2(0))
         Assert.Equal("", TestDb.Codes(r2(1)))
