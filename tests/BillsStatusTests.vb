@@ -20,17 +20,10 @@ Public Class BillsStatusTests
 
     ' ---- requests ----
 
-    Private Shared Function Screen(ByVal strName As String) As Object
-        Dim objScreen As Object = Activator.CreateInstance(GetType(TTDataAccess.FRW.TTDataAccess.DAComCon).Assembly.GetType("WELNONO." & strName, True))
-        objScreen.ScrXmlSchema = ""
-        objScreen.ScrXmlCaption = ""
-        Return objScreen
-    End Function
-
     Private Shared Function Row(ByVal strTag As String, ByVal ParamArray Cols() As String) As String
         Dim sb As New Text.StringBuilder("<" & strTag)
         For i As Integer = 0 To Cols.Length - 1 Step 2
-            sb.Append(" " & Cols(i) & "=""" & Security.SecurityElement.Escape(Cols(i + 1)) & """")
+            sb.Append(" " & Cols(i) & "=""" & Esc(Cols(i + 1)) & """")
         Next
         Return sb.Append(" />").ToString()
     End Function
@@ -70,7 +63,7 @@ Public Class BillsStatusTests
     ''' the tests reuse theirs, so the test closes it.
     ''' </summary>
     Private Shared Function UIEvent(ByVal strScreen As String, ByVal strDetail As String) As String()
-        Dim r As String() = Screen(strScreen).FnCallFrmUIEvent(TestDb.Request("E", Mnu(strScreen), strDetail), "Multiselect", "change", False)
+        Dim r As String() = NewScreen(strScreen).FnCallFrmUIEvent(TestDb.Request("E", Mnu(strScreen), strDetail), "Multiselect", "change", False)
         Call New TTDataAccess.FRW.TTDataAccess.DAComCon().FuncCloseConnection("MAKER" & Mnu(strScreen) & "2026-12-15 10:00:00")
         Return r
     End Function
@@ -81,17 +74,21 @@ Public Class BillsStatusTests
 
     ''' <summary>FnSetToDB as the host calls it after the user confirmed.</summary>
     Private Shared Function SetToDB(ByVal strScreen As String, ByVal strOprtn As String, ByVal strDetail As String, Optional ByVal strUsr As String = "MAKER") As String()
-        Return Screen(strScreen).FnSetToDB(TestDb.Request(strOprtn, Mnu(strScreen), strDetail, strUsr), True)
+        Return NewScreen(strScreen).FnSetToDB(TestDb.Request(strOprtn, Mnu(strScreen), strDetail, strUsr), True)
     End Function
 
     ''' <summary>A column of a grid held in TBLCONTROL of a response, joined over its rows.</summary>
     Private Shared Function GridCol(ByVal strResponse As String, ByVal strGridCol As String, ByVal strCol As String) As String
-        Dim xd As New XmlDocument
-        xd.LoadXml(strResponse)
-        Dim ds As DataSet = New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(CType(xd.SelectSingleNode("//DETAIL/TBLCONTROL"), XmlElement).GetAttribute(strGridCol))
-        If ds.Tables.Count = 0 Then Return ""
-        Return String.Join(",", ds.Tables(0).Rows.Cast(Of DataRow)().Select(Function(r) r(strCol).ToString()))
+        Return String.Join(",", GridOf(strResponse, strGridCol).Rows.Cast(Of DataRow)().Select(Function(r) r(strCol).ToString()))
     End Function
+
+    Private Shared Function Fetch(ByVal strScreen As String, ByVal strOprtn As String, ByVal strDetail As String, Optional ByVal strUsr As String = "MAKER") As String()
+        Return NewScreen(strScreen).FnFetchFrmDB(TestDb.Request(strOprtn, Mnu(strScreen), strDetail, strUsr), False)
+    End Function
+
+    Private Shared Sub NoChecker()
+        TestDb.Exec("INSERT INTO SAM_tMnuAuth (MnuId, AuthReqd) VALUES ('BM2', 'N')")
+    End Sub
 
     Private Shared Function Scalar(ByVal strSql As String) As String
         Dim dt As DataTable = TestDb.Query(strSql)
@@ -107,7 +104,7 @@ Public Class BillsStatusTests
     <Theory>
     <MemberData(NameOf(RecScreens))>
     Public Sub InitPage_DatesFromBusinessDateAndBranchFromOperator(ByVal strScreen As String)
-        Dim r As String() = Screen(strScreen).FnInitPage(TestDb.Request("I", "BM2", Row("BRS_tBillsReceivDet", "BrID", "") & Row("TBLCONTROL", "OpBrID", "", "TransDate", "", "UptoDate", ""), strBrID:="007", strBusnsDt:="2026-12-14"), False)
+        Dim r As String() = NewScreen(strScreen).FnInitPage(TestDb.Request("I", "BM2", Row("BRS_tBillsReceivDet", "BrID", "") & Row("TBLCONTROL", "OpBrID", "", "TransDate", "", "UptoDate", ""), strBrID:="007", strBusnsDt:="2026-12-14"), False)
         Assert.Equal("-1", r(0))
         Assert.Contains("<BRS_tBillsReceivDet BrID=""007"" />", r(1))
         Assert.Contains("OpBrID=""007"" TransDate=""2026-12-14"" UptoDate=""2026-12-14""", r(1))
@@ -115,7 +112,7 @@ Public Class BillsStatusTests
 
     <Fact>
     Public Sub InitPage_PayStatSetsTheOperatorBranch()
-        Dim r As String() = Screen(Pay).FnInitPage(TestDb.Request("I", "BM3", Row("BRS_tBillsPayableDet", "BrID", "") & Row("TBLCONTROL", "OprBrID", ""), strBrID:="007"), False)
+        Dim r As String() = NewScreen(Pay).FnInitPage(TestDb.Request("I", "BM3", Row("BRS_tBillsPayableDet", "BrID", "") & Row("TBLCONTROL", "OprBrID", ""), strBrID:="007"), False)
         Assert.Equal("-1", r(0))
         Assert.Contains("<BRS_tBillsPayableDet BrID=""007"" />", r(1))
     End Sub
@@ -123,7 +120,7 @@ Public Class BillsStatusTests
     <Theory>
     <MemberData(NameOf(RecScreens))>
     Public Sub FetchM_ListsTheAccountsBillsWaitingUpToUptoDate(ByVal strScreen As String)
-        Dim r As String() = Screen(strScreen).FnFetchFrmDB(TestDb.Request("M", "BM2", RecDetail()), False)
+        Dim r As String() = Fetch(strScreen, "M", RecDetail())
         Assert.Equal("-1", r(0))
         Assert.Equal("1,2", GridCol(r(1), "DataGrid1", "BRDID"))
     End Sub
@@ -132,8 +129,8 @@ Public Class BillsStatusTests
     <MemberData(NameOf(RecScreens))>
     Public Sub FetchVAndH_ShowRecordedStatusAndTheBillsAccounts(ByVal strScreen As String)
         TestDb.Exec("UPDATE BRS_tBillsReceivDet SET InstrStat = 'Realised', InstrStatDt = '2026-12-14' WHERE BRDID = '1'")
-        Dim rV As String() = Screen(strScreen).FnFetchFrmDB(TestDb.Request("V", "BM2", RecDetail()), False)
-        Dim rH As String() = Screen(strScreen).FnFetchFrmDB(TestDb.Request("H", "BM2", RecDetail()), False)
+        Dim rV As String() = Fetch(strScreen, "V", RecDetail())
+        Dim rH As String() = Fetch(strScreen, "H", RecDetail())
         Assert.Equal("1|Realised", String.Join("|", GridCol(rV(1), "DataGrid1", "BRDID"), GridCol(rV(1), "DataGrid1", "InstrStat")))
         Assert.Equal("-1", rH(0))
         Assert.Contains("SB10", GridCol(rH(1), "DataGrid1", "hdnaccdet"))
@@ -142,8 +139,8 @@ Public Class BillsStatusTests
     <Fact>
     Public Sub FetchVAndH_PayStat()
         TestDb.Exec("UPDATE BRS_tBillsPayableDet SET InstrStat = 'Paid', InstrStatDt = '2026-12-14' WHERE BRDID = '11'")
-        Dim rV As String() = Screen(Pay).FnFetchFrmDB(TestDb.Request("V", "BM3", PayDetail()), False)
-        Dim rH As String() = Screen(Pay).FnFetchFrmDB(TestDb.Request("H", "BM3", PayDetail()), False)
+        Dim rV As String() = Fetch(Pay, "V", PayDetail())
+        Dim rH As String() = Fetch(Pay, "H", PayDetail())
         Assert.Contains("CA20", GridCol(rV(1), "GrdPayDet_GrdXml", "hdnaccdet"))
         Assert.Equal("11", GridCol(rH(1), "GrdPayDet_GrdXml", "BRDID"))
     End Sub
@@ -160,7 +157,7 @@ Public Class BillsStatusTests
     Public Sub EmptyResultTables_KeepTheirPlace()
         ' Bill 2 has no account link, and no status is recorded yet for the view.
         Assert.Equal("2", GridCol(UIEvent(Rec, RecDetail(strMulti:=Grid(Row("Table", "Brdid", "2", "AccountID", "A1"))))(1), "DataGrid1", "BRDID"))
-        Dim r As String() = Screen(Rec).FnFetchFrmDB(TestDb.Request("V", "BM2", RecDetail()), False)
+        Dim r As String() = Fetch(Rec, "V", RecDetail())
         Assert.Equal("-1", r(0))
         Assert.Equal("", GridCol(r(1), "DataGrid1", "BRDID"))
     End Sub
@@ -200,7 +197,7 @@ Public Class BillsStatusTests
     Public Sub FetchU_LoadsThePendingScreen(ByVal strScreen As String)
         SetToDB(strScreen, "MC", RecDetail(Grid(Bill("2", "100002", "2026-12-12", "HDFC"))))
         Dim strPK As String = Scalar("SELECT PK_ID FROM SAM_tUnAuth")
-        Dim r As String() = Screen(strScreen).FnFetchFrmDB(TestDb.Request("U", "BM2", RecDetail(strMulti:=Grid(Row("Table", "PK_ID", strPK)), strPK:=strPK), "CHECKER"), False)
+        Dim r As String() = Fetch(strScreen, "U", RecDetail(strMulti:=Grid(Row("Table", "PK_ID", strPK)), strPK:=strPK), "CHECKER")
         Assert.Equal("-1", r(0))
         Assert.Equal("100002", GridCol(r(1), "DataGrid1", "InstrNo"))
     End Sub
@@ -211,7 +208,7 @@ Public Class BillsStatusTests
         Assert.Equal("11|P", Scalar("SELECT KeyVal, Status FROM SAM_tUnAuth"))
         Assert.Equal("||N|Y", Scalar("SELECT IFNULL(InstrStat, ''), IFNULL(ColltLstApprvdBy, ''), ColltApprove, ColltSendToEdit FROM BRS_tBillsPayableDet WHERE BRDID = '11'"))
         Dim strPK As String = Scalar("SELECT PK_ID FROM SAM_tUnAuth")
-        Dim rU As String() = Screen(Pay).FnFetchFrmDB(TestDb.Request("U", "BM3", PayDetail(strMulti:=Grid(Row("Table", "PK_ID", strPK))), "CHECKER"), False)
+        Dim rU As String() = Fetch(Pay, "U", PayDetail(strMulti:=Grid(Row("Table", "PK_ID", strPK))), "CHECKER")
         Assert.Equal("200001", GridCol(rU(1), "GrdPayDet_GrdXml", "InstrNo"))
         Assert.Equal("P003", TestDb.Codes(SetToDB(Pay, "A", PayDetail(PayGrid()), "CHECKER")(1)))
         Assert.Equal("Paid|Y|CHECKER", Scalar("SELECT InstrStat, ColltApprove, ColltLstApprvdBy FROM BRS_tBillsPayableDet WHERE BRDID = '11'"))
@@ -227,15 +224,15 @@ Public Class BillsStatusTests
     <InlineData(Pay)>
     Public Sub RtnListItem_ListsThePurposesItems(ByVal strScreen As String)
         TestDb.Exec("INSERT INTO SAM_tListItem (Purpose, ItemCode, ItemDesc, SortOrder) VALUES ('INSTRSTAT', 'R', 'Realised', 1)")
-        Assert.Contains("Realised", CStr(Screen(strScreen).FnRtnListItem("INSTRSTAT", "")))
+        Assert.Contains("Realised", CStr(NewScreen(strScreen).FnRtnListItem("INSTRSTAT", "")))
     End Sub
 
     <Theory>
     <InlineData(Rec)>
     <InlineData(Pay)>
     Public Sub TaskGroup_AddsARowWithTheGivenFlags(ByVal strScreen As String)
-        Dim ds As DataSet = New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(Grid(Row("TBLOMTASK", "CTLID", "x", "ENABLE", "", "VISIBLE", "", "READONLY", "", "ROWHIDE", "", "CLEARCTL", "", "FOCUSTOCTRL", "")))
-        Screen(strScreen).FnTaskGroup(ds, "DataGrid1", "Y"c, "N"c, Chr(0), Chr(0), Chr(0), "UptoDate", True)
+        Dim ds As DataSet = New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(Grid(TaskRow))
+        NewScreen(strScreen).FnTaskGroup(ds, "DataGrid1", "Y"c, "N"c, Chr(0), Chr(0), Chr(0), "UptoDate", True)
         Assert.Equal("DataGrid1|Y|N||||UptoDate", String.Join("|", ds.Tables(0).Rows(1).ItemArray))
     End Sub
 
@@ -244,7 +241,7 @@ Public Class BillsStatusTests
     <Theory>
     <MemberData(NameOf(RecScreens))>
     Public Sub NoCheckerForTheMenu_SavePostsTheStatusAtOnce(ByVal strScreen As String)
-        TestDb.Exec("INSERT INTO SAM_tMnuAuth (MnuId, AuthReqd) VALUES ('BM2', 'N')")
+        NoChecker()
         Dim r As String() = SetToDB(strScreen, "MC", RecDetail(Grid(Bill("1", "100001"))))
         Assert.Equal("-1", r(0))
         Assert.Equal("Realised|1|MAKER", Scalar("SELECT InstrStat, Status, PostedBy FROM BRS_tBillsReceivDet WHERE BRDID = '1'"))
@@ -282,7 +279,7 @@ Public Class BillsStatusTests
 
     <Fact>
     Public Sub WithoutOverride_AsksForConfirmationAndWritesNothing()
-        Dim r As String() = Screen(Rec).FnSetToDB(TestDb.Request("MC", "BM2", RecDetail(Grid(Bill("1", "100001")))), False)
+        Dim r As String() = NewScreen(Rec).FnSetToDB(TestDb.Request("MC", "BM2", RecDetail(Grid(Bill("1", "100001")))), False)
         Assert.Equal("P002", TestDb.Codes(r(1)))
         Assert.Equal("", Scalar("SELECT * FROM SAM_tUnAuth"))
     End Sub
@@ -298,7 +295,7 @@ Public Class BillsStatusTests
     <InlineData("1", "100001", "UPDATE BRS_tBillsReceivDet SET Status = '1' WHERE BRDID = '1'", "V709")>
     <InlineData("1", "100001", "UPDATE BRS_tInstrAcctLink SET OprType = 'Repatriation' WHERE BRDID = '1'", "V716")>
     Public Sub SaveChecks_AnswerWithTheirMessage(ByVal strBRDID As String, ByVal strInstrNo As String, ByVal strSeed As String, ByVal strCode As String)
-        TestDb.Exec("INSERT INTO SAM_tMnuAuth (MnuId, AuthReqd) VALUES ('BM2', 'N')")
+        NoChecker()
         If strSeed <> "" Then TestDb.Exec(strSeed)
         Dim r As String() = SetToDB(Rec, "MC", RecDetail(Grid(Bill(strBRDID, strInstrNo))))
         Assert.Equal("0", r(0))
@@ -309,17 +306,17 @@ Public Class BillsStatusTests
 
     <Fact>
     Public Sub EmpSave_NeedsTheBillsCompany()
-        TestDb.Exec("INSERT INTO SAM_tMnuAuth (MnuId, AuthReqd) VALUES ('BM2', 'N')")
+        NoChecker()
         TestDb.Exec("UPDATE BRS_tBillsReceivDet SET CMPID = '' WHERE BRDID = '1'")
         Assert.Equal("V717", TestDb.Codes(SetToDB(Rec & "_EMP", "MC", RecDetail(Grid(Bill("1", "100001"))))(1)))
     End Sub
 
     <Theory>
-    <InlineData(Rec, "BM2")>
-    <InlineData(Pay, "BM3")>
-    Public Sub StatusCheckRule_StopsTheFetchWithItsMessage(ByVal strScreen As String, ByVal strMnu As String)
-        TestDb.Exec("INSERT INTO SAM_tBRRule (MnuId, Oprtn, RuleNo, TblName, ColName, Operator, RuleValue, MsgCode) VALUES (@p0, 'M', 1, 'TBLCONTROL', 'FromDate', '=', 'x', 'V002')", strMnu)
-        Dim r As String() = Screen(strScreen).FnFetchFrmDB(TestDb.Request("M", strMnu, If(strScreen = Pay, PayDetail(), RecDetail())), False)
+    <InlineData(Rec)>
+    <InlineData(Pay)>
+    Public Sub StatusCheckRule_StopsTheFetchWithItsMessage(ByVal strScreen As String)
+        TestDb.Exec("INSERT INTO SAM_tBRRule (MnuId, Oprtn, RuleNo, TblName, ColName, Operator, RuleValue, MsgCode) VALUES (@p0, 'M', 1, 'TBLCONTROL', 'FromDate', '=', 'x', 'V002')", Mnu(strScreen))
+        Dim r As String() = Fetch(strScreen, "M", If(strScreen = Pay, PayDetail(), RecDetail()))
         Assert.Equal("1", r(0))
         Assert.Equal("V002", TestDb.Codes(r(1)))
     End Sub
