@@ -7,19 +7,15 @@ Imports WELNONO.BRS_OM
 Public Class DepositDetailsTests
     Private Const Mnu As String = "BM4"
 
-    Private Shared Sub Seed(Optional ByVal strAuthReqd As String = "Y")
+    Public Sub New()
         TestDb.Fresh()
         TestDb.Exec("INSERT INTO BRS_tBillsReceivDet (BRDID, BrID, BRSPrdId, BRSAcctID, InstrNo, InstrDt, InstrAmt, DrawnBnk, Deposited) VALUES " &
                     "('B1','001','P1','A1','100001','2026-12-10','5000','SBI',''), ('B2','001','P1','A1','100002','2026-12-11','7000','SBI',''), " &
                     "('B3','001','P1','A1','100003','2026-12-20','9000','SBI',''), ('B4','002','P1','A1','200001','2026-12-10','1000','HDFC','')")
         TestDb.Exec("INSERT INTO BRS_tInstrAcctLink (BrID, BRDID, AcctID, PrdID, PrdType, OprtnId, OprType, AcctRealzAmt) VALUES " &
                     "('001','B1','C1','SB1','SB','1','Collection','5000'), ('001','B2','C2','SB1','SB','1','Collection','7000')")
-        TestDb.Exec("INSERT INTO SAM_tMnuAuth (MnuId, AuthReqd) VALUES (@p0, @p1)", Mnu, strAuthReqd)
+        TestDb.Exec("INSERT INTO SAM_tMnuAuth (MnuId, AuthReqd) VALUES (@p0, 'Y')", Mnu)
     End Sub
-
-    Private Shared Function Attr(ByVal strVal As String) As String
-        Return Security.SecurityElement.Escape(strVal)
-    End Function
 
     ''' <summary>A grid of ITEMDET rows, each given as "col=val;col=val".</summary>
     Private Shared Function Grid(ByVal ParamArray strRows() As String) As String
@@ -28,7 +24,7 @@ Public Class DepositDetailsTests
             sb.Append("<ITEMDET")
             For Each strPair As String In strRow.Split(";"c)
                 Dim arr() As String = strPair.Split("="c)
-                sb.Append(" " & arr(0) & "=""" & Attr(arr(1)) & """")
+                sb.Append(" " & arr(0) & "=""" & Esc(arr(1)) & """")
             Next
             sb.Append(" />")
         Next
@@ -44,26 +40,13 @@ Public Class DepositDetailsTests
         Dim arrFT() As String = (strFrmTo & "|").Split("|"c)
         Return TestDb.Request(strOprtn, Mnu,
             "<BRS_tBillsReceivDet BrID=""001"" BRSPrdId=""P1"" BRSAcctID=""A1"" FrmBrID=""" & arrFT(0) & """ ToBrID=""" & arrFT(1) & """ />" &
-            "<TBLCONTROL OpBrID="""" UptoDate=""2026-12-15"" DtOfDep=""2026-12-15"" DataGrid1=""" & Attr(strGrid) & """ GrdActDet_GrdXml=""" & Attr(strLinks) & """ Multiselect=""" & Attr(strMulti) & """ />" &
+            "<TBLCONTROL OpBrID="""" UptoDate=""2026-12-15"" DtOfDep=""2026-12-15"" DataGrid1=""" & Esc(strGrid) & """ GrdActDet_GrdXml=""" & Esc(strLinks) & """ Multiselect=""" & Esc(strMulti) & """ />" &
             "<TBLCONTROLDEF HDU_PK_ID=""" & strHdu & """ /><BRS_tInstrAcctLink BrID=""001"" BRDID=""B1"" AcctID=""C1"" />",
             strUsr, "001", "2026-12-15", If(strUsr = "MAKER", "2026-12-15 10:00:00", "2026-12-15 11:00:00"))
     End Function
 
-    ''' <summary>The DataGrid1 rows of a response.</summary>
-    Private Shared Function GridOf(ByVal strResponse As String) As DataTable
-        Dim xd As New XmlDocument
-        xd.LoadXml(strResponse)
-        Dim ds As DataSet = New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(CType(xd.SelectSingleNode("//TBLCONTROL"), XmlElement).GetAttribute("DataGrid1"))
-        Return If(ds.Tables.Count = 0, New DataTable(), ds.Tables(0))
-    End Function
-
     Private Shared Function Ids(ByVal dt As DataTable) As String
         Return String.Join(",", dt.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("BRDID"))))
-    End Function
-
-    Private Shared Function Scalar(ByVal strSql As String, ByVal ParamArray args() As Object) As String
-        Dim dt As DataTable = TestDb.Query(strSql, args)
-        Return If(dt.Rows.Count = 0, Nothing, Convert.ToString(dt.Rows(0)(0)))
     End Function
 
     Private Shared Function SaveMC(Optional ByVal objScr As Object = Nothing) As String()
@@ -75,7 +58,6 @@ Public Class DepositDetailsTests
 
     <Fact>
     Public Sub InitPage_DefaultsBranchesAndDepositDate()
-        Seed()
         Dim strRet() As String = New OM_BillsDepDetls().FnInitPage(TestDb.Request("N", Mnu, "<BRS_tBillsReceivDet BrID="""" /><TBLCONTROL OpBrID="""" DtOfDep="""" />", "MAKER", "007", "2026-12-14"), False)
         Assert.Equal("-1", strRet(0))
         Assert.Contains("<BRS_tBillsReceivDet BrID=""007"" />", strRet(1))
@@ -84,7 +66,6 @@ Public Class DepositDetailsTests
 
     <Fact>
     Public Sub FetchM_ListsBillsWaitingForDeposit()
-        Seed()
         Dim strRet() As String = New OM_BillsDepDetls().FnFetchFrmDB(Req("M"), False)
         Assert.Equal("-1", strRet(0))
         Dim dt As DataTable = GridOf(strRet(1))
@@ -95,7 +76,6 @@ Public Class DepositDetailsTests
 
     <Fact>
     Public Sub FetchV_ListsTheDepositedBills()
-        Seed()
         SaveMC()
         Dim strRet() As String = New OM_BillsDepDetls().FnFetchFrmDB(Req("V"), False)
         Assert.Equal("-1", strRet(0))
@@ -104,7 +84,6 @@ Public Class DepositDetailsTests
 
     <Fact>
     Public Sub FetchH_ShowsTheBillWithItsAccounts()
-        Seed()
         Dim strRet() As String = New OM_BillsDepDetls().FnFetchFrmDB(Req("H", strHdu:="B2"), False)
         Assert.Equal("-1", strRet(0))
         Dim dt As DataTable = GridOf(strRet(1))
@@ -114,9 +93,8 @@ Public Class DepositDetailsTests
 
     <Fact>
     Public Sub FetchU_LoadsThePendingEntryWithItsBills()
-        Seed()
         SaveMC()
-        Dim strPK As String = Scalar("SELECT PK_ID FROM SAM_tUnAuth WHERE KeyVal = '001|B1'")
+        Dim strPK As String = TestDb.Scalar("SELECT PK_ID FROM SAM_tUnAuth WHERE KeyVal = '001|B1'")
         Dim strRet() As String = New OM_BillsDepDetls().FnFetchFrmDB(Req("U", strMulti:=Grid("PK_ID=" & strPK), strUsr:="CHECKER"), False)
         Assert.Equal("-1", strRet(0))
         Dim dt As DataTable = GridOf(strRet(1))
@@ -126,7 +104,6 @@ Public Class DepositDetailsTests
 
     <Fact>
     Public Sub UIEvent_LoadsSelectedBillsAndTheirPendingEntries()
-        Seed()
         SaveMC()
         Dim strRet() As String = New OM_BillsDepDetls().FnCallFrmUIEvent(Req("M", strMulti:=Grid("Brdid=B1", "Brdid=B2")), "Multiselect", "onchange", False)
         Assert.Equal("-1", strRet(0))
@@ -139,43 +116,39 @@ Public Class DepositDetailsTests
 
     <Fact>
     Public Sub SaveMC_QueuesEachDepositedBillForApproval()
-        Seed()
         Dim strRet() As String = SaveMC()
         Assert.Equal("-1", strRet(0))
         Assert.Equal("P006", TestDb.Codes(strRet(1)))
         ' B2 is not marked deposited: neither saved nor queued.
-        Assert.Equal("001|B1", Scalar("SELECT group_concat(KeyVal) FROM SAM_tUnAuth WHERE MnuId = @p0 AND Status = 'P'", Mnu))
-        Assert.Equal("Yes|2026-12-15", Scalar("SELECT Deposited || '|' || InstrDepDt FROM BRS_tBillsReceivDet WHERE BRDID = 'B1'"))
-        Assert.Equal("", Scalar("SELECT Deposited FROM BRS_tBillsReceivDet WHERE BRDID = 'B2'"))
+        Assert.Equal("001|B1", TestDb.Scalar("SELECT group_concat(KeyVal) FROM SAM_tUnAuth WHERE MnuId = @p0 AND Status = 'P'", Mnu))
+        Assert.Equal("Yes|2026-12-15", TestDb.Scalar("SELECT Deposited || '|' || InstrDepDt FROM BRS_tBillsReceivDet WHERE BRDID = 'B1'"))
+        Assert.Equal("", TestDb.Scalar("SELECT Deposited FROM BRS_tBillsReceivDet WHERE BRDID = 'B2'"))
     End Sub
 
     <Fact>
     Public Sub Approve_AppliesTheDepositAndClearsTheQueue()
-        Seed()
         SaveMC()
         Dim strRet() As String = New OM_BillsDepDetls().FnSetToDB(Req("A", Grid(Bill("B1", "100001")), strUsr:="CHECKER"), False)
         Assert.Equal("-1", strRet(0))
         Assert.Equal("P003", TestDb.Codes(strRet(1)))
-        Assert.Equal("Y|N|CHECKER", Scalar("SELECT RealzApprove || '|' || RealzReject || '|' || RealzLstApprvdBy FROM BRS_tBillsReceivDet WHERE BRDID = 'B1'"))
-        Assert.Equal("0", Scalar("SELECT COUNT(*) FROM SAM_tUnAuth"))
+        Assert.Equal("Y|N|CHECKER", TestDb.Scalar("SELECT RealzApprove || '|' || RealzReject || '|' || RealzLstApprvdBy FROM BRS_tBillsReceivDet WHERE BRDID = 'B1'"))
+        Assert.Equal("0", TestDb.Scalar("SELECT COUNT(*) FROM SAM_tUnAuth"))
     End Sub
 
     <Fact>
     Public Sub Reject_DropsTheEntryAndMarksTheBillRejected()
-        Seed()
         SaveMC()
         Dim strRet() As String = New OM_BillsDepDetls().FnSetToDB(Req("R", Grid(Bill("B1", "100001")), strUsr:="CHECKER"), False)
         Assert.Equal("-1", strRet(0))
         Assert.Equal("P004", TestDb.Codes(strRet(1)))
-        Assert.Equal("0", Scalar("SELECT COUNT(*) FROM SAM_tUnAuth"))
-        Assert.Equal("N|Y", Scalar("SELECT RealzApprove || '|' || RealzReject FROM BRS_tBillsReceivDet WHERE BRDID = 'B1'"))
+        Assert.Equal("0", TestDb.Scalar("SELECT COUNT(*) FROM SAM_tUnAuth"))
+        Assert.Equal("N|Y", TestDb.Scalar("SELECT RealzApprove || '|' || RealzReject FROM BRS_tBillsReceivDet WHERE BRDID = 'B1'"))
         ' A rejected deposit is listed again for entry.
         Assert.Equal("B1,B2", Ids(GridOf(New OM_BillsDepDetls().FnFetchFrmDB(Req("M"), False)(1))))
     End Sub
 
     <Fact>
     Public Sub RtnListItem_ListsThePurposeItems()
-        Seed()
         TestDb.Exec("INSERT INTO SAM_tListItem (Purpose, ItemCode, ItemDesc) VALUES ('DEPST', 'Yes', 'Deposited')")
         Dim strRet As String = New OM_BillsDepDetls().FnRtnListItem("DEPST", "")
         Assert.Contains("<ItemCode>Yes</ItemCode>", strRet)
@@ -183,7 +156,7 @@ Public Class DepositDetailsTests
 
     <Fact>
     Public Sub TaskGroup_AppendsAControlRow()
-        Dim dsTask As DataSet = New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS("<NewDataSet><TBLOMTASK CTLID=""x"" ENABLE="""" VISIBLE="""" READONLY="""" ROWHIDE="""" CLEARCTL="""" FOCUSTOCTRL="""" /></NewDataSet>")
+        Dim dsTask As DataSet = New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS("<NewDataSet>" & TaskRow & "</NewDataSet>")
         Call New OM_BillsDepDetls_BRS().FnTaskGroup(dsTask, "DataGrid1", "Y"c, "N"c, FocusToCtlID:="DtOfDep", IsNewDataRow:=True)
         Dim dr As DataRow = dsTask.Tables("TBLOMTASK").Rows(1)
         Assert.Equal("DataGrid1|Y|N||DtOfDep", String.Join("|", New String() {CStr(dr("CTLID")), CStr(dr("ENABLE")), CStr(dr("VISIBLE")), CStr(dr("READONLY")), CStr(dr("FOCUSTOCTRL"))}))
@@ -193,7 +166,6 @@ Public Class DepositDetailsTests
 
     <Fact>
     Public Sub FetchV_NothingDeposited_V017()
-        Seed()
         Dim strRet() As String = New OM_BillsDepDetls_BRS().FnFetchFrmDB(Req("V"), False)
         Assert.Equal("0", strRet(0))
         Assert.Equal("V017", TestDb.Codes(strRet(1)))
@@ -201,7 +173,6 @@ Public Class DepositDetailsTests
 
     <Fact>
     Public Sub FetchM_StatusCheckFails_ReturnsItsMessage()
-        Seed()
         TestDb.Exec("INSERT INTO SAM_tBRRule (MnuId, Oprtn, RuleNo, TblName, ColName, Operator, RuleValue, MsgCode) VALUES (@p0, 'M', 1, 'TBLCONTROL', 'UptoDate', '<=', '2026-12-01', 'V007')", Mnu)
         Dim strRet() As String = New OM_BillsDepDetls().FnFetchFrmDB(Req("M"), False)
         Assert.Equal("1", strRet(0))
@@ -211,51 +182,46 @@ Public Class DepositDetailsTests
 
     <Fact>
     Public Sub BRS_FetchM_CoversTheBranchRange()
-        Seed()
         Dim strRet() As String = New OM_BillsDepDetls_BRS().FnFetchFrmDB(Req("M", strFrmTo:="001|002"), False)
         Assert.Equal("B1,B2,B4", Ids(GridOf(strRet(1))))
     End Sub
 
     <Fact>
     Public Sub SaveMC_DuplicateCheque_SavesNothing()
-        Seed()
         TestDb.Exec("UPDATE BRS_tBillsReceivDet SET InstrNo = '555' WHERE BRDID = 'B3'")
         Dim strRet() As String = New OM_BillsDepDetls_BRS().FnSetToDB(Req("MC", Grid(Bill("B1", "555"))), False)
         Assert.Equal("0", strRet(0))
-        Assert.Equal("0", Scalar("SELECT COUNT(*) FROM SAM_tUnAuth"))
-        Assert.Equal("", Scalar("SELECT Deposited FROM BRS_tBillsReceivDet WHERE BRDID = 'B1'"))
+        Assert.Equal("0", TestDb.Scalar("SELECT COUNT(*) FROM SAM_tUnAuth"))
+        Assert.Equal("", TestDb.Scalar("SELECT Deposited FROM BRS_tBillsReceivDet WHERE BRDID = 'B1'"))
     End Sub
 
     <Fact>
     Public Sub SaveMC_WithoutChecker_WritesBillsAndLinksAtOnce()
-        Seed("N")
+        TestDb.Exec("UPDATE SAM_tMnuAuth SET AuthReqd = 'N'")
         Dim strLinks As String = Grid("BRID_BRS_tInstrAcctLink=001;BRDID_BRS_tInstrAcctLink=B1;AcctID=C1")
         Dim strRet() As String = New OM_BillsDepDetls().FnSetToDB(Req("MC", Grid(Bill("B1", "100001")), strLinks:=strLinks), False)
         Assert.Equal("-1", strRet(0))
-        Assert.Equal("0", Scalar("SELECT COUNT(*) FROM SAM_tUnAuth"))
-        Assert.Equal("Yes|Auto", Scalar("SELECT Deposited || '|' || RealzLstApprvdBy FROM BRS_tBillsReceivDet WHERE BRDID = 'B1'"))
-        Assert.Equal("Y|MAKER", Scalar("SELECT RealzApprove || '|' || RealzLstModBy FROM BRS_tInstrAcctLink WHERE BRDID = 'B1'"))
+        Assert.Equal("0", TestDb.Scalar("SELECT COUNT(*) FROM SAM_tUnAuth"))
+        Assert.Equal("Yes|Auto", TestDb.Scalar("SELECT Deposited || '|' || RealzLstApprvdBy FROM BRS_tBillsReceivDet WHERE BRDID = 'B1'"))
+        Assert.Equal("Y|MAKER", TestDb.Scalar("SELECT RealzApprove || '|' || RealzLstModBy FROM BRS_tInstrAcctLink WHERE BRDID = 'B1'"))
     End Sub
 
     <Fact>
     Public Sub Approve_ByTheMaker_ChangesNothing()
-        Seed()
         SaveMC()
         Dim strRet() As String = New OM_BillsDepDetls().FnSetToDB(Req("A", Grid(Bill("B1", "100001"))), False)
         Assert.Equal("0", strRet(0))
         Assert.EndsWith("P014", TestDb.Codes(strRet(1)))
-        Assert.Equal("P", Scalar("SELECT Status FROM SAM_tUnAuth WHERE KeyVal = '001|B1'"))
-        Assert.Equal("", Scalar("SELECT IFNULL(RealzApprove, '') FROM BRS_tBillsReceivDet WHERE BRDID = 'B1'"))
+        Assert.Equal("P", TestDb.Scalar("SELECT Status FROM SAM_tUnAuth WHERE KeyVal = '001|B1'"))
+        Assert.Equal("", TestDb.Scalar("SELECT IFNULL(RealzApprove, '') FROM BRS_tBillsReceivDet WHERE BRDID = 'B1'"))
     End Sub
 
     <Fact>
     Public Sub BRS_SaveApprove_RunsTheMakerCheckerRound()
-        Seed()
-        Dim objScr As New OM_BillsDepDetls_BRS()
-        Assert.Equal("-1", SaveMC(objScr)(0))
+        Assert.Equal("-1", SaveMC(New OM_BillsDepDetls_BRS())(0))
         Dim strRet() As String = New OM_BillsDepDetls_BRS().FnSetToDB(Req("A", Grid(Bill("B1", "100001")), strUsr:="CHECKER"), False)
         Assert.Equal("P003", TestDb.Codes(strRet(1)))
-        Assert.Equal("Y", Scalar("SELECT RealzApprove FROM BRS_tBillsReceivDet WHERE BRDID = 'B1'"))
-        Assert.Equal("0", Scalar("SELECT COUNT(*) FROM SAM_tUnAuth"))
+        Assert.Equal("Y", TestDb.Scalar("SELECT RealzApprove FROM BRS_tBillsReceivDet WHERE BRDID = 'B1'"))
+        Assert.Equal("0", TestDb.Scalar("SELECT COUNT(*) FROM SAM_tUnAuth"))
     End Sub
 End Class
