@@ -22,10 +22,15 @@ Public Class PostingTests
         "INSERT INTO BRS_tCommDef VALUES ('BRS1','BRSComm',0,'BRS1','BRSPOOL','Comm','BRCM','1','Commission','GL-BRS1','Bills','BCHK','Bills cheque','D','BRS')," &
         "('BRS1','BRSComm',1,'INC1','COMMINC','Comm','BRCM','1','Commission','GL-COMM','Commission','BCHK','Bills cheque','C','GL');"
 
+    Public Sub New()
+        TestDb.Fresh()
+        TestDb.Exec(Seed)
+    End Sub
+
     Private Shared Function Attrs(ByVal ParamArray Pairs() As String) As String
         Dim sb As New Text.StringBuilder
         For i As Integer = 0 To Pairs.Length - 1 Step 2
-            sb.Append(" " & Pairs(i) & "=""" & Net.WebUtility.HtmlEncode(Pairs(i + 1)) & """")
+            sb.Append(" " & Pairs(i) & "=""" & Esc(Pairs(i + 1)) & """")
         Next
         Return sb.ToString()
     End Function
@@ -55,7 +60,6 @@ Public Class PostingTests
     ' Deposit screens: CHQ1 (commission 25) into S100, CHQ2 into S101; the account grid holds the
     ' last instrument's accounts. Each instrument must post only into its own account.
     Private Shared Sub DepositPostsEachInstrumentOnce(ByVal objScreen As Object)
-        TestDb.Fresh()
         TestDb.Exec("INSERT INTO BRS_tInstrAcctLink (BrID, BRDID, AcctID, PrdID, PrdType, OprtnId, OprType, AcctRealzAmt) VALUES ('001','2','S101','SB1','SB','BRCR','Deposit','3000');" &
                     "INSERT INTO BRS_tBillsReceivDet (BRDID, BrID, InstrNo, InstrStat) VALUES ('1','001','CHQ1','R'),('2','001','CHQ2','R')")
         Dim StrRet() As String = Post(objScreen, Instr("1", "CHQ1", "25", DepAcct("1", "S100", "5000", True)) & Instr("2", "CHQ2", "0", Nothing),
@@ -67,7 +71,6 @@ Public Class PostingTests
     End Sub
 
     Private Shared Function Post(ByVal objScreen As Object, ByVal strGrid As String, Optional ByVal strControl As String = "") As String()
-        TestDb.Exec(Seed)
         objScreen.ScrXmlSchema = ""
         objScreen.ScrXmlCaption = ""
         Dim strDetail As String = "<BRS_tBillsReceivDet BrID=""001"" BRSPrdId=""BRS1"" BRSAcctID=""BRSPOOL"" InstrDepDt=""2026-12-10"" />" &
@@ -85,15 +88,13 @@ Public Class PostingTests
     Private Shared Sub AssertBothPosted(ByVal StrRet() As String)
         Assert.Equal("-1", StrRet(0))
         Assert.Equal("P020,P023", TestDb.Codes(StrRet(1)))
-        Dim strRef As String = TestDb.Query("SELECT MAX(PostRef) FROM SAM_tLdgrHdr").Rows(0)(0)
-        Assert.Contains("Posting reference: " & strRef, StrRet(1))
+        Assert.Contains("Posting reference: " & TestDb.Scalar("SELECT MAX(PostRef) FROM SAM_tLdgrHdr"), StrRet(1))
         Assert.Equal(2, Count("SELECT COUNT(DISTINCT TxnChqNo) FROM SAM_tLdgrDet"))
         Assert.True(Count("SELECT COUNT(*) FROM FAS_tTxnDetails WHERE GLHeadID = 'GL-BRS1' AND DrAmt > 0") >= 2)
     End Sub
 
     <Fact>
     Public Sub RecStat_PostsEachRealisedInstrument()
-        TestDb.Fresh()
         AssertBothPosted(Post(New OM_BillsRecStat(), TwoInstr))
         ' The commission goes to its own pair of ledgers: 4 for CHQ1, 2 for CHQ2.
         Assert.Equal(6, Count("SELECT COUNT(*) FROM SAM_tLdgrHdr"))
@@ -102,13 +103,11 @@ Public Class PostingTests
 
     <Fact>
     Public Sub RecStatCCC_PostsEachRealisedInstrument()
-        TestDb.Fresh()
         AssertBothPosted(Post(New OM_BillsRecStat_CCC(), TwoInstr))
     End Sub
 
     <Fact>
     Public Sub RecStatEMP_PostsEachRealisedInstrument()
-        TestDb.Fresh()
         AssertBothPosted(Post(New OM_BillsRecStat_EMP(), TwoInstr))
     End Sub
 
@@ -127,7 +126,6 @@ Public Class PostingTests
     ' takes what is left: 10100 - 150 - 200 = 9750.
     <Fact>
     Public Sub Closure_ChargesAppliedInTurn_PrincipalTakesTheRest()
-        TestDb.Fresh()
         Dim StrRet() As String = Post(New OM_BillsRecStat(), Instr("1", "CHQ1", "100", Acct("LN1", "L100", "10200", "Closure")))
         Assert.Equal("P020,P023", TestDb.Codes(StrRet(1)))
         Dim dt As DataTable = TestDb.Query("SELECT OptnTypeID, OptnAmt FROM SAM_tLdgrAppr ORDER BY OptnTypeID")
@@ -139,7 +137,6 @@ Public Class PostingTests
     ' the run stops with V082 and nothing is posted, not even the sound instrument after it.
     <Fact>
     Public Sub Closure_ShortAfterCommission_V082PostsNothing()
-        TestDb.Fresh()
         Dim StrRet() As String = Post(New OM_BillsRecStat_CCC(), Instr("1", "CHQ1", "150", Acct("LN1", "L100", "10000", "Closure")) & Instr("2", "CHQ2", "0", Acct("SB1", "S100", "5000")))
         Assert.Equal("0", StrRet(0))
         Assert.Equal("V082", TestDb.Codes(StrRet(1)))
@@ -150,7 +147,6 @@ Public Class PostingTests
     ' before the details): CHQ2 is listed in P037 and none of its rows stay; CHQ1 stays posted.
     <Fact>
     Public Sub RefusedInstrument_ListedInP037_AndRolledBack()
-        TestDb.Fresh()
         Dim StrRet() As String = Post(New OM_BillsRecStat_EMP(), Instr("1", "CHQ1", "0", Acct("SB1", "S100", "5000")) & Instr("2", "CHQ2", "0", Acct("LN2", "L200", "4000")))
         Assert.Null(StrRet(0))
         Assert.Equal("E501,P037", TestDb.Codes(StrRet(1)))
