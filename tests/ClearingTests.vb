@@ -158,22 +158,15 @@ Public Class ClearingTests
     <Theory>
     <InlineData("MAKER", "P", "P014")>
     <InlineData("CHECKER", "A", "P009")>
+    <InlineData("CHECKER", "", "P007")>
     Public Sub Approve_UnapprovableAnswersFnApprovesMessageAndChangesNothing(ByVal strUsrID As String, ByVal strUnaStatus As String, ByVal strCode As String)
         Seed("M")
         Dim strReq As String = ApproveReq(strUsrID)
-        TestDb.Exec("UPDATE SAM_tUnAuth SET Status = @p0", strUnaStatus)
+        TestDb.Exec(If(strUnaStatus = "", "DELETE FROM SAM_tUnAuth", "UPDATE SAM_tUnAuth SET Status = @p0"), strUnaStatus)
         Dim strRet() As String = Screen().FnSetToDB(strReq, False)
         Assert.Equal(strCode, Codes(strRet(1)))
         Assert.Equal("M", TestDb.Scalar("SELECT RtnStatus FROM BRS_tOWClrEntrydtl WHERE OWClrDtlID = 'D1'"))
         Assert.Equal(0, TestDb.Query("SELECT * FROM BRS_tClrLdgr").Rows.Count)
-    End Sub
-
-    <Fact>
-    Public Sub Approve_NoPendingRecordAnswersP007()
-        Seed("M")
-        Dim strReq As String = ApproveReq("CHECKER")
-        TestDb.Exec("DELETE FROM SAM_tUnAuth")
-        Assert.Equal("P007", Codes(Screen().FnSetToDB(strReq, False)(1)))
     End Sub
 
     <Fact>
