@@ -54,8 +54,13 @@ Public Class BillsStatusTests
                Row("TBLCONTROLDEF", "HDU_PK_ID", "11")
     End Function
 
-    Private Shared Function PayGrid() As String
-        Return Grid(Row("ITEMDET", "BRDID", "11", "InstrNo", "200001", "InstrDt", "2026-12-05", "InstrAmt", "1200", "IssuedBnk", "SBI", "IssuedBr", "MAIN", "InstrStat", "Paid", "InstrStatDt", "2026-12-15", "hdnaccdet", Link("11", "CA20")))
+    ''' <summary>The screen saving bill 1 realised, and bill 11 paid.</summary>
+    Private Shared Function RecSave() As String
+        Return RecDetail(Grid(Bill("1", "100001")))
+    End Function
+
+    Private Shared Function PaySave() As String
+        Return PayDetail(Grid(Row("ITEMDET", "BRDID", "11", "InstrNo", "200001", "InstrDt", "2026-12-05", "InstrAmt", "1200", "IssuedBnk", "SBI", "IssuedBr", "MAIN", "InstrStat", "Paid", "InstrStatDt", "2026-12-15", "hdnaccdet", Link("11", "CA20"))))
     End Function
 
     ''' <summary>
@@ -171,11 +176,11 @@ Public Class BillsStatusTests
     <Theory>
     <MemberData(NameOf(RecScreens))>
     Public Sub MakerSaveThenCheckerApprove_WritesTheStatusAndClearsThePending(ByVal strScreen As String)
-        Dim rMC As String() = SetToDB(strScreen, "MC", RecDetail(Grid(Bill("1", "100001"))))
+        Dim rMC As String() = SetToDB(strScreen, "MC", RecSave())
         Assert.Equal("P001", TestDb.Codes(rMC(1)))
         Assert.Equal("001|BP1|A1|2026-12-15|MAKER|P", Scalar("SELECT KeyVal, MakerId, Status FROM SAM_tUnAuth"))
         Assert.Equal("|0", Scalar("SELECT IFNULL(InstrStat, ''), Status FROM BRS_tBillsReceivDet WHERE BRDID = '1'"))
-        Dim rA As String() = SetToDB(strScreen, "A", RecDetail(Grid(Bill("1", "100001"))), "CHECKER")
+        Dim rA As String() = SetToDB(strScreen, "A", RecSave(), "CHECKER")
         Assert.Equal("-1", rA(0))
         Assert.Equal("Realised|2026-12-15|1|Y|CHECKER", Scalar("SELECT InstrStat, InstrStatDt, Status, RealzApprove, RealzLstApprvdBy FROM BRS_tBillsReceivDet WHERE BRDID = '1'"))
         Assert.Equal("Y|CHECKER", Scalar("SELECT RealzApprove, RealzLstModBy FROM BRS_tInstrAcctLink WHERE BRDID = '1'"))
@@ -185,8 +190,8 @@ Public Class BillsStatusTests
     <Theory>
     <MemberData(NameOf(RecScreens))>
     Public Sub Reject_DropsThePendingAndLeavesTheStatusUnrecorded(ByVal strScreen As String)
-        SetToDB(strScreen, "MC", RecDetail(Grid(Bill("1", "100001"))))
-        Dim r As String() = SetToDB(strScreen, "R", RecDetail(Grid(Bill("1", "100001"))), "CHECKER")
+        SetToDB(strScreen, "MC", RecSave())
+        Dim r As String() = SetToDB(strScreen, "R", RecSave(), "CHECKER")
         Assert.Equal("P004", TestDb.Codes(r(1)))
         Assert.Equal("", Scalar("SELECT * FROM SAM_tUnAuth"))
         Assert.Equal("|0|N|Y", Scalar("SELECT IFNULL(InstrStat, ''), Status, RealzApprove, RealzReject FROM BRS_tBillsReceivDet WHERE BRDID = '1'"))
@@ -204,17 +209,17 @@ Public Class BillsStatusTests
 
     <Fact>
     Public Sub PayStat_MakerSaveApproveAndReject()
-        Assert.Equal("P001", TestDb.Codes(SetToDB(Pay, "MC", PayDetail(PayGrid()))(1)))
+        Assert.Equal("P001", TestDb.Codes(SetToDB(Pay, "MC", PaySave())(1)))
         Assert.Equal("11|P", Scalar("SELECT KeyVal, Status FROM SAM_tUnAuth"))
         Assert.Equal("||N|Y", Scalar("SELECT IFNULL(InstrStat, ''), IFNULL(ColltLstApprvdBy, ''), ColltApprove, ColltSendToEdit FROM BRS_tBillsPayableDet WHERE BRDID = '11'"))
         Dim strPK As String = Scalar("SELECT PK_ID FROM SAM_tUnAuth")
         Dim rU As String() = Fetch(Pay, "U", PayDetail(strMulti:=Grid(Row("Table", "PK_ID", strPK))), "CHECKER")
         Assert.Equal("200001", GridCol(rU(1), "GrdPayDet_GrdXml", "InstrNo"))
-        Assert.Equal("P003", TestDb.Codes(SetToDB(Pay, "A", PayDetail(PayGrid()), "CHECKER")(1)))
+        Assert.Equal("P003", TestDb.Codes(SetToDB(Pay, "A", PaySave(), "CHECKER")(1)))
         Assert.Equal("Paid|Y|CHECKER", Scalar("SELECT InstrStat, ColltApprove, ColltLstApprvdBy FROM BRS_tBillsPayableDet WHERE BRDID = '11'"))
         Assert.Equal("", Scalar("SELECT * FROM SAM_tUnAuth"))
-        SetToDB(Pay, "MC", PayDetail(PayGrid()))
-        Assert.Equal("P004", TestDb.Codes(SetToDB(Pay, "R", PayDetail(PayGrid()), "CHECKER")(1)))
+        SetToDB(Pay, "MC", PaySave())
+        Assert.Equal("P004", TestDb.Codes(SetToDB(Pay, "R", PaySave(), "CHECKER")(1)))
         Assert.Equal("", Scalar("SELECT * FROM SAM_tUnAuth"))
         Assert.Equal("Y", Scalar("SELECT ColltReject FROM BRS_tBillsPayableDet WHERE BRDID = '11'"))
     End Sub
@@ -242,7 +247,7 @@ Public Class BillsStatusTests
     <MemberData(NameOf(RecScreens))>
     Public Sub NoCheckerForTheMenu_SavePostsTheStatusAtOnce(ByVal strScreen As String)
         NoChecker()
-        Dim r As String() = SetToDB(strScreen, "MC", RecDetail(Grid(Bill("1", "100001"))))
+        Dim r As String() = SetToDB(strScreen, "MC", RecSave())
         Assert.Equal("-1", r(0))
         Assert.Equal("Realised|1|MAKER", Scalar("SELECT InstrStat, Status, PostedBy FROM BRS_tBillsReceivDet WHERE BRDID = '1'"))
         Assert.Equal("", Scalar("SELECT * FROM SAM_tUnAuth"))
@@ -250,8 +255,8 @@ Public Class BillsStatusTests
 
     <Fact>
     Public Sub SameUserApproving_PayStatAnswersP014AndKeepsThePending()
-        SetToDB(Pay, "MC", PayDetail(PayGrid()))
-        Dim r As String() = SetToDB(Pay, "A", PayDetail(PayGrid()), "MAKER")
+        SetToDB(Pay, "MC", PaySave())
+        Dim r As String() = SetToDB(Pay, "A", PaySave(), "MAKER")
         Assert.Equal("0", r(0))
         Assert.Contains("P014", TestDb.Codes(r(1)))
         Assert.Equal("P", Scalar("SELECT Status FROM SAM_tUnAuth"))
@@ -259,8 +264,8 @@ Public Class BillsStatusTests
 
     <Fact>
     Public Sub SameUserApproving_RecStatApprovesNothing()
-        SetToDB(Rec, "MC", RecDetail(Grid(Bill("1", "100001"))))
-        SetToDB(Rec, "A", RecDetail(Grid(Bill("1", "100001"))), "MAKER")
+        SetToDB(Rec, "MC", RecSave())
+        SetToDB(Rec, "A", RecSave(), "MAKER")
         Assert.Equal("P", Scalar("SELECT Status FROM SAM_tUnAuth"))
         Assert.Equal("|0", Scalar("SELECT IFNULL(InstrStat, ''), Status FROM BRS_tBillsReceivDet WHERE BRDID = '1'"))
     End Sub
@@ -279,7 +284,7 @@ Public Class BillsStatusTests
 
     <Fact>
     Public Sub WithoutOverride_AsksForConfirmationAndWritesNothing()
-        Dim r As String() = NewScreen(Rec).FnSetToDB(TestDb.Request("MC", "BM2", RecDetail(Grid(Bill("1", "100001")))), False)
+        Dim r As String() = NewScreen(Rec).FnSetToDB(TestDb.Request("MC", "BM2", RecSave()), False)
         Assert.Equal("P002", TestDb.Codes(r(1)))
         Assert.Equal("", Scalar("SELECT * FROM SAM_tUnAuth"))
     End Sub
@@ -308,7 +313,7 @@ Public Class BillsStatusTests
     Public Sub EmpSave_NeedsTheBillsCompany()
         NoChecker()
         TestDb.Exec("UPDATE BRS_tBillsReceivDet SET CMPID = '' WHERE BRDID = '1'")
-        Assert.Equal("V717", TestDb.Codes(SetToDB(Rec & "_EMP", "MC", RecDetail(Grid(Bill("1", "100001"))))(1)))
+        Assert.Equal("V717", TestDb.Codes(SetToDB(Rec & "_EMP", "MC", RecSave())(1)))
     End Sub
 
     <Theory>
