@@ -21,11 +21,7 @@ Public Class BillsStatusTests
     ' ---- requests ----
 
     Private Shared Function Row(ByVal strTag As String, ByVal ParamArray Cols() As String) As String
-        Dim sb As New Text.StringBuilder("<" & strTag)
-        For i As Integer = 0 To Cols.Length - 1 Step 2
-            sb.Append(" " & Cols(i) & "=""" & Esc(Cols(i + 1)) & """")
-        Next
-        Return sb.Append(" />").ToString()
+        Return "<" & strTag & Attrs(Cols) & " />"
     End Function
 
     Private Shared Function Grid(ByVal ParamArray Rows() As String) As String

@@ -27,14 +27,6 @@ Public Class PostingTests
         TestDb.Exec(Seed)
     End Sub
 
-    Private Shared Function Attrs(ByVal ParamArray Pairs() As String) As String
-        Dim sb As New Text.StringBuilder
-        For i As Integer = 0 To Pairs.Length - 1 Step 2
-            sb.Append(" " & Pairs(i) & "=""" & Esc(Pairs(i + 1)) & """")
-        Next
-        Return sb.ToString()
-    End Function
-
     ' One account an instrument is realised into (a row of hdnaccdet / GrdActDet_GrdXml).
     Private Shared Function Acct(ByVal strPrd As String, ByVal strAcct As String, ByVal strAmt As String, Optional ByVal strOprType As String = "Deposit", Optional ByVal blnWithType As Boolean = True) As String
         Dim strRow As String = "<ITEMDET" & Attrs("BRID_BRS_tInstrAcctLink", "001", "PrdID", strPrd, "AcctID", strAcct, "OprtnId", "BRCR", "AcctRealzAmt", strAmt)

@@ -68,6 +68,15 @@ Public Module TestDb
         Return Net.WebUtility.HtmlEncode(strXml)
     End Function
 
+    ''' <summary>The attributes a="x" b="y" of the pairs "a", "x", "b", "y", each with a space before it.</summary>
+    Public Function Attrs(ByVal ParamArray Pairs() As String) As String
+        Dim sb As New Text.StringBuilder
+        For i As Integer = 0 To Pairs.Length - 1 Step 2
+            sb.Append(" " & Pairs(i) & "=""" & Esc(Pairs(i + 1)) & """")
+        Next
+        Return sb.ToString()
+    End Function
+
     ''' <summary>The value of a column of the first row of a table in a response.</summary>
     Public Function Col(ByVal strResponse As String, ByVal strTable As String, ByVal strCol As String) As String
         Dim xd As New XmlDocument
