@@ -222,6 +222,8 @@ Public Class BillsStatusTests
 
     <Theory>
     <InlineData(Rec)>
+    <InlineData(Rec & "_CCC")>
+    <InlineData(Rec & "_EMP")>
     <InlineData(Pay)>
     Public Sub RtnListItem_ListsThePurposesItems(ByVal strScreen As String)
         TestDb.Exec("INSERT INTO SAM_tListItem (Purpose, ItemCode, ItemDesc, SortOrder) VALUES ('INSTRSTAT', 'R', 'Realised', 1)")
@@ -230,6 +232,8 @@ Public Class BillsStatusTests
 
     <Theory>
     <InlineData(Rec)>
+    <InlineData(Rec & "_CCC")>
+    <InlineData(Rec & "_EMP")>
     <InlineData(Pay)>
     Public Sub TaskGroup_AddsARowWithTheGivenFlags(ByVal strScreen As String)
         Dim ds As DataSet = New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS(Grid(TaskRow))

@@ -56,9 +56,11 @@ Public Class DepositDetailsTests
 
     ' ---- one test per job ----
 
-    <Fact>
-    Public Sub InitPage_DefaultsBranchesAndDepositDate()
-        Dim strRet() As String = New OM_BillsDepDetls().FnInitPage(TestDb.Request("N", Mnu, "<BRS_tBillsReceivDet BrID="""" /><TBLCONTROL OpBrID="""" DtOfDep="""" />", "MAKER", "007", "2026-12-14"), False)
+    <Theory>
+    <InlineData("BRS_OM.OM_BillsDepDetls")>
+    <InlineData("BRS_OM.OM_BillsDepDetls_BRS")>
+    Public Sub InitPage_DefaultsBranchesAndDepositDate(ByVal strScreen As String)
+        Dim strRet() As String = TestDb.NewScreen(strScreen).FnInitPage(TestDb.Request("N", Mnu, "<BRS_tBillsReceivDet BrID="""" /><TBLCONTROL OpBrID="""" DtOfDep="""" />", "MAKER", "007", "2026-12-14"), False)
         Assert.Equal("-1", strRet(0))
         Assert.Contains("<BRS_tBillsReceivDet BrID=""007"" />", strRet(1))
         Assert.Contains("OpBrID=""007"" DtOfDep=""2026-12-14""", strRet(1))
@@ -82,30 +84,36 @@ Public Class DepositDetailsTests
         Assert.Equal("B1", Ids(GridOf(strRet(1))))
     End Sub
 
-    <Fact>
-    Public Sub FetchH_ShowsTheBillWithItsAccounts()
-        Dim strRet() As String = New OM_BillsDepDetls().FnFetchFrmDB(Req("H", strHdu:="B2"), False)
+    <Theory>
+    <InlineData("BRS_OM.OM_BillsDepDetls")>
+    <InlineData("BRS_OM.OM_BillsDepDetls_BRS")>
+    Public Sub FetchH_ShowsTheBillWithItsAccounts(ByVal strScreen As String)
+        Dim strRet() As String = TestDb.NewScreen(strScreen).FnFetchFrmDB(Req("H", strHdu:="B2"), False)
         Assert.Equal("-1", strRet(0))
         Dim dt As DataTable = GridOf(strRet(1))
         Assert.Equal("B2", Ids(dt))
         Assert.Contains("AcctID=""C2""", CStr(dt.Rows(0)("hdnaccdet")))
     End Sub
 
-    <Fact>
-    Public Sub FetchU_LoadsThePendingEntryWithItsBills()
+    <Theory>
+    <InlineData("BRS_OM.OM_BillsDepDetls")>
+    <InlineData("BRS_OM.OM_BillsDepDetls_BRS")>
+    Public Sub FetchU_LoadsThePendingEntryWithItsBills(ByVal strScreen As String)
         SaveMC()
         Dim strPK As String = TestDb.Scalar("SELECT PK_ID FROM SAM_tUnAuth WHERE KeyVal = '001|B1'")
-        Dim strRet() As String = New OM_BillsDepDetls().FnFetchFrmDB(Req("U", strMulti:=Grid("PK_ID=" & strPK), strUsr:="CHECKER"), False)
+        Dim strRet() As String = TestDb.NewScreen(strScreen).FnFetchFrmDB(Req("U", strMulti:=Grid("PK_ID=" & strPK), strUsr:="CHECKER"), False)
         Assert.Equal("-1", strRet(0))
         Dim dt As DataTable = GridOf(strRet(1))
         Assert.Equal("B1", Ids(dt))
         Assert.Equal("Yes|Collection", CStr(dt.Rows(0)("Deposited")) & "|" & CStr(dt.Rows(0)("OprType")))
     End Sub
 
-    <Fact>
-    Public Sub UIEvent_LoadsSelectedBillsAndTheirPendingEntries()
+    <Theory>
+    <InlineData("BRS_OM.OM_BillsDepDetls")>
+    <InlineData("BRS_OM.OM_BillsDepDetls_BRS")>
+    Public Sub UIEvent_LoadsSelectedBillsAndTheirPendingEntries(ByVal strScreen As String)
         SaveMC()
-        Dim strRet() As String = New OM_BillsDepDetls().FnCallFrmUIEvent(Req("M", strMulti:=Grid("Brdid=B1", "Brdid=B2")), "Multiselect", "onchange", False)
+        Dim strRet() As String = TestDb.NewScreen(strScreen).FnCallFrmUIEvent(Req("M", strMulti:=Grid("Brdid=B1", "Brdid=B2")), "Multiselect", "onchange", False)
         Assert.Equal("-1", strRet(0))
         Dim dt As DataTable = GridOf(strRet(1))
         ' The pending entry of B1 is appended after the stored bills, which stay as they are.
@@ -135,10 +143,12 @@ Public Class DepositDetailsTests
         Assert.Equal("0", TestDb.Scalar("SELECT COUNT(*) FROM SAM_tUnAuth"))
     End Sub
 
-    <Fact>
-    Public Sub Reject_DropsTheEntryAndMarksTheBillRejected()
-        SaveMC()
-        Dim strRet() As String = New OM_BillsDepDetls().FnSetToDB(Req("R", Grid(Bill("B1", "100001")), strUsr:="CHECKER"), False)
+    <Theory>
+    <InlineData("BRS_OM.OM_BillsDepDetls")>
+    <InlineData("BRS_OM.OM_BillsDepDetls_BRS")>
+    Public Sub Reject_DropsTheEntryAndMarksTheBillRejected(ByVal strScreen As String)
+        SaveMC(TestDb.NewScreen(strScreen))
+        Dim strRet() As String = TestDb.NewScreen(strScreen).FnSetToDB(Req("R", Grid(Bill("B1", "100001")), strUsr:="CHECKER"), False)
         Assert.Equal("-1", strRet(0))
         Assert.Equal("P004", TestDb.Codes(strRet(1)))
         Assert.Equal("0", TestDb.Scalar("SELECT COUNT(*) FROM SAM_tUnAuth"))
@@ -147,17 +157,21 @@ Public Class DepositDetailsTests
         Assert.Equal("B1,B2", Ids(GridOf(New OM_BillsDepDetls().FnFetchFrmDB(Req("M"), False)(1))))
     End Sub
 
-    <Fact>
-    Public Sub RtnListItem_ListsThePurposeItems()
+    <Theory>
+    <InlineData("BRS_OM.OM_BillsDepDetls")>
+    <InlineData("BRS_OM.OM_BillsDepDetls_BRS")>
+    Public Sub RtnListItem_ListsThePurposeItems(ByVal strScreen As String)
         TestDb.Exec("INSERT INTO SAM_tListItem (Purpose, ItemCode, ItemDesc) VALUES ('DEPST', 'Yes', 'Deposited')")
-        Dim strRet As String = New OM_BillsDepDetls().FnRtnListItem("DEPST", "")
+        Dim strRet As String = TestDb.NewScreen(strScreen).FnRtnListItem("DEPST", "")
         Assert.Contains("<ItemCode>Yes</ItemCode>", strRet)
     End Sub
 
-    <Fact>
-    Public Sub TaskGroup_AppendsAControlRow()
+    <Theory>
+    <InlineData("BRS_OM.OM_BillsDepDetls")>
+    <InlineData("BRS_OM.OM_BillsDepDetls_BRS")>
+    Public Sub TaskGroup_AppendsAControlRow(ByVal strScreen As String)
         Dim dsTask As DataSet = New WELNONOFRW.FRW.TTDeveloper.StrManip().FnXMLToDS("<NewDataSet>" & TaskRow & "</NewDataSet>")
-        Call New OM_BillsDepDetls_BRS().FnTaskGroup(dsTask, "DataGrid1", "Y"c, "N"c, FocusToCtlID:="DtOfDep", IsNewDataRow:=True)
+        Call TestDb.NewScreen(strScreen).FnTaskGroup(dsTask, "DataGrid1", "Y"c, "N"c, FocusToCtlID:="DtOfDep", IsNewDataRow:=True)
         Dim dr As DataRow = dsTask.Tables("TBLOMTASK").Rows(1)
         Assert.Equal("DataGrid1|Y|N||DtOfDep", String.Join("|", New String() {CStr(dr("CTLID")), CStr(dr("ENABLE")), CStr(dr("VISIBLE")), CStr(dr("READONLY")), CStr(dr("FOCUSTOCTRL"))}))
     End Sub
