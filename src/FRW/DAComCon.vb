@@ -62,18 +62,17 @@ Namespace Global.TTDataAccess.FRW.TTDataAccess
         End Function
 
         Public Function FuncCommitTransaction(ByVal strUnqID As String) As String
-            Dim objSes As Session = FindSession(strUnqID)
-            If objSes IsNot Nothing AndAlso objSes.Transaction IsNot Nothing Then
-                objSes.Transaction.Commit()
-                objSes.Transaction = Nothing
-            End If
-            Return "-1"
+            Return EndTransaction(strUnqID, True)
         End Function
 
         Public Function FuncRollbackTransaction(ByVal strUnqID As String) As String
+            Return EndTransaction(strUnqID, False)
+        End Function
+
+        Private Shared Function EndTransaction(ByVal strUnqID As String, ByVal blnCommit As Boolean) As String
             Dim objSes As Session = FindSession(strUnqID)
             If objSes IsNot Nothing AndAlso objSes.Transaction IsNot Nothing Then
-                objSes.Transaction.Rollback()
+                If blnCommit Then objSes.Transaction.Commit() Else objSes.Transaction.Rollback()
                 objSes.Transaction = Nothing
             End If
             Return "-1"
