@@ -8,7 +8,7 @@ CREATE TABLE SAM_tMnuAuth (MnuId TEXT PRIMARY KEY, AuthReqd TEXT NOT NULL DEFAUL
 CREATE TABLE SAM_tListItem (Purpose TEXT NOT NULL, ItemCode TEXT NOT NULL, ItemDesc TEXT, SortOrder INTEGER NOT NULL DEFAULT 0, PRIMARY KEY (Purpose, ItemCode));
 CREATE TABLE SAM_tBRRule (MnuId TEXT NOT NULL, Oprtn TEXT NOT NULL, RuleNo INTEGER NOT NULL, TblName TEXT NOT NULL, ColName TEXT NOT NULL, Operator TEXT NOT NULL, RuleValue TEXT, MsgCode TEXT NOT NULL, PRIMARY KEY (MnuId, Oprtn, RuleNo));
 
--- ==== BATCH OPEN/CLOSE (issue 2) ====
+-- ==== BATCH OPEN/CLOSE ====
 CREATE TABLE SAM_tCountryMaster (
     CouCode     TEXT NOT NULL PRIMARY KEY,
     CouName     TEXT,
@@ -35,7 +35,7 @@ CREATE TABLE BRS_tClearing (
     ClrStatus  TEXT NOT NULL
 );
 
--- ==== BILLS STATUS (issue 3) ====
+-- ==== BILLS STATUS ====
 -- Bills received for collection (menu BM2). Status '0' = not yet posted by the status screen.
 CREATE TABLE BRS_tBillsReceivDet (
     BRDID TEXT PRIMARY KEY, BrID TEXT, BRSPrdId TEXT, BRSAcctID TEXT, AccountName TEXT, CMPID TEXT,
@@ -61,11 +61,11 @@ CREATE TABLE BRS_tInstrAcctLink (
 -- Group of a screen (FnFetchGroupID).
 CREATE TABLE BRS_tScrGroup (ScrID TEXT PRIMARY KEY, GroupID TEXT);
 
--- ==== DEPOSIT DETAILS (issue 4) ====
+-- ==== DEPOSIT DETAILS ====
 -- The deposit screens work on the bills family's tables (BRS_tBillsReceivDet, BRS_tInstrAcctLink,
 -- BRS_tScrGroup, section BILLS STATUS) and the maker-checker store; they need no table of their own.
 
--- ==== LEDGER POSTING (issue 5) ====
+-- ==== LEDGER POSTING ====
 -- GL heads of an operation by settlement option and product (DAL_BRSPosting.FnGetGLHeadDetl).
 CREATE TABLE SAM_tOprGLHead (OprtnID TEXT NOT NULL, SetlmntOptnID TEXT NOT NULL, SetlmntOptnName TEXT,
     PrdID TEXT NOT NULL, SlNo INTEGER NOT NULL DEFAULT 1, OptnTypeID TEXT, OptnType TEXT, GLHeadID TEXT,
@@ -103,11 +103,11 @@ CREATE TABLE FAS_tTxnDetails (PostRef TEXT NOT NULL, SlNo INTEGER NOT NULL, Oprt
     DrAmt NUMERIC NOT NULL DEFAULT 0, CrAmt NUMERIC NOT NULL DEFAULT 0, CyID TEXT, Narration TEXT, InitFrom TEXT);
 CREATE TABLE SAM_tItemDet (PostRef TEXT NOT NULL, BrID TEXT, BusnDt TEXT, CrtdBy TEXT, CrtdDt TEXT, FASTxnID TEXT, Amount TEXT);
 
--- ==== BRS POSTING SCREENS (issue 6) ====
+-- ==== BRS POSTING SCREENS ====
 -- The BRS posting screens work on the bills family's tables (BRS_tBillsReceivDet with the JVNo
 -- they copy to a cheque's ledgers, BRS_tInstrAcctLink) and the posting tables; none of their own.
 
--- ==== OUTWARD CLEARING (issue 7) ====
+-- ==== OUTWARD CLEARING ====
 -- Clearing types and other coded descriptions (Purpose 'CLRTYPE': Descr is the clearing type, e.g. GeneralClearing).
 CREATE TABLE SAM_tGeneral (
     GenID    TEXT PRIMARY KEY,
@@ -182,5 +182,5 @@ CREATE TABLE BRS_tClrLdgr (
     CrtdBy     TEXT
 );
 
--- ==== ECS (issue 8) ====
+-- ==== ECS ====
 

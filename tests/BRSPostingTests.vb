@@ -116,6 +116,35 @@ Public Class BRSPostingTests
         Assert.Contains("Posting reference: " & TestDb.Scalar("SELECT MAX(PostRef) FROM SAM_tLdgrHdr"), StrRet(1))
     End Sub
 
+    ' Cheque 1 carries commission 40 and cheque 2 an other-bank charge of 15: each charge posts
+    ' its own customer and income ledgers and two FAS lines beside the cheque's, all balanced.
+    <Theory, MemberData(NameOf(Screens))>
+    Public Sub SetToDB_E_PostsCommissionAndOtherBankCharge(ByVal strName As String)
+        TestDb.Exec("INSERT INTO BRS_tCommDef VALUES ('BRS1','BRSComm',0,'BRS1','BRSPOOL','Comm','BRCM','1','Commission','GL-BRS1','Bills','BCHK','Bills cheque','D','BRS')," &
+                    "('BRS1','BRSComm',1,'INC1','COMMINC','Comm','BRCM','1','Commission','GL-COMM','Commission','BCHK','Bills cheque','C','GL')," &
+                    "('BRS1','BRSOthBnkCom',0,'BRS1','BRSPOOL','Chrg','BROC','1','Charge','GL-BRS1','Bills','BCHK','Bills cheque','D','BRS')," &
+                    "('BRS1','BRSOthBnkCom',1,'INC1','OBCINC','Chrg','BROC','1','Charge','GL-OBC','Other bank','BCHK','Bills cheque','C','GL');" &
+                    "DELETE FROM BRS_tInstrAcctLink WHERE AcctID = 'S102'; UPDATE BRS_tBillsReceivDet SET CommAmt = '40' WHERE BRDID = '1';" &
+                    "UPDATE BRS_tBillsReceivDet SET OthBnkChrg = '15', WaiveOthBnkChrg = 'Y' WHERE BRDID = '2'")
+        Dim StrRet() As String = Post(strName, "1,2")
+        Assert.Equal("-1", StrRet(0))
+        Assert.Equal("P020,P023", TestDb.Codes(StrRet(1)))
+        Assert.Equal("CHQ1:COMMINC,CHQ2:OBCINC", TestDb.Scalar("SELECT group_concat(c) FROM (SELECT d.TxnChqNo || ':' || h.AcctID AS c FROM SAM_tLdgrHdr h JOIN SAM_tLdgrDet d USING (PostRef, LdgrSlNo) WHERE h.AcctID LIKE '%INC' ORDER BY c)"))
+        Assert.Equal("GL-COMM:40,GL-OBC:15", TestDb.Scalar("SELECT group_concat(GLHeadID || ':' || CrAmt) FROM FAS_tTxnDetails WHERE GLHeadID IN ('GL-COMM','GL-OBC')"))
+        Assert.Equal("0", TestDb.Scalar("SELECT SUM(DrAmt) - SUM(CrAmt) FROM FAS_tTxnDetails"))
+        Assert.Equal("1=Posted,2=Posted", TestDb.Scalar("SELECT group_concat(BRDID || '=' || InstrStat) FROM BRS_tBillsReceivDet WHERE BRDID IN ('1','2')"))
+    End Sub
+
+    ' Cheque 2 is realised into accounts of branch 002: the postings of the two branches get
+    ' references of their own, so no reference holds the ledger detail rows of both cheques.
+    <Fact>
+    Public Sub SetToDB_E_PostingsOfTwoBranchesKeepTheirLedgerRowsApart()
+        TestDb.Exec("UPDATE BRS_tInstrAcctLink SET BrID = '002' WHERE BRDID = '2'")
+        Assert.Equal("-1", Post("OM_BRSPosting", "1,2")(0))
+        Assert.Equal("2", TestDb.Scalar("SELECT COUNT(DISTINCT TxnChqNo) FROM SAM_tLdgrDet"))
+        Assert.Equal("0", TestDb.Scalar("SELECT COUNT(*) FROM (SELECT PostRef FROM SAM_tLdgrDet GROUP BY PostRef HAVING COUNT(DISTINCT TxnChqNo) > 1)"))
+    End Sub
+
     ' Cheque 4 cannot form its ledger (no GL head): it is listed in P037 and left pending, while
     ' cheque 1 posts.
     <Theory, MemberData(NameOf(Screens))>
@@ -128,12 +157,12 @@ Public Class BRSPostingTests
     End Sub
 
     ' The ledger of the last cheque is refused (empty GL head): the whole batch is rolled back,
-    ' nothing is posted, the answer is not -1 and the cheque is listed.
+    ' nothing is posted, the answer is 0 and the cheque is listed.
     <Theory, MemberData(NameOf(Screens))>
     Public Sub SetToDB_E_RefusedLastPostingRollsBackBatch(ByVal strName As String)
         TestDb.Exec("INSERT INTO SAM_tOprGLHead VALUES ('BRCR','BCHK','Bills cheque','SB9',1,'1','Deposit','','Old savings','C')")
         Dim StrRet() As String = Post(strName, "1,4")
-        Assert.NotEqual("-1", StrRet(0))
+        Assert.Equal("0", StrRet(0))
         Assert.Equal("E501,P037", TestDb.Codes(StrRet(1)))
         Assert.Equal("0", TestDb.Scalar("SELECT COUNT(*) FROM SAM_tLdgrHdr"))
         Assert.Equal("0", TestDb.Scalar("SELECT COUNT(*) FROM BRS_tBillsReceivDet WHERE InstrStat = 'Posted' AND BRDID <> '3'"))

@@ -1,7 +1,7 @@
 Imports WELNONO.BRS_OM
 
 ''' <summary>
-''' Deposit details screens (issue 4): OM_BillsDepDetls and OM_BillsDepDetls_BRS, called as the
+''' Deposit details screens: OM_BillsDepDetls and OM_BillsDepDetls_BRS, called as the
 ''' host calls them, on bills received seeded per test.
 ''' </summary>
 Public Class DepositDetailsTests

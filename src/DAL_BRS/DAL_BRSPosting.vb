@@ -1,6 +1,6 @@
 ' Plain stand-in for the bank's posting lookups: GL heads, dues appropriation, commission
 ' vouchers, product category and the closure check are read from the tables of the
-' "LEDGER POSTING (issue 5)" section of Schema.sql. The loan-servicing engine is not rebuilt.
+' "LEDGER POSTING" section of Schema.sql. The loan-servicing engine is not rebuilt.
 Imports TTDataAccess.FRW.TTDataAccess
 Imports WELNONOFRW.FRW.TTDeveloper
 Imports WELNONO.DAL_WELNONO
@@ -94,7 +94,8 @@ Namespace DAL_BRS
         ''' Frames the two sides of a commission (or other-bank charge) posting from BRS_tCommDef
         ''' for the product and code: table 0 the ledger headers, table 1 the ledger details, table 2
         ''' the FAS lines, row 0 the customer side and row 1 the opposite side. The amount itself is
-        ''' the caller's. Returns "" when the code has fewer than two sides defined.
+        ''' the caller's; the voucher has no JV number yet, so TxnJVNo, like VchNo, is "". Returns ""
+        ''' when the code has fewer than two sides defined.
         ''' </summary>
         Public Function FnFrameBRSComm(ByVal strUnqID As String, ByVal strBrID As String, ByVal strPrdID As String, ByVal dblCommAmt As Double, ByVal strBusnDt As String, ByVal strUsrID As String, ByVal strCommCode As String, ByVal strInsGrpID As String) As String
             Try
@@ -106,7 +107,7 @@ Namespace DAL_BRS
 
                 Dim dsOut As New DataSet("NewDataSet")
                 Dim dtHdr As DataTable = FnNewTable(dsOut, "Table", "BrID,PrdID,AcctID,OprBrID,TxnID,FASTxnID,InsGrpID,OprType,OprID,MnLdgrInsGrpID,MnLdgrInsGrpSlNo,FrmIDH,Ldgr,TxnSrc")
-                Dim dtDet As DataTable = FnNewTable(dsOut, "Table1", "OptnType,OptnTypeID,GLHeadID,GLHeadName,SetlmntID,SetlmntOptnName,TxnID,FASTxnID,ContraOprtnID,TxnBrID,TxnPrdID,TxnACNo,HdrUnqID,InsGrpSlNo,MnLdgrInsGrpID,MnLdgrInsGrpSlNo,Ldgr,TxnType")
+                Dim dtDet As DataTable = FnNewTable(dsOut, "Table1", "OptnType,OptnTypeID,GLHeadID,GLHeadName,SetlmntID,SetlmntOptnName,TxnID,FASTxnID,ContraOprtnID,TxnBrID,TxnPrdID,TxnACNo,TxnJVNo,HdrUnqID,InsGrpSlNo,MnLdgrInsGrpID,MnLdgrInsGrpSlNo,Ldgr,TxnType")
                 Dim dtFas As DataTable = FnNewTable(dsOut, "Table2", "BrID,VchType,VchNo,PrdID,GLHeadID,AcctID,AcctBrID,TxnType,CyID,Narration,InitFrom")
                 Dim objBnkSys As New clsWELNONO()
 
@@ -120,7 +121,7 @@ Namespace DAL_BRS
                                    drDef("OprType"), drDef("OprID"), strInsGrpID, "0", "N", strLdgr, "M")
                     dtDet.Rows.Add(drDef("OptnType"), drDef("OptnTypeID"), drDef("GLHeadID"), drDef("GLHeadName"), drDef("SetlmntID"),
                                    drDef("SetlmntOptnName"), strTxnID, strInsGrpID, drOther("OprID"), strBrID, drOther("LdgrPrdID"),
-                                   drOther("LdgrAcctID"), CStr(intSide + 1), CStr(intSide + 1), strInsGrpID, "0", strLdgr, drDef("TxnType"))
+                                   drOther("LdgrAcctID"), "", CStr(intSide + 1), CStr(intSide + 1), strInsGrpID, "0", strLdgr, drDef("TxnType"))
                     dtFas.Rows.Add(strBrID, "JV", "", drDef("LdgrPrdID"), drDef("GLHeadID"), drDef("LdgrAcctID"), strBrID,
                                    drDef("TxnType"), "INR", strCommCode & " " & CStr(dblCommAmt) & " " & strUsrID, strLdgr)
                 Next

@@ -1,5 +1,5 @@
 ' Plain stand-in: the charges that apply to a posting are read from SAM_tChrgApplc
-' ("LEDGER POSTING (issue 5)" section of Schema.sql).
+' ("LEDGER POSTING" section of Schema.sql).
 Imports TTDataAccess.FRW.TTDataAccess
 Imports WELNONOFRW.FRW.TTDeveloper
 

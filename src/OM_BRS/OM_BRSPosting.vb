@@ -525,7 +525,7 @@ Partial Public Class OM_BRSPosting
                         ' On failure the insert's message replaces StrErrMsg, and the last
                         ' instrument read is added to the failed list before the rollback.
                         StrErrMsg = StrRtnILP(1)
-                        StrLclRet(0) = StrRtnILP(0)
+                        StrLclRet(0) = "0"
                         ProcFailedInstrNo(InstrNo)
 
                         objDATxn.FuncRollbackTransaction(strunqid)

@@ -532,7 +532,7 @@ Partial Public Class OM_BRSPosting_BRS
                         objDATxn.FuncCommitTransaction(strunqid)
                     Else
                         StrErrMsg = StrRtnILP(1)
-                        StrLclRet(0) = StrRtnILP(0)
+                        StrLclRet(0) = "0"
                         ' The instrument named here is the last one processed, which may already
                         ' be in the list.
                         ProcFailedInstrNo(InstrNo)

@@ -628,7 +628,7 @@ RollBack:               Next
                             Call objDATxn.FuncCommitTransaction(strunqid)
                         Else
                             StrErrMsg = StrRtnILP(1)
-                            StrLclRet(0) = StrRtnILP(0)
+                            StrLclRet(0) = "0"
                             Call ProcFailedInstrNo(InstrNo)
                             Call objDATxn.FuncRollbackTransaction(strunqid)
                         End If

@@ -1,5 +1,5 @@
 ' Plain stand-in for the bank's charge engine: a product charge's amount is worked out from its
-' definition in SAM_tPrdChrg ("LEDGER POSTING (issue 5)" section of Schema.sql).
+' definition in SAM_tPrdChrg ("LEDGER POSTING" section of Schema.sql).
 Imports TTDataAccess.FRW.TTDataAccess
 
 Public Class clsDmdChrgCalc

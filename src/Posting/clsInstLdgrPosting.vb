@@ -1,5 +1,5 @@
 ' Plain stand-in for the bank's instant ledger posting: it writes the ledger, appropriation, FAS
-' and ITEMDET rows it is handed to the tables of the "LEDGER POSTING (issue 5)" section of
+' and ITEMDET rows it is handed to the tables of the "LEDGER POSTING" section of
 ' Schema.sql, on the caller's connection and transaction. Balances are not kept.
 Imports System.Xml
 Imports TTDataAccess.FRW.TTDataAccess
@@ -11,8 +11,8 @@ Public Class clsInstLdgrPosting
     ''' Posts one set of ledgers. strLdgrXML (and strSubLdgrXML, when given) is a run of Ledger
     ''' elements, each holding HeaderLdgr and DetailLdgr rows and, when appropriated, ApprRec
     ''' rows; strFASXML holds the TransactionDetails voucher lines and strItemDetXML the ITEMDET
-    ''' rows. Every row written carries a new posting reference (sequence LDGRPOST of the
-    ''' operating branch). Returns element 0 "-1", element 1 the posting reference and element 2
+    ''' rows. Every row written carries a new posting reference (sequence LDGRPOST, shared by
+    ''' all branches). Returns element 0 "-1", element 1 the posting reference and element 2
     ''' "0" (charges go under the same reference). On any failure nothing of it stays written,
     ''' element 0 is Nothing and element 1 is strErrMsg with message E501 appended.
     ''' </summary>
@@ -31,10 +31,7 @@ Public Class clsInstLdgrPosting
             Dim xmlItem As New XmlDocument
             xmlItem.LoadXml("<ITEMS>" & strItemDetXML & "</ITEMS>")
 
-            Dim strBrID As String = ""
-            Dim nodeFirst As XmlElement = CType(xmlLdgr.SelectSingleNode("//HeaderLdgr"), XmlElement)
-            If nodeFirst IsNot Nothing Then strBrID = nodeFirst.GetAttribute("OprBrID")
-            Dim strPostRef As String = FnNextPostRef(strUnqID, strBrID)
+            Dim strPostRef As String = FnNextPostRef(strUnqID)
             Dim strApprove As String = If(blnApproved, "Y", "N")
 
             Dim intLdgr As Integer = 0
@@ -97,9 +94,10 @@ Public Class clsInstLdgrPosting
                            String.Join(", ", Enumerable.Range(0, lstVals.Count).Select(Function(n) "@p" & n)) & ")", lstVals.ToArray())
     End Sub
 
-    ' Next posting reference from sequence LDGRPOST of the branch, recorded as used.
-    Private Function FnNextPostRef(ByVal strUnqID As String, ByVal strBrID As String) As String
+    ' Next posting reference from sequence LDGRPOST, one for all branches so that a reference
+    ' names one posting, recorded as used.
+    Private Function FnNextPostRef(ByVal strUnqID As String) As String
         Dim objBnkSys As New DAL_WELNONO.clsWELNONO()
-        Return objBnkSys.FuncSetTxnID(strUnqID, "LDGRPOST", strBrID, objBnkSys.FuncGetTxnID(strUnqID, "LDGRPOST", strBrID, "")(1), "")(1)
+        Return objBnkSys.FuncSetTxnID(strUnqID, "LDGRPOST", "", objBnkSys.FuncGetTxnID(strUnqID, "LDGRPOST", "", "")(1), "")(1)
     End Function
 End Class
