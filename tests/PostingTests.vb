@@ -74,6 +74,19 @@ Public Class PostingTests
         Return CInt(TestDb.Query(strSql).Rows(0)(0))
     End Function
 
+    ' Bill 1 into S100, then bill 2, the grid's last, into S101 (700) and S102 (300): all three
+    ' amounts are posted (one posting an account), and every ledger detail row of a posting
+    ' carries its own bill's cheque number and BRDID.
+    <Fact>
+    Public Sub DepDetls_LaterBillPostsEveryAccountUnderItsOwnCheque()
+        TestDb.Exec("INSERT INTO BRS_tInstrAcctLink (BrID, BRDID, AcctID, PrdID, PrdType, OprtnId, OprType) VALUES ('001','2','S101','SB1','SB','BRCR','Deposit');" &
+                    "INSERT INTO BRS_tBillsReceivDet (BRDID, BrID, InstrNo, InstrStat) VALUES ('1','001','CHQ1','R'),('2','001','CHQ2','R')")
+        Dim strAccts As String = DepAcct("2", "S101", "700", False).Replace("</NewDataSet>", "") & DepAcct("2", "S102", "300", False).Replace("<NewDataSet>", "")
+        AssertBothPosted(Post(New OM_BillsDepDetls(), Instr("1", "CHQ1", "0", DepAcct("1", "S100", "5000", True)) & Instr("2", "CHQ2", "0", Nothing), Attrs("GrdActDet_GrdXml", strAccts)))
+        Assert.Equal("S100:5000,S101:700,S102:300", TestDb.Scalar("SELECT group_concat(a) FROM (SELECT h.AcctID || ':' || d.Amount AS a FROM SAM_tLdgrHdr h JOIN SAM_tLdgrDet d USING (PostRef, LdgrSlNo) WHERE h.AcctID LIKE 'S%' ORDER BY a)"))
+        Assert.Equal("1:CHQ1:1,2:CHQ2:2,3:CHQ2:2", TestDb.Scalar("SELECT group_concat(c) FROM (SELECT PostRef || ':' || group_concat(DISTINCT TxnChqNo) || ':' || MAX(BRDID) AS c FROM SAM_tLdgrDet GROUP BY PostRef ORDER BY PostRef)"))
+    End Sub
+
     ' Two realised instruments, the first with commission 25, the second a repayment on L100.
     Private Shared ReadOnly TwoInstr As String = Instr("1", "CHQ1", "25", Acct("SB1", "S100", "5000")) & Instr("2", "CHQ2", "0", Acct("LN1", "L100", "3000", "Repayment"))
 

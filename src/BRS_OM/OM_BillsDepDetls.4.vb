@@ -145,13 +145,13 @@ Namespace BRS_OM
                         If i = 0 Then
                             dsnew = objds.Copy
                         Else
-                            ' The row count before the add is the index of the new row, e.g. 2
-                            ' existing rows give index 2.
-                            tempBRDID = dsnew.Tables(0).Rows.Count
-                            Dim NewRow As DataRow
-                            NewRow = dsnew.Tables("ITEMDET").NewRow()
-                            dsnew.Tables("ITEMDET").Rows.Add(NewRow)
                             For k = 0 To objds.Tables(0).Rows.Count - 1
+                                ' The row count before the add is the index of the new row, e.g.
+                                ' 2 existing rows give index 2.
+                                tempBRDID = dsnew.Tables(0).Rows.Count
+                                Dim NewRow As DataRow
+                                NewRow = dsnew.Tables("ITEMDET").NewRow()
+                                dsnew.Tables("ITEMDET").Rows.Add(NewRow)
                                 For j = 0 To objds.Tables(0).Columns.Count - 1
                                     FnAssignToDS1(dsnew, dsnew.Tables(0).Columns(j).ColumnName, objds.Tables(0).Rows(k).Item(j), tempBRDID)
                                 Next
@@ -169,6 +169,8 @@ Namespace BRS_OM
                 objDATxn.FuncBeginTransaction(strunqid, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
                 For i = 0 To ds.Tables(0).Rows.Count - 1
                     intPostDatedChrgsCnt = i
+                    ' The ledger builders read the instrument from row IntHdrCnt of ds.
+                    IntHdrCnt = i
                     ' One instrument group ID per instrument row, written as FASTxnID in
                     ' AutoNumXML.
                     strInsGrpID = FnSetAutoNum(strunqid, "IGRP", StrOprBrId)
@@ -432,7 +434,7 @@ Namespace BRS_OM
                     objDATxn.FuncCommitTransaction(strunqid)
                 Else
                     StrErrMsg = StrRtnILP(1)
-                    StrLclRet(0) = StrRtnILP(0)
+                    StrLclRet(0) = "0"
                     ProcFailedInstrNo(InstrNo)
                     objDATxn.FuncRollbackTransaction(strunqid)
                 End If

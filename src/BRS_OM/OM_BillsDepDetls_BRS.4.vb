@@ -88,12 +88,12 @@ Namespace BRS_OM
                         If i = 0 Then
                             dsnew = ds31.Copy
                         Else
-                            ' This count is taken before the new row is added, so it is the index
-                            ' of that new row.
-                            strRowCount = CStr(dsnew.Tables(0).Rows.Count)
-                            Dim ddrow As DataRow : ddrow = dsnew.Tables("ITEMDET").NewRow
-                            dsnew.Tables("ITEMDET").Rows.Add(ddrow)
                             For k = 0 To ds31.Tables(0).Rows.Count - 1
+                                ' This count is taken before the new row is added, so it is the
+                                ' index of that new row.
+                                strRowCount = CStr(dsnew.Tables(0).Rows.Count)
+                                Dim ddrow As DataRow : ddrow = dsnew.Tables("ITEMDET").NewRow
+                                dsnew.Tables("ITEMDET").Rows.Add(ddrow)
                                 For j = 0 To ds31.Tables(0).Columns.Count - 1
                                     FnAssignToDS1(dsnew, dsnew.Tables(0).Columns(j).ColumnName, CStr(ds31.Tables(0).Rows(k).Item(j)), CInt(strRowCount))
                                 Next
@@ -111,6 +111,8 @@ Namespace BRS_OM
                 objDATxn.FuncBeginTransaction(strunqid, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
                 For i = 0 To ds.Tables(0).Rows.Count - 1
                     intCheckPayAmt = CInt(i)
+                    ' The ledger builders read the instrument from row IntHdrCnt of ds.
+                    IntHdrCnt = i
                     ' A new IGRP number is taken per instrument and is written as FASTxnID on each
                     ' ITEMDET row for that instrument.
                     strInsGrpID = FnSetAutoNum(strunqid, "IGRP", StrOprBrId)
@@ -288,7 +290,7 @@ Namespace BRS_OM
                     objDATxn.FuncCommitTransaction(strunqid)
                 Else
                     StrErrMsg = StrRtnILP(1)
-                    StrLclRet(0) = StrRtnILP(0)
+                    StrLclRet(0) = "0"
                     ProcFailedInstrNo(InstrNo)
                     objDATxn.FuncRollbackTransaction(strunqid)
                 End If
