@@ -325,4 +325,18 @@ Public Class BillsStatusTests
         Assert.Equal("1", r(0))
         Assert.Equal("V002", TestDb.Codes(r(1)))
     End Sub
+
+    ' ---- merged pending rows, grids as loaded, status posting ----
+
+    ''' <summary>The checker picks two pending saves, of bills 1 and 2 and of bill 3: the grid holds all three.</summary>
+    <Theory>
+    <InlineData(Rec)>
+    <InlineData(Rec & "_EMP")>
+    Public Sub FetchU_MergesEveryRowOfThePickedPendings(ByVal strScreen As String)
+        SetToDB(strScreen, "MC", RecDetail(Grid(Bill("1", "100001"), Bill("2", "100002", "2026-12-12", "HDFC"))))
+        TestDb.Exec("UPDATE SAM_tUnAuth SET KeyVal = 'earlier'")
+        SetToDB(strScreen, "MC", RecDetail(Grid(Bill("3", "100003", "2026-12-14"))))
+        Dim r As String() = Fetch(strScreen, "U", RecDetail(strMulti:=Grid(Row("Table", "PK_ID", "1"), Row("Table", "PK_ID", "2"))), "CHECKER")
+        Assert.Equal("1,2,3", GridCol(r(1), "DataGrid1", "BRDID"))
+    End Sub
 End Class

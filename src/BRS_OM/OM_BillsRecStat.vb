@@ -266,7 +266,7 @@ Partial Public Class OM_BillsRecStat
                                 drnew = dsDtlsVal.Tables("ITEMDET").NewRow
                                 dsDtlsVal.Tables("ITEMDET").Rows.Add(drnew)
                                 For j = 0 To dsfragVal.Tables(0).Columns.Count - 1
-                                    FnAssignToDS1(dsDtlsVal, dsfragVal.Tables(0).Columns(j).ColumnName, dsfragVal.Tables(0).Rows(0)(j), i)
+                                    FnAssignToDS1(dsDtlsVal, dsfragVal.Tables(0).Columns(j).ColumnName, dsfragVal.Tables(0).Rows(0)(j), dsDtlsVal.Tables("ITEMDET").Rows.Count - 1)
                                 Next
                                 strrow = objthedll.FnDSToXML(dsDtlsVal)
                                 dsfinval.Tables("TBLCONTROL").Rows(0)("DataGrid1") = strrow

@@ -229,10 +229,7 @@ Namespace BRS_OM
                                     drNew = dsGridMerge.Tables("ITEMDET").NewRow()
                                     dsGridMerge.Tables("ITEMDET").Rows.Add(drNew)
                                     For intCol = 0 To dsRecord.Tables(0).Columns.Count - 1
-                                        ' intRow is passed as the target row index, which matches
-                                        ' the row just added only while the first record's grid
-                                        ' held exactly one ITEMDET row.
-                                        FnAssignToDS1(dsGridMerge, dsRecord.Tables(0).Columns(intCol).ColumnName, CStr(dsRecord.Tables(0).Rows(0)(intCol)), intRow)
+                                        FnAssignToDS1(dsGridMerge, dsRecord.Tables(0).Columns(intCol).ColumnName, CStr(dsRecord.Tables(0).Rows(0)(intCol)), dsGridMerge.Tables("ITEMDET").Rows.Count - 1)
                                     Next
                                     strMergeXml = objthedll.FnDSToXML(dsGridMerge)
                                     dsFirst.Tables("TBLCONTROL").Rows(0)("DataGrid1") = strMergeXml
