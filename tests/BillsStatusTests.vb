@@ -16,6 +16,8 @@ Public Class BillsStatusTests
         TestDb.Exec("INSERT INTO BRS_tInstrAcctLink (BrID, BRDID, AcctID, PrdID, PrdType, OprtnId, OprType, AcctRealzAmt) VALUES ('001', '1', 'SB10', 'SB', 'SB', 'OP1', 'Credit', '5000')")
         TestDb.Exec("INSERT INTO BRS_tBillsPayableDet (BRDID, BrID, BRSPrdId, BRSAcctID, AccountName, InstrNo, InstrDt, InstrAmt, IssuedBnk, IssuedBr, Status) VALUES ('11', '001', 'PP1', 'B1', 'Asha', '200001', '2026-12-05', '1200', 'SBI', 'MAIN', '0')")
         TestDb.Exec("INSERT INTO BRS_tInstrAcctLink (BrID, BRDID, AcctID, PrdID, PrdType, OprtnId, OprType, AcctRealzAmt) VALUES ('001', '11', 'CA20', 'CA', 'CA', 'OP2', 'Debit', '1200')")
+        ' Bill 12 payable has no account link.
+        TestDb.Exec("INSERT INTO BRS_tBillsPayableDet (BRDID, BrID, BRSPrdId, BRSAcctID, AccountName, InstrNo, InstrDt, InstrAmt, IssuedBnk, IssuedBr, Status) VALUES ('12', '001', 'PP1', 'B1', 'Asha', '200002', '2026-12-06', '800', 'SBI', 'MAIN', '0')")
     End Sub
 
     ' ---- requests ----
@@ -56,7 +58,12 @@ Public Class BillsStatusTests
     End Function
 
     Private Shared Function PaySave() As String
-        Return PayDetail(Grid(Row("ITEMDET", "BRDID", "11", "InstrNo", "200001", "InstrDt", "2026-12-05", "InstrAmt", "1200", "IssuedBnk", "SBI", "IssuedBr", "MAIN", "InstrStat", "Paid", "InstrStatDt", "2026-12-15", "hdnaccdet", Link("11", "CA20"))))
+        Return PayDetail(Grid(PayBill("11", "200001")))
+    End Function
+
+    ''' <summary>A payable bill of the grid, paid.</summary>
+    Private Shared Function PayBill(ByVal strBRDID As String, ByVal strInstrNo As String) As String
+        Return Row("ITEMDET", "BRDID", strBRDID, "InstrNo", strInstrNo, "InstrDt", "2026-12-05", "InstrAmt", "1200", "IssuedBnk", "SBI", "IssuedBr", "MAIN", "InstrStat", "Paid", "InstrStatDt", "2026-12-15", "hdnaccdet", Link(strBRDID, "CA20"))
     End Function
 
     ''' <summary>
@@ -64,9 +71,11 @@ Public Class BillsStatusTests
     ''' the tests reuse theirs, so the test closes it.
     ''' </summary>
     Private Shared Function UIEvent(ByVal strScreen As String, ByVal strDetail As String) As String()
-        Dim r As String() = NewScreen(strScreen).FnCallFrmUIEvent(TestDb.Request("E", Mnu(strScreen), strDetail), "Multiselect", "change", False)
-        Call New TTDataAccess.FRW.TTDataAccess.DAComCon().FuncCloseConnection("MAKER" & Mnu(strScreen) & "2026-12-15 10:00:00")
-        Return r
+        Try
+            Return NewScreen(strScreen).FnCallFrmUIEvent(TestDb.Request("E", Mnu(strScreen), strDetail), "Multiselect", "change", False)
+        Finally
+            Call New TTDataAccess.FRW.TTDataAccess.DAComCon().FuncCloseConnection("MAKER" & Mnu(strScreen) & "2026-12-15 10:00:00")
+        End Try
     End Function
 
     Private Shared Function Mnu(ByVal strScreen As String) As String
@@ -338,5 +347,14 @@ Public Class BillsStatusTests
         SetToDB(strScreen, "MC", RecDetail(Grid(Bill("3", "100003", "2026-12-14"))))
         Dim r As String() = Fetch(strScreen, "U", RecDetail(strMulti:=Grid(Row("Table", "PK_ID", "1"), Row("Table", "PK_ID", "2"))), "CHECKER")
         Assert.Equal("1,2,3", GridCol(r(1), "DataGrid1", "BRDID"))
+    End Sub
+
+    ''' <summary>Bills 11 and 12 both pending: the event lists both bills, then the pending row of each.</summary>
+    <Fact>
+    Public Sub CallFrmUIEvent_PayStatAddsThePendingRowOfEachBill()
+        SetToDB(Pay, "MC", PayDetail(Grid(PayBill("11", "200001"), PayBill("12", "200002"))))
+        Dim r As String() = UIEvent(Pay, PayDetail(strMulti:=Grid(Row("Table", "Brdid", "11"), Row("Table", "Brdid", "12"))))
+        Assert.Equal("11,12,11,12", GridCol(r(1), "GrdPayDet_GrdXml", "BRDID"))
+        Assert.Equal(",,Paid,Paid", GridCol(r(1), "GrdPayDet_GrdXml", "InstrStat"))
     End Sub
 End Class

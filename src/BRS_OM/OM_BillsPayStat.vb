@@ -806,7 +806,7 @@ End Function
                             DRNew = dsHis.Tables("ITEMDET").NewRow()
                             dsHis.Tables("ITEMDET").Rows.Add(DRNew)
                             For l = 0 To ds.Tables(0).Columns.Count - 1
-                                FnAssignToDS1(dsHis, ds.Tables(0).Columns(l).ColumnName, ds.Tables(0).Rows(0).Item(l), k)
+                                FnAssignToDS1(dsHis, ds.Tables(0).Columns(l).ColumnName, ds.Tables(0).Rows(0).Item(l), dsHis.Tables("ITEMDET").Rows.Count - 1)
                             Next
                         End If
                     Next
