@@ -357,4 +357,14 @@ Public Class BillsStatusTests
         Assert.Equal("11,12,11,12", GridCol(r(1), "GrdPayDet_GrdXml", "BRDID"))
         Assert.Equal(",,Paid,Paid", GridCol(r(1), "GrdPayDet_GrdXml", "InstrStat"))
     End Sub
+
+    ''' <summary>The maker saves the pay grid exactly as the event loaded it: bill 11 with its account, bill 12 without.</summary>
+    <Theory>
+    <InlineData("11")>
+    <InlineData("12")>
+    Public Sub PayStatMakerSave_TakesTheGridAsTheEventLoadedIt(ByVal strBRDID As String)
+        Dim strGrid As String = Col(UIEvent(Pay, PayDetail(strMulti:=Grid(Row("Table", "Brdid", strBRDID))))(1), "TBLCONTROL", "GrdPayDet_GrdXml")
+        Assert.Equal("P001", TestDb.Codes(SetToDB(Pay, "MC", PayDetail(strGrid))(1)))
+        Assert.Equal(strBRDID & "|P", Scalar("SELECT KeyVal, Status FROM SAM_tUnAuth"))
+    End Sub
 End Class

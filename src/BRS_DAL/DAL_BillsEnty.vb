@@ -19,6 +19,10 @@ Namespace BRS_DAL
         ' Grid columns that are never written back to a table: the key, the nested account grid
         ' and the posting marks, which only the posting routine sets.
         Private Shared ReadOnly NotWritten As String() = {"BRDID", "hdnaccdet", "Status", "PostedBy", "PostedDt"}
+        ' The bill columns the screens show and read (FnSelBills). The approval marks (Realz*, Collt*),
+        ' which the screens add to the grid themselves, and the posting marks are left out.
+        Private Const RecvCols As String = "BRDID, BrID, BRSPrdId, BRSAcctID, AccountName, CMPID, InstrNo, InstrDt, InstrDepDt, InstrAmt, DrawnBnk, DrawnBr, Deposited, InstrStat, InstrStatDt, CommAmt, WaiveOthBnkChrg, OthBnkChrg, JVNo"
+        Private Const PayCols As String = "BRDID, BrID, BRSPrdId, BRSAcctID, AccountName, InstrNo, InstrDt, InstrAmt, IssuedBnk, IssuedBr, InstrStat, InstrStatDt"
 
         Protected objthedll As New StrManip()
 
@@ -284,14 +288,15 @@ Namespace BRS_DAL
         End Function
 
         ''' <summary>
-        ''' Bills matching strWhere with their account links: Table (bills), Table1 (links), Table2
-        ''' (BRDID). Tables are kept in the XML even when empty (inline schema). (0) strFound when
-        ''' Table has rows, else "0" for a selection ("1") and "-1" otherwise.
+        ''' Bills matching strWhere with their account links: Table (bills, the columns RecvCols or
+        ''' PayCols), Table1 (links), Table2 (BRDID). Tables are kept in the XML even when empty
+        ''' (inline schema). (0) strFound when Table has rows, else "0" for a selection ("1") and "-1"
+        ''' otherwise.
         ''' </summary>
         Protected Function FnSelBills(ByVal strUnqID As String, ByVal strTable As String, ByVal strWhere As String, ByVal objArgs() As Object, ByVal strFound As String) As String()
             Try
                 Dim strIDs As String = "SELECT BRDID FROM " & strTable & " WHERE " & strWhere
-                Dim dsRet As DataSet = DAComCon.FnGetDS(strUnqID, "SELECT * FROM " & strTable & " WHERE " & strWhere & " ORDER BY BRDID;" & _
+                Dim dsRet As DataSet = DAComCon.FnGetDS(strUnqID, "SELECT " & If(strTable = TblPay, PayCols, RecvCols) & " FROM " & strTable & " WHERE " & strWhere & " ORDER BY BRDID;" & _
                            "SELECT BrID AS BRID" & LinkSuffix & ", BRDID AS BRDID" & LinkSuffix & _
                            ", AcctID, PrdID, PrdType, OprtnId, OprType, AcctRealzAmt, RepAcctID FROM " & TblLink & " WHERE BRDID IN (" & strIDs & ") ORDER BY BRDID, AcctID;" & _
                            strIDs & " ORDER BY BRDID", objArgs)

@@ -31,10 +31,13 @@ Namespace Global.WELNONOFRW.FRW.TTDeveloper
         ''' <summary>
         ''' Writes every row as one element whose attributes are the row's columns, e.g.
         ''' &lt;NewDataSet&gt;&lt;ITEMDET InstrNo="1" /&gt;&lt;/NewDataSet&gt;. A null column is written as "".
+        ''' A set without rows keeps its start and end tags, as the screens join sets by removing them.
         ''' </summary>
         Public Function FnXMLInAttrFrmt(ByVal ds As DataSet) As String
             Dim xd As New XmlDocument
-            xd.AppendChild(ToAttrElement(xd, ds))
+            Dim xRoot As XmlElement = ToAttrElement(xd, ds)
+            xRoot.IsEmpty = False
+            xd.AppendChild(xRoot)
             Return xd.OuterXml
         End Function
 
