@@ -367,4 +367,18 @@ Public Class BillsStatusTests
         Assert.Equal("P001", TestDb.Codes(SetToDB(Pay, "MC", PayDetail(strGrid))(1)))
         Assert.Equal(strBRDID & "|P", Scalar("SELECT KeyVal, Status FROM SAM_tUnAuth"))
     End Sub
+
+    ''' <summary>A save without checker of bills 1, already posted, and 2: P037 names bill 1 and bill 2 stays unposted.</summary>
+    <Theory>
+    <MemberData(NameOf(RecScreens))>
+    Public Sub SaveOfABillAlreadyPosted_AnswersP037NamingIt(ByVal strScreen As String)
+        NoChecker()
+        TestDb.Exec("UPDATE BRS_tBillsReceivDet SET Status = '1' WHERE BRDID = '1'")
+        TestDb.Exec("INSERT INTO BRS_tInstrAcctLink (BRDID, AcctID) VALUES ('2', 'SB11')")
+        Dim r As String() = SetToDB(strScreen, "MC", RecDetail(Grid(Bill("1", "100001"), Bill("2", "100002", "2026-12-12", "HDFC"))))
+        Assert.Equal("0", r(0))
+        Assert.Equal("P037", TestDb.Codes(r(1)))
+        Assert.Contains("Posting failed for the instruments: 100001""", r(1))
+        Assert.Equal("0", Scalar("SELECT Status FROM BRS_tBillsReceivDet WHERE BRDID = '2'"))
+    End Sub
 End Class

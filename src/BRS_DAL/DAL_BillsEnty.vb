@@ -211,7 +211,9 @@ Namespace BRS_DAL
         ''' Posts the status of the bills of the grid that are still at Status '0': Status '1', the
         ''' grid's Instrstat, status date strStatDt, posted by/on. The menu picks the table; only bills
         ''' of the given product and account are touched (strBrID is the operating branch, not a filter:
-        ''' the collection centre posts other branches' bills). (0) "-1", (1) the instrument numbers posted.
+        ''' the collection centre posts other branches' bills). (0) "-1", (1) the instrument numbers posted;
+        ''' "0" when a bill of the grid was not posted (unknown, or already posted), (1) the instrument
+        ''' numbers not posted.
         ''' </summary>
         Public Function FnBRS_sPosting1(ByVal strUnqID As String, ByVal strBrID As String, ByVal strBusnDt As String, ByVal strUsrID As String, ByVal strStatDt As String, ByVal strMnuID As String, ByVal strPrdID As String, ByVal strAcctID As String, ByVal strGridXML As String) As String()
             Return FnPostStatus(strUnqID, strBusnDt, strUsrID, strStatDt, strMnuID, strPrdID, strAcctID, strGridXML, True)
@@ -317,6 +319,7 @@ Namespace BRS_DAL
                 Dim strTable As String = FnBillTable(strMnuID)
                 Dim dsGrid As DataSet = FnGridDS(strGridXML)
                 Dim lstPosted As New List(Of String)
+                Dim lstNotPosted As New List(Of String)
                 Dim strSql As String = "UPDATE " & strTable & " SET Status = '1', InstrStat = @p0, InstrStatDt = @p1, PostedBy = @p2, PostedDt = @p3" & _
                                        " WHERE BRDID = @p4 AND BRSPrdId = @p5 AND BRSAcctID = @p6"
                 If blnOnlyNew Then strSql &= " AND IFNULL(Status, '0') = '0'"
@@ -324,9 +327,12 @@ Namespace BRS_DAL
                     For Each drRow As DataRow In dsGrid.Tables(0).Rows
                         If DAComCon.FnExecute(strUnqID, strSql, FnCol(drRow, "InstrStat"), strStatDt, strUsrID, strBusnDt, FnCol(drRow, "BRDID"), strPrdID, strAcctID) > 0 Then
                             lstPosted.Add(FnCol(drRow, "InstrNo"))
+                        Else
+                            lstNotPosted.Add(FnCol(drRow, "InstrNo"))
                         End If
                     Next
                 End If
+                If lstNotPosted.Count > 0 Then Return FnResult("0", String.Join(",", lstNotPosted))
                 Return FnResult("-1", String.Join(",", lstPosted))
             Catch ex As Exception
                 Throw

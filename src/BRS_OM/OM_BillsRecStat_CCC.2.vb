@@ -279,7 +279,7 @@ Namespace BRS_OM
                                 objDATxn.FuncRollbackTransaction(strUnqId)
                                 StrLclRet(0) = "0"
                                 StrErrMsg1 = objthedll.FNReadResource("P037", strlang, "MSG")
-                                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P037", "PROCESS", StrErrMsg1)
+                                StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P037", "PROCESS", StrErrMsg1, StrLclRet(1))
                                 StrLclRet(1) = objXMLMsg.FuncSetXMLString(colnEntVar, dsObj, StrErrMsg)
                                 Return StrLclRet
 
