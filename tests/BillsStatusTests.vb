@@ -16,6 +16,8 @@ Public Class BillsStatusTests
         TestDb.Exec("INSERT INTO BRS_tInstrAcctLink (BrID, BRDID, AcctID, PrdID, PrdType, OprtnId, OprType, AcctRealzAmt) VALUES ('001', '1', 'SB10', 'SB', 'SB', 'OP1', 'Credit', '5000')")
         TestDb.Exec("INSERT INTO BRS_tBillsPayableDet (BRDID, BrID, BRSPrdId, BRSAcctID, AccountName, InstrNo, InstrDt, InstrAmt, IssuedBnk, IssuedBr, Status) VALUES ('11', '001', 'PP1', 'B1', 'Asha', '200001', '2026-12-05', '1200', 'SBI', 'MAIN', '0')")
         TestDb.Exec("INSERT INTO BRS_tInstrAcctLink (BrID, BRDID, AcctID, PrdID, PrdType, OprtnId, OprType, AcctRealzAmt) VALUES ('001', '11', 'CA20', 'CA', 'CA', 'OP2', 'Debit', '1200')")
+        ' Bill 12 payable has no account link.
+        TestDb.Exec("INSERT INTO BRS_tBillsPayableDet (BRDID, BrID, BRSPrdId, BRSAcctID, AccountName, InstrNo, InstrDt, InstrAmt, IssuedBnk, IssuedBr, Status) VALUES ('12', '001', 'PP1', 'B1', 'Asha', '200002', '2026-12-06', '800', 'SBI', 'MAIN', '0')")
     End Sub
 
     ' ---- requests ----
@@ -56,7 +58,12 @@ Public Class BillsStatusTests
     End Function
 
     Private Shared Function PaySave() As String
-        Return PayDetail(Grid(Row("ITEMDET", "BRDID", "11", "InstrNo", "200001", "InstrDt", "2026-12-05", "InstrAmt", "1200", "IssuedBnk", "SBI", "IssuedBr", "MAIN", "InstrStat", "Paid", "InstrStatDt", "2026-12-15", "hdnaccdet", Link("11", "CA20"))))
+        Return PayDetail(Grid(PayBill("11", "200001")))
+    End Function
+
+    ''' <summary>A payable bill of the grid, paid.</summary>
+    Private Shared Function PayBill(ByVal strBRDID As String, ByVal strInstrNo As String) As String
+        Return Row("ITEMDET", "BRDID", strBRDID, "InstrNo", strInstrNo, "InstrDt", "2026-12-05", "InstrAmt", "1200", "IssuedBnk", "SBI", "IssuedBr", "MAIN", "InstrStat", "Paid", "InstrStatDt", "2026-12-15", "hdnaccdet", Link(strBRDID, "CA20"))
     End Function
 
     ''' <summary>
@@ -64,9 +71,11 @@ Public Class BillsStatusTests
     ''' the tests reuse theirs, so the test closes it.
     ''' </summary>
     Private Shared Function UIEvent(ByVal strScreen As String, ByVal strDetail As String) As String()
-        Dim r As String() = NewScreen(strScreen).FnCallFrmUIEvent(TestDb.Request("E", Mnu(strScreen), strDetail), "Multiselect", "change", False)
-        Call New TTDataAccess.FRW.TTDataAccess.DAComCon().FuncCloseConnection("MAKER" & Mnu(strScreen) & "2026-12-15 10:00:00")
-        Return r
+        Try
+            Return NewScreen(strScreen).FnCallFrmUIEvent(TestDb.Request("E", Mnu(strScreen), strDetail), "Multiselect", "change", False)
+        Finally
+            Call New TTDataAccess.FRW.TTDataAccess.DAComCon().FuncCloseConnection("MAKER" & Mnu(strScreen) & "2026-12-15 10:00:00")
+        End Try
     End Function
 
     Private Shared Function Mnu(ByVal strScreen As String) As String
@@ -324,5 +333,52 @@ Public Class BillsStatusTests
         Dim r As String() = Fetch(strScreen, "M", If(strScreen = Pay, PayDetail(), RecDetail()))
         Assert.Equal("1", r(0))
         Assert.Equal("V002", TestDb.Codes(r(1)))
+    End Sub
+
+    ' ---- merged pending rows, grids as loaded, status posting ----
+
+    ''' <summary>The checker picks two pending saves, of bills 1 and 2 and of bill 3: the grid holds all three.</summary>
+    <Theory>
+    <InlineData(Rec)>
+    <InlineData(Rec & "_EMP")>
+    Public Sub FetchU_MergesEveryRowOfThePickedPendings(ByVal strScreen As String)
+        SetToDB(strScreen, "MC", RecDetail(Grid(Bill("1", "100001"), Bill("2", "100002", "2026-12-12", "HDFC"))))
+        TestDb.Exec("UPDATE SAM_tUnAuth SET KeyVal = 'earlier'")
+        SetToDB(strScreen, "MC", RecDetail(Grid(Bill("3", "100003", "2026-12-14"))))
+        Dim r As String() = Fetch(strScreen, "U", RecDetail(strMulti:=Grid(Row("Table", "PK_ID", "1"), Row("Table", "PK_ID", "2"))), "CHECKER")
+        Assert.Equal("1,2,3", GridCol(r(1), "DataGrid1", "BRDID"))
+    End Sub
+
+    ''' <summary>Bills 11 and 12 both pending: the event lists both bills, then the pending row of each.</summary>
+    <Fact>
+    Public Sub CallFrmUIEvent_PayStatAddsThePendingRowOfEachBill()
+        SetToDB(Pay, "MC", PayDetail(Grid(PayBill("11", "200001"), PayBill("12", "200002"))))
+        Dim r As String() = UIEvent(Pay, PayDetail(strMulti:=Grid(Row("Table", "Brdid", "11"), Row("Table", "Brdid", "12"))))
+        Assert.Equal("11,12,11,12", GridCol(r(1), "GrdPayDet_GrdXml", "BRDID"))
+        Assert.Equal(",,Paid,Paid", GridCol(r(1), "GrdPayDet_GrdXml", "InstrStat"))
+    End Sub
+
+    ''' <summary>The maker saves the pay grid exactly as the event loaded it: bill 11 with its account, bill 12 without.</summary>
+    <Theory>
+    <InlineData("11")>
+    <InlineData("12")>
+    Public Sub PayStatMakerSave_TakesTheGridAsTheEventLoadedIt(ByVal strBRDID As String)
+        Dim strGrid As String = Col(UIEvent(Pay, PayDetail(strMulti:=Grid(Row("Table", "Brdid", strBRDID))))(1), "TBLCONTROL", "GrdPayDet_GrdXml")
+        Assert.Equal("P001", TestDb.Codes(SetToDB(Pay, "MC", PayDetail(strGrid))(1)))
+        Assert.Equal(strBRDID & "|P", Scalar("SELECT KeyVal, Status FROM SAM_tUnAuth"))
+    End Sub
+
+    ''' <summary>A save without checker of bills 1, already posted, and 2: P037 names bill 1 and bill 2 stays unposted.</summary>
+    <Theory>
+    <MemberData(NameOf(RecScreens))>
+    Public Sub SaveOfABillAlreadyPosted_AnswersP037NamingIt(ByVal strScreen As String)
+        NoChecker()
+        TestDb.Exec("UPDATE BRS_tBillsReceivDet SET Status = '1' WHERE BRDID = '1'")
+        TestDb.Exec("INSERT INTO BRS_tInstrAcctLink (BRDID, AcctID) VALUES ('2', 'SB11')")
+        Dim r As String() = SetToDB(strScreen, "MC", RecDetail(Grid(Bill("1", "100001"), Bill("2", "100002", "2026-12-12", "HDFC"))))
+        Assert.Equal("0", r(0))
+        Assert.Equal("P037", TestDb.Codes(r(1)))
+        Assert.Contains("Posting failed for the instruments: 100001""", r(1))
+        Assert.Equal("0", Scalar("SELECT Status FROM BRS_tBillsReceivDet WHERE BRDID = '2'"))
     End Sub
 End Class
