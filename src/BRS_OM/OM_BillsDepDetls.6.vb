@@ -21,9 +21,9 @@ Partial Public Class OM_BillsDepDetls
             HeaderDtRow = dsxml.Tables("HeaderLdgr").NewRow()
             dsxml.Tables("HeaderLdgr").Rows.Add(HeaderDtRow)
             headerDtColumns = dsxml.Tables("HeaderLdgr").Columns
-            ' The branch passed to the framing call comes from row 0 of dsnew, whereas the contra
-            ' ledger reads row j.
-            GlBrCD = dsnew.Tables(0).Rows(0)("BRID_BRS_tInstrAcctLink")
+            ' The branch passed to the framing call comes from row j of dsnew, as the contra
+            ' ledger reads.
+            GlBrCD = dsnew.Tables(0).Rows(j)("BRID_BRS_tInstrAcctLink")
 
             strxml = objdal1.FnFrameBRSComm(strunqid, GlBrCD, strTxnPrdID, dblCommChrg, strBusnDt, strUsrID, "BRSOthBnkCom", strInsGrpID)
 
