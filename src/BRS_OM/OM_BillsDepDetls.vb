@@ -160,7 +160,7 @@ Partial Public Class OM_BillsDepDetls
                     ' record data.
                     If StrRet(0) = "6" Then
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", objthedll.FNReadResource("P010", "en-US", "MSG"), "")
-                        StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsTxn, StrErrMsg)
+                        StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                     Else
                         ' A code other than "0" means a pending unauthorised entry exists. Its
                         ' saved screen XML sits in the first cell of the first row and is returned
@@ -342,9 +342,8 @@ Partial Public Class OM_BillsDepDetls
                     dss.Tables(0).Columns.Add("hdnaccdet")
                     For i = 0 To dss.Tables(0).Rows.Count - 1
                         For j = 0 To dsTxn.Tables(0).Rows.Count - 1
-                            ' The view has no row filter, so every matching header row gets the
-                            ' full instrument list from the second result table, not only the rows
-                            ' that share its BRDID.
+                            ' The view has no row filter; the inner loop keeps only the instrument
+                            ' rows from the second result table that share the header row's BRDID.
                             dataView1 = New DataView(dss1.Tables(0))
 
                             ' A header row that matches several transaction rows has its hdnaccdet
@@ -354,13 +353,15 @@ Partial Public Class OM_BillsDepDetls
                                 dtDias1.Tables.Add("ITEMDET")
                                 '--- Inner grid for the instrument numbers ---
                                 For k = 0 To dataView1.Table.DefaultView.Count - 1
-                                    ' Row k is added before its columns are filled because the
+                                    If dataView1.Table.DefaultView(k).Item("BRDID_BRS_tInstrAcctLink") = dss.Tables(0).Rows(i).Item("BRDID") Then
+                                    ' The row is added before its columns are filled because the
                                     ' values are written by row index.
                                     dtaccdet1 = dtDias1.Tables("ITEMDET").NewRow()
                                     dtDias1.Tables("ITEMDET").Rows.Add(dtaccdet1)
                                     For cols As Integer = 0 To dataView1.Table.Columns.Count - 1
-                                        FnAssignToDS1(dtDias1, dataView1.Table.Columns(cols).ColumnName, dataView1.Table.DefaultView(k).Item(cols), k)
+                                        FnAssignToDS1(dtDias1, dataView1.Table.Columns(cols).ColumnName, dataView1.Table.DefaultView(k).Item(cols), dtDias1.Tables("ITEMDET").Rows.Count - 1)
                                     Next
+                                    End If
                                 Next
                                 strEntryXML1 = objthedll.FnXMLInAttrFrmt(dtDias1)
 
