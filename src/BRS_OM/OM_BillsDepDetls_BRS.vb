@@ -166,7 +166,7 @@ Partial Public Class OM_BillsDepDetls_BRS
                     ' No early return is made here, so StrRet is returned below.
                     If StrRet(0) = "6" Then
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", objthedll.FNReadResource("P010", "en-US", "MSG"), "")
-                        StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dscbt, StrErrMsg)
+                        StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                     ElseIf StrRet(0) <> "0" Then
                         ' The lookup result wraps a whole screen XML in the first cell of its
                         ' first table, so it is parsed twice. If that inner data has no rows,
@@ -346,17 +346,18 @@ Partial Public Class OM_BillsDepDetls_BRS
 
                                 dscopy = New DataSet
                                 dscopy.Tables.Add("ITEMDET")
-                                ' Every row of DsObj1 table 1 is copied into hdnaccdet, not only
-                                ' the rows with this BRDID. All matching item rows therefore get
-                                ' the same account XML.
+                                ' Only the rows of DsObj1 table 1 with this BRDID are copied
+                                ' into hdnaccdet.
                                 For l = 0 To dvj.Table.DefaultView.Count - 1
+                                    If dvj.Table.DefaultView.Item(l).Item("BRDID_BRS_tInstrAcctLink") = dscbt.Tables(0).Rows(intJ).Item("BRDID") Then
                                     row = dscopy.Tables("ITEMDET").NewRow
                                     dscopy.Tables("ITEMDET").Rows.Add(row)
                                     For intK = 0 To dvj.Table.Columns.Count - 1
 
-                                        FnAssignToDS1(dscopy, dvj.Table.Columns.Item(intK).ColumnName, dvj.Table.DefaultView.Item(l).Item(intK), l)
+                                        FnAssignToDS1(dscopy, dvj.Table.Columns.Item(intK).ColumnName, dvj.Table.DefaultView.Item(l).Item(intK), dscopy.Tables("ITEMDET").Rows.Count - 1)
 
                                     Next
+                                    End If
                                 Next
                                 strxmlval = objthedll.FnXMLInAttrFrmt(dscopy)
                                 dsele.Tables(0).Rows(IntNewRowseq).Item("hdnaccdet") = strxmlval
