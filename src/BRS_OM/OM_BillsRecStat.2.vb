@@ -137,7 +137,7 @@ Partial Public Class OM_BillsRecStat
                     dsset = objthedll.FnXMLToDS(strxml, "")
                     dt = dsset.Tables(0).Copy()
                     dsmain.Tables.Add(dt)
-                    TxnFlag = True
+                    TxnFlag = False
                     ' A result of "0" means this menu needs no checker. The batch is stamped as
                     ' approved by "Auto", posted and updated at once. Any other result falls
                     ' through to 222, where the batch is queued for authorisation.
@@ -223,11 +223,11 @@ Partial Public Class OM_BillsRecStat
                             Return StrLclRet
                         End If
 
-                        ' Posting runs in its own transaction and is committed at 199, before the
-                        ' bills update at 203 starts a second transaction. Rolling back the update
-                        ' therefore leaves the posting in place.
+                        ' Posting and the bills update run in one transaction, so rolling back the
+                        ' update also undoes the posting.
                         objDATxn.FuncBeginTransaction(strunqid, _
                                                  UdtTransactionLevel.ReadCommitted)
+                        TxnFlag = True
                         ' The saving path posts with TBLCONTROL ValueDate. The approval paths at
                         ' 428 and 510 pass UptoDate in the same position.
                         StrLclRet = objdal.FnBRS_sPosting1(strunqid, _
@@ -241,6 +241,7 @@ Partial Public Class OM_BillsRecStat
                                     xmlstred)
 
                         If Not StrLclRet(0) = "-1" Then
+                            TxnFlag = False
                             objDATxn.FuncRollbackTransaction(strunqid)
                             StrLclRet(0) = "0"
                             StrErrMsg1 = objthedll.FNReadResource("P037", strlang, "MSG")
@@ -252,10 +253,6 @@ Partial Public Class OM_BillsRecStat
                             Return StrLclRet
                         End If
 
-                        objDATxn.FuncCommitTransaction(strunqid)
-
-                        objDATxn.FuncBeginTransaction(strunqid, _
-                            UdtTransactionLevel.ReadCommitted)
                         StrRet = objdal.FnBRS_sBillsEntry_Upd(strunqid, _
                                                    objxmlmsg.FuncSetXMLString(colnEntVar, _
                                                         dsobj, _
@@ -263,9 +260,12 @@ Partial Public Class OM_BillsRecStat
                                                    groupid, _
                                                    AllowOverride)
                         ' Both branches clear TxnFlag because the transaction is ended here.
-                        If Not StrLclRet(0) = "-1" Then
+                        If Not StrRet(0) = "-1" Then
                             TxnFlag = False
                             objDATxn.FuncRollbackTransaction(strunqid)
+                            StrLclRet(0) = "0"
+                            StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+                            Return StrLclRet
                         Else
                             TxnFlag = False
                             objDATxn.FuncCommitTransaction(strunqid)
@@ -377,8 +377,6 @@ Partial Public Class OM_BillsRecStat
                         StrLclRet = objuna.FnInsertUnAuth(strunqid, strMnuID, strScrMVal, StrOprBrId, _
                                         StrDispFldName, strUsrID, strCrtdDt, strscreenxml)
                         If Not StrLclRet(0) = "-1" Then
-                            stret = "0"
-                        Else
                             StrLclRet = objuna.FnUpdateUnAuth(strunqid, strMnuID, strScrMVal, _
                                                               StrOprBrId, StrDispFldName, _
                                                               strscreenxml, strUsrID, strCrtdDt)
@@ -387,17 +385,17 @@ Partial Public Class OM_BillsRecStat
                             stret = "0"
                         End If
                     End If
-                    ' stret stays "-1" unless the last queue call failed. On rollback, TxnFlag is
-                    ' set back to True, so the Finally block also calls a rollback.
+                    ' stret stays "-1" unless the last queue call failed. Both branches clear
+                    ' TxnFlag because the transaction is ended here.
                     If stret = "-1" Then
                         objDATxn.FuncCommitTransaction(strunqid)
                         TxnFlag = False
+                        ' P001 is always read in en-US, whatever strlang holds.
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", "en-US", "MSG"), "")
                     Else
                         objDATxn.FuncRollbackTransaction(strunqid)
-                        TxnFlag = True
+                        TxnFlag = False
                     End If
-                    ' P001 is always read in en-US, whatever strlang holds.
-                    StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", "en-US", "MSG"), "")
                     StrLclRet(1) = StrErrMsg
 
                 Case "A"
@@ -546,9 +544,12 @@ Partial Public Class OM_BillsRecStat
                                                                 StrErrMsg), _
                                                            groupid, _
                                                            AllowOverride)
-                                If Not StrLclRet(0) = "-1" Then
+                                If Not StrRet(0) = "-1" Then
                                     TxnFlag = False
                                     objDATxn.FuncRollbackTransaction(strunqid)
+                                    StrLclRet(0) = "0"
+                                    StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+                                    Return StrLclRet
                                 Else
                                     TxnFlag = False
                                     ' The unauthorised entry is deleted inside the same
@@ -576,6 +577,11 @@ Partial Public Class OM_BillsRecStat
                             dsmain1 = dsobj.Copy
                             xmlstrmain = dsmain1.Tables("TBLCONTROL").Rows(0)("DataGrid1")
                             StrLclRet = objdal.FnBRS_sBills_Upd(strunqid, xmlstrmain)
+                            If Not StrLclRet(0) = "-1" Then
+                                StrLclRet(0) = "0"
+                                StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+                                Return StrLclRet
+                            End If
                             dsnew = objthedll.FnXMLToDS(xmlstrmain, "")
                             For i = 0 To dsnew.Tables(0).Rows.Count - 1
                                 strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" _
@@ -628,17 +634,18 @@ Partial Public Class OM_BillsRecStat
                                 Return StrLclRet
                             End If
 
-                            objDATxn.FuncBeginTransaction(strunqid, _
-                                   UdtTransactionLevel.ReadCommitted)
                             StrRet = objdal.FnBRS_sBillsEntry_Upd(strunqid, _
                                                            objxmlmsg.FuncSetXMLString(colnEntVar, _
                                                                 dsobj, _
                                                                 StrErrMsg), _
                                                            groupid, _
                                                            AllowOverride)
-                            If Not StrLclRet(0) = "-1" Then
+                            If Not StrRet(0) = "-1" Then
                                 TxnFlag = False
                                 objDATxn.FuncRollbackTransaction(strunqid)
+                                StrLclRet(0) = "0"
+                                StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+                                Return StrLclRet
                             Else
                                 TxnFlag = False
                                 objDATxn.FuncCommitTransaction(strunqid)
@@ -711,7 +718,7 @@ Partial Public Class OM_BillsRecStat
                     FnAssignToDS(dsrejvar, "RealzSendToEdit", "N")
 
                     For j = 0 To dsmain3.Tables(0).Rows.Count - 1
-                        xmlstrmain = xmlstrmain + dsobj.Tables("TBLCONTROL").Rows(0)("GrdActDet_GrdXml")
+                        xmlstrmain = dsobj.Tables("TBLCONTROL").Rows(0)("GrdActDet_GrdXml")
                         xmlstrmain = Replace(xmlstrmain, "<NewDataSet>", "")
                         xmlstrmain = Replace(xmlstrmain, "</NewDataSet>", "")
                     Next
