@@ -141,7 +141,7 @@ Namespace BRS_OM
                             ' The key is branch|bill|account|product. For example, "001", "12",
                             ' "A9" and "P3" give "001|12|A9|P3". It must match the key the pending
                             ' record was stored under, or no unauthorised record is found.
-                            strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + dsaccount.Tables(0).Rows(i).Item("Brdid") + "|" + dsaccount.Tables(0).Rows(0).Item("AccountID") + "|" + dsobj.Tables(0).Rows(0).Item("BRSPrdId")
+                            strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + dsaccount.Tables(0).Rows(i).Item("Brdid") + "|" + dsaccount.Tables(0).Rows(i).Item("AccountID") + "|" + dsobj.Tables(0).Rows(0).Item("BRSPrdId")
                             StrLclRet = objuna.FnFetchFrmUnAuth(strunqid, strMnuID, strScrMVal, StrOprBrId)
                             ' -1 from FnFetchFrmUnAuth is the case where a pending record exists;
                             ' any other code leaves this account out.
@@ -154,7 +154,7 @@ Namespace BRS_OM
                                 drnw = dsdupdet.Tables("ITEMDET").NewRow
                                 dsdupdet.Tables("ITEMDET").Rows.Add(drnw)
                                 For l = 0 To ds.Tables(0).Columns.Count - 1
-                                    FnAssignToDS1(dsdupdet, ds.Tables(0).Columns(l).ColumnName, ds.Tables(0).Rows(0)(l), 1)
+                                    FnAssignToDS1(dsdupdet, ds.Tables(0).Columns(l).ColumnName, ds.Tables(0).Rows(0)(l), dsdupdet.Tables("ITEMDET").Rows.Count - 1)
                                 Next
 
                             End If
@@ -172,10 +172,10 @@ Namespace BRS_OM
                             If StrLclRet(0) = "-1" Then
                                 dsunauth = objthedll.FnXMLToDS(StrLclRet(1), "")
                                 dsobj = objthedll.FnXMLToDS(dsunauth.Tables(0).Rows(0)(0), "")
-                                ' The first account's pending record supplies the whole screen
-                                ' dataset. Each later account only contributes the first grid row
-                                ' of its record, appended to that grid.
-                                If i = 0 Then
+                                ' The first pending record found supplies the whole screen
+                                ' dataset. Each later one only contributes the first grid row of
+                                ' its record, appended to that grid.
+                                If dsdetails.Tables.Count = 0 Then
                                     dsdetails = dsobj.Copy()
                                 Else
                                     strpc = dsobj.Tables("TBLCONTROL").Rows(0)("DataGrid1")
@@ -186,7 +186,7 @@ Namespace BRS_OM
                                     drnw = dsunauthinst.Tables("ITEMDET").NewRow
                                     dsunauthinst.Tables("ITEMDET").Rows.Add(drnw)
                                     For j = 0 To dsnew.Tables(0).Columns.Count - 1
-                                        FnAssignToDS1(dsunauthinst, dsnew.Tables(0).Columns(j).ColumnName, dsnew.Tables(0).Rows(0)(j), i)
+                                        FnAssignToDS1(dsunauthinst, dsnew.Tables(0).Columns(j).ColumnName, dsnew.Tables(0).Rows(0)(j), dsunauthinst.Tables("ITEMDET").Rows.Count - 1)
                                     Next
                                     ' The merged grid is serialised back into DataGrid1, so later
                                     ' iterations re-read and extend the XML written here.
