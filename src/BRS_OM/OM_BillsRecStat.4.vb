@@ -35,9 +35,9 @@ Partial Public Class OM_BillsRecStat
 
     ''' <summary>
     ''' Parses the screen XML, then builds and posts ledger entries for each realised instrument. It
-    ''' returns StrLclRet: element 0 is the status ("-1" on success, "0" on a closure validation
-    ''' failure) and element 1 is the screen XML carrying the messages. If an exception is caught,
-    ''' the function returns Nothing.
+    ''' returns StrLclRet: element 0 is the status ("-1" on success, "0" on a failure) and element
+    ''' 1 is the screen XML carrying the messages. If an exception is caught, the transaction is
+    ''' rolled back, element 0 is "0" and the exception's message is added.
     ''' </summary>
     Public Function FnPostSetToDB(ByVal XMLStr As String, ByVal AllowOverride As Boolean) As String()
         Dim strOppAmt As String
@@ -104,13 +104,14 @@ Partial Public Class OM_BillsRecStat
             ' from dsGrid.
             If ds.Tables(0).Columns.Contains("hdnaccdet") Then
                 ds.Tables(0).Columns.Remove("hdnaccdet")
+                dsnew = New DataSet
                 For i = 0 To dsGrid.Tables(0).Rows.Count - 1
                     If dsGrid.Tables(0).Rows(i)("Instrstat") = "Realised" Then
                         strAccDet = CStr(dsGrid.Tables(0).Rows(i)("hdnaccdet"))
                         dsAccDet = objthedll.FnXMLToDS(strAccDet, "")
-                        ' When the first grid row is realised, its account-detail dataset becomes
-                        ' the base of dsnew. Later realised rows are appended to it.
-                        If i = 0 Then
+                        ' The first realised row's account-detail dataset becomes the base of
+                        ' dsnew. Later realised rows are appended to it.
+                        If dsnew.Tables.Count = 0 Then
                             dsnew = dsAccDet.Copy()
                         Else
                             ' The count is read before the new row is added, so it is the index of
@@ -130,6 +131,9 @@ Partial Public Class OM_BillsRecStat
                         End If
                     End If
                 Next
+                For i = dsGrid.Tables(0).Rows.Count - 1 To 0 Step -1
+                    If Not (dsGrid.Tables(0).Rows(i)("Instrstat") = "Realised") Then ds.Tables(0).Rows.RemoveAt(i)
+                Next
             End If
 
             blnPosted = False
@@ -137,16 +141,21 @@ Partial Public Class OM_BillsRecStat
             StrXMLPost = ""
             StrFASPost = ""
 
-            ' One transaction and one instrument group ID are created before the loop. Every
+            ' The first transaction and one instrument group ID are created before the loop, and a
+            ' new transaction is begun after each commit while instruments remain. Every
             ' ITEMDET written below carries this same strInsGrpID as FASTxnID.
             objDATxn.FuncBeginTransaction(strunqid, DAComCon.UdtTransactionLevel.ReadCommitted)
             strInsGrpID = CStr(FnSetAutoNum(strunqid, "IGRP", StrOprBrId))
 
             For j = 0 To dsnew.Tables(0).Rows.Count - 1
                 IntHdrCnt = j
+                blnPosted = False
+                StrRtnILP = Nothing
                 dblCommChrg = CDbl(ds.Tables(0).Rows(j)("CommAmt"))
-                ' If the column is absent or null, strWaiveOBChrg and dblOBChrg keep whatever
-                ' value the previous instrument left in them.
+                ' strWaiveOBChrg and dblOBChrg are reset for each instrument and stay empty or
+                ' zero when the column is absent or null.
+                strWaiveOBChrg = ""
+                dblOBChrg = 0
                 If ds.Tables(0).Columns.Contains("WaiveOthBnkChrg") Then
                     If Not IsDBNull(ds.Tables(0).Rows(j)("WaiveOthBnkChrg")) Then strWaiveOBChrg = CStr(ds.Tables(0).Rows(j)("WaiveOthBnkChrg"))
                 End If
@@ -180,6 +189,7 @@ Partial Public Class OM_BillsRecStat
                             StrLclRet(0) = "0"
                             StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "V082", "VALIDATION", objthedll.FNReadResource("V082", "en-US", "MSG"), "")
                             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+                            objDATxn.FuncRollbackTransaction(strunqid)
                             Return StrLclRet
                         End If
                     End If
@@ -192,14 +202,14 @@ Partial Public Class OM_BillsRecStat
 
                 If intBRDID = intBRDID1 Then
                     FnRtnTxnID(strTxnID, strunqid, CStr(dsnew.Tables(0).Rows(j)("PrdType") & "TXN"))
-                    ' Any failed build step leaves the loop. The result of the last posting
-                    ' attempt then decides which messages are produced after the loop.
+                    ' Any failed build step leaves the loop. Whether the last instrument was
+                    ' committed then decides which messages are produced after the loop.
                     If Not FnFormHeaderLdgr(dsxml) Then Exit For
 
                     strChrgXML = objBnkSys.Fn_SAM_sGetChrgs(strunqid, strMnuID, strOprtnId, "BCHK", CStr(dsnew.Tables(0).Rows(j)("BRID_BRS_tInstrAcctLink")), CStr(dsnew.Tables(0).Rows(j)("PrdID")), CStr(dsnew.Tables(0).Rows(j)("AcctID")), strBusnDt)
-                    ' dsChrg is replaced only when charge XML is returned. Otherwise it still
-                    ' holds the previous instrument's charges.
-                    If strChrgXML <> "" Then dsChrg = objthedll.FnXMLToDS(strChrgXML, "")
+                    ' dsChrg is replaced when charge XML is returned. Otherwise it is set to an
+                    ' empty dataset.
+                    If strChrgXML <> "" Then dsChrg = objthedll.FnXMLToDS(strChrgXML, "") Else dsChrg = New DataSet
 
                     If dsChrg.Tables.Count > 0 Then
                         If dsChrg.Tables(0).Rows.Count > 0 Then
@@ -332,6 +342,8 @@ Partial Public Class OM_BillsRecStat
                 ' The commit happens once per instrument, after its ledger and FAS entries are
                 ' inserted.
                 objDATxn.FuncCommitTransaction(strunqid)
+                blnPosted = True
+                If j < dsnew.Tables(0).Rows.Count - 1 Then objDATxn.FuncBeginTransaction(strunqid, DAComCon.UdtTransactionLevel.ReadCommitted)
                 ProcClearDS(dsxml)
                 ProcClearDS(dsOppxml)
                 ProcClearDS(dsfas)
@@ -343,12 +355,16 @@ Partial Public Class OM_BillsRecStat
                 strItemDet = ""
             Next
 
-            ' A Nothing status means the posting failed. Its message is kept, the instrument is
-            ' listed as failed, and the transaction is rolled back. "-1" adds the success
-            ' messages, with P023 carrying the returned value.
-            If StrRtnILP(0) = Nothing Then
-                StrErrMsg = StrRtnILP(1)
-                ProcFailedInstrNo(InstrNo)
+            ' If the last instrument was not committed, the status is "0" and the open transaction
+            ' is rolled back; a refused posting also lists the instrument as failed (a failed build
+            ' step has listed it already), and a Nothing posting status keeps its message. "-1"
+            ' adds the success messages, with P023 carrying the returned value.
+            If Not blnPosted Then
+                If StrRtnILP IsNot Nothing Then
+                    If StrRtnILP(0) = Nothing Then StrErrMsg = StrRtnILP(1)
+                    ProcFailedInstrNo(InstrNo)
+                End If
+                StrLclRet(0) = "0"
                 objDATxn.FuncRollbackTransaction(strunqid)
             ElseIf StrRtnILP(0) = "-1" Then
                 StrLclRet(0) = StrRtnILP(0)
@@ -357,10 +373,10 @@ Partial Public Class OM_BillsRecStat
                 StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P023", "Process", strMsg, "")
             End If
 
-            ' If any instrument was listed as failed and the last posting did not succeed, P037
+            ' If any instrument was listed as failed and the last instrument was not committed, P037
             ' reports the failed instrument numbers. Otherwise the account, product, date and grid
             ' fields are blanked so the screen starts empty.
-            If StrInstrNo <> "" And (StrRtnILP(0) = Nothing Or StrRtnILP(0) <> "-1") Then
+            If StrInstrNo <> "" And Not blnPosted Then
                 StrErrMsg1 = objthedll.FNReadResource("P037", strlang, "MSG")
                 strMsg1 = clsXMLMessage.FnAssgnMsgParam(StrInstrNo, StrErrMsg1)
                 StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P037", "PROCESS", strMsg1, "")
@@ -375,8 +391,11 @@ Partial Public Class OM_BillsRecStat
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
             Return StrLclRet
         Catch ex As Exception
-            ' No value is returned from here, so the caller receives Nothing after the rollback.
             objDATxn.FuncRollbackTransaction(strunqid)
+            StrLclRet(0) = "0"
+            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "", "PROCESS", ex.Message, "")
+            StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+            Return StrLclRet
         Finally
             objDATxn.FuncCloseConnection(strunqid)
             ProcClearDS(dsxml)
@@ -396,7 +415,7 @@ Partial Public Class OM_BillsRecStat
 
     ''' <summary>
     ''' Adds one product charge to the matching rows of the pending appropriation XML and returns
-    ''' the result as a dataset. Any exception is swallowed and Nothing is returned.
+    ''' the result as a dataset. Any exception is passed on to the caller.
     ''' </summary>
     Private Function FnAppendAdjChrgs(ByVal StrUnqID As String, ByVal DsChrg As DataSet, ByVal intChrg As Integer, ByVal StrPrdID As String, ByRef StrApprXML As String) As DataSet
         Try
@@ -442,6 +461,7 @@ Partial Public Class OM_BillsRecStat
 
             FnAppendAdjChrgs = ObjDsPending
         Catch ex As Exception
+            Throw
         End Try
     End Function
 
