@@ -291,9 +291,12 @@ Namespace BRS_OM
 
                             objDATxn.FuncBeginTransaction(strUnqId, DAComCon.UdtTransactionLevel.LockTransactions)
                             StrRet = objDAL.FnBRS_sBillsEntry_Upd(strUnqId, objXMLMsg.FuncSetXMLString(colnEntVar, dsObj, StrErrMsg), strcmpnyid, AllowOverride)
-                            If (StrLclRet(0) <> "-1") Then
+                            If (StrRet(0) <> "-1") Then
                                 TxnFlag = False
                                 objDATxn.FuncRollbackTransaction(strUnqId)
+                                StrLclRet(0) = "0"
+                                StrLclRet(1) = objXMLMsg.FuncSetXMLString(colnEntVar, dsObj, StrErrMsg)
+                                Return StrLclRet
                             Else
                                 TxnFlag = False
                                 objDATxn.FuncCommitTransaction(strUnqId)
@@ -543,15 +546,24 @@ Namespace BRS_OM
                                         End If
 
                                         StrRet = objDAL.FnBRS_sBillsEntry_Upd(strUnqId, objXMLMsg.FuncSetXMLString(colnEntVar, dsObj, StrErrMsg), strcmpnyid, AllowOverride)
-                                        If (StrLclRet(0) <> "-1") Then
+                                        If (StrRet(0) <> "-1") Then
                                             TxnFlag = False
                                             objDATxn.FuncRollbackTransaction(strUnqId)
+                                            StrLclRet(0) = "0"
+                                            StrLclRet(1) = objXMLMsg.FuncSetXMLString(colnEntVar, dsObj, StrErrMsg)
+                                            Return StrLclRet
                                         Else
                                             TxnFlag = False
                                             ' The pending record is deleted before the commit, so
                                             ' its removal and the entry update succeed or fail
                                             ' together.
                                             postVal = objuna.FnDeleteUnAuth(strUnqId, strMnuId, strScrMVal, StrOprBrId)
+                                            If (postVal(0) <> "-1") Then
+                                                objDATxn.FuncRollbackTransaction(strUnqId)
+                                                StrLclRet(0) = "0"
+                                                StrLclRet(1) = objXMLMsg.FuncSetXMLString(colnEntVar, dsObj, StrErrMsg)
+                                                Return StrLclRet
+                                            End If
                                             objDATxn.FuncCommitTransaction(strUnqId)
                                         End If
                                         StrLclRet(0) = "-1"
@@ -587,9 +599,9 @@ Namespace BRS_OM
                                         postdataset = objthedll.FnXMLToDS(strEditXml, "")
                                         FnAssignToDS1(postdataset, "RealzLstApprvdBy", "", j)
                                         FnAssignToDS1(postdataset, "RealzLstApprvdDt", "", j)
-                                        FnAssignToDS1(postdataset, "RealzApprove", "N", j)
-                                        FnAssignToDS1(postdataset, "RealzReject", "", j)
-                                        FnAssignToDS1(postdataset, "RealzSendToEdit", "Y", j)
+                                        FnAssignToDS1(postdataset, "RealzApprove", "Y", j)
+                                        FnAssignToDS1(postdataset, "RealzReject", "N", j)
+                                        FnAssignToDS1(postdataset, "RealzSendToEdit", "N", j)
                                         FnAssignToDS1(postdataset, "RealzLstModBy", strUsrID, j)
                                         FnAssignToDS1(postdataset, "RealzLstModDt", strCrtdDt, j)
 
@@ -614,14 +626,23 @@ Namespace BRS_OM
                                         Return StrLclRet
                                     End If
 
-                                    objDATxn.FuncBeginTransaction(strUnqId, DAComCon.UdtTransactionLevel.LockTransactions)
                                     StrRet = objDAL.FnBRS_sBillsEntry_Upd(strUnqId, objXMLMsg.FuncSetXMLString(colnEntVar, dsObj, StrErrMsg), strcmpnyid, AllowOverride)
 
-                                    If (StrLclRet(0) <> "-1") Then
+                                    If (StrRet(0) <> "-1") Then
                                         TxnFlag = False
                                         objDATxn.FuncRollbackTransaction(strUnqId)
+                                        StrLclRet(0) = "0"
+                                        StrLclRet(1) = objXMLMsg.FuncSetXMLString(colnEntVar, dsObj, StrErrMsg)
+                                        Return StrLclRet
                                     Else
                                         TxnFlag = False
+                                        postVal = objuna.FnDeleteUnAuth(strUnqId, strMnuId, strScrMVal, StrOprBrId)
+                                        If (postVal(0) <> "-1") Then
+                                            objDATxn.FuncRollbackTransaction(strUnqId)
+                                            StrLclRet(0) = "0"
+                                            StrLclRet(1) = objXMLMsg.FuncSetXMLString(colnEntVar, dsObj, StrErrMsg)
+                                            Return StrLclRet
+                                        End If
                                         objDATxn.FuncCommitTransaction(strUnqId)
                                     End If
 
@@ -686,7 +707,7 @@ Namespace BRS_OM
                         FnAssignToDS(ForRejDs, "RealzSendToEdit", "N")
 
                         For k = 0 To postdataset.Tables(0).Rows.Count - 1
-                            grddetdsxml = grddetdsxml + dsObj.Tables("TBLCONTROL").Rows(0)("GrdActDet_GrdXml")
+                            grddetdsxml = dsObj.Tables("TBLCONTROL").Rows(0)("GrdActDet_GrdXml")
                             grddetdsxml = Replace(grddetdsxml, "<NewDataSet>", "")
                             grddetdsxml = Replace(grddetdsxml, "</NewDataSet>", "")
                         Next
