@@ -136,7 +136,7 @@ Partial Public Class OM_BillsRecStat_CCC
                         Next
                     Next
                     For k = 0 To dsnewuncopxml.Tables(0).Rows.Count - 1
-                        strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + dsnewuncopxml.Tables(0).Rows(k).Item("Brdid") + "|" + dsnewuncopxml.Tables(0).Rows(0).Item("AccountID") + "|" + dsobj.Tables(0).Rows(0).Item("BRSPrdId")
+                        strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + dsnewuncopxml.Tables(0).Rows(k).Item("Brdid") + "|" + dsnewuncopxml.Tables(0).Rows(k).Item("AccountID") + "|" + dsobj.Tables(0).Rows(0).Item("BRSPrdId")
                         StrLclRet = objuna.FnFetchFrmUnAuth(strunqid, strMnuID, strScrMVal, StrOprBrId)
                         ' A return of -1 means a pending entry exists for this key; any other code
                         ' skips that bill.
@@ -148,7 +148,7 @@ Partial Public Class OM_BillsRecStat_CCC
                             drITEmdetRow = dsLoadselected.Tables("ITEMDET").NewRow
                             dsLoadselected.Tables("ITEMDET").Rows.Add(drITEmdetRow)
                             For ColCnt = 0 To ds.Tables(0).Columns.Count - 1
-                                FnAssignToDS1(dsLoadselected, ds.Tables(0).Columns(ColCnt).ColumnName, ds.Tables(0).Rows(0).Item(ColCnt), 1)
+                                FnAssignToDS1(dsLoadselected, ds.Tables(0).Columns(ColCnt).ColumnName, ds.Tables(0).Rows(0).Item(ColCnt), dsLoadselected.Tables("ITEMDET").Rows.Count - 1)
                             Next
                         End If
                     Next
@@ -171,7 +171,7 @@ Partial Public Class OM_BillsRecStat_CCC
                             ' becomes the base, and later ones have their grid row added to its
                             ' DataGrid1.
                             dsobj = objthedll.FnXMLToDS(dsuncompxml.Tables(0).Rows(0).Item(0), "")
-                            If k = 0 Then
+                            If dsOriguncopxml.Tables.Count = 0 Then
                                 dsOriguncopxml = dsobj.Copy
                             Else
                                 uncompxmlstr = dsobj.Tables("TBLCONTROL").Rows(0).Item("DataGrid1")
@@ -181,7 +181,7 @@ Partial Public Class OM_BillsRecStat_CCC
                                 drITerrow = dscast.Tables("ITEMDET").NewRow
                                 dscast.Tables("ITEMDET").Rows.Add(drITerrow)
                                 For ColCnt = 0 To dsnew.Tables(0).Columns.Count - 1
-                                    FnAssignToDS1(dscast, dsnew.Tables(0).Columns(ColCnt).ColumnName, dsnew.Tables(0).Rows(0).Item(ColCnt), k)
+                                    FnAssignToDS1(dscast, dsnew.Tables(0).Columns(ColCnt).ColumnName, dsnew.Tables(0).Rows(0).Item(ColCnt), dscast.Tables("ITEMDET").Rows.Count - 1)
                                 Next
                                 uncompxmlstr = objthedll.FnDSToXML(dscast)
                                 dsOriguncopxml.Tables("TBLCONTROL").Rows(0).Item("DataGrid1") = uncompxmlstr
