@@ -15,7 +15,7 @@ Namespace BRS_OM
         ''' <summary>
         ''' Posts every realised instrument on the grid. Slot 0 of the result is the status, where
         ''' "-1" means posted, and slot 1 is the screen XML with messages. If an exception is
-        ''' caught, the function returns Nothing because that Catch has no Return.
+        ''' caught, the transaction is rolled back and slot 0 is "0".
         ''' </summary>
         Public Function FnPostSetToDB(XMLStr As String, AllowOverride As Boolean) As String()
             Try
@@ -51,6 +51,7 @@ Namespace BRS_OM
                     Dim dsnew2 As DataSet
                     dsnew2 = New DataSet
                     Dim strAcctBRID, strBRID, strRowNo As String
+                    Dim blnBaseSet As Boolean = False
                     strBRID = "-1"
                     dsChrgs = New DataSet
                     dsrefund = New DataSet
@@ -80,10 +81,11 @@ Namespace BRS_OM
                             If dsn.Tables(0).Rows(i)("Instrstat") = "Realised" Then
                                 strAcctBRID = dsn.Tables(0).Rows(i)("hdnaccdet")
                                 dsnew2 = objthedll.FnXMLToDS(strAcctBRID, "")
-                                ' The first row's dataset becomes the base. Later rows are
+                                ' The first realised row's dataset becomes the base. Later rows are
                                 ' appended one ITEMDET row at a time.
-                                If i = 0 Then
+                                If Not blnBaseSet Then
                                     dsnew = dsnew2.Copy
+                                    blnBaseSet = True
                                 Else
                                     ' Taken before the Add, so it is the index of the new row.
                                     ' With 2 rows present, the new row is index 2.
@@ -102,8 +104,15 @@ Namespace BRS_OM
                             End If
                         Next
                     End If
+                    ' Non-realised grid rows are dropped from ds so its rows line up with dsnew.
+                    For i = dsn.Tables(0).Rows.Count - 1 To 0 Step -1
+                        If dsn.Tables(0).Rows(i)("Instrstat") <> "Realised" Then
+                            ds.Tables(0).Rows.RemoveAt(i)
+                        End If
+                    Next
                     Dim BlnExe As Boolean
                     Dim BlnCancelDet As Boolean = False
+                    Dim BlnAllPosted As Boolean = False
                     blnPoolExists = False
                     StrXMLPost = ""
                     StrFASPost = ""
@@ -116,10 +125,12 @@ Namespace BRS_OM
                     ' Row j of dsnew is paired with row j of ds by position only.
                     For j = 0 To dsnew.Tables(0).Rows.Count - 1
                         IntHdrCnt = j
+                        StrRtnILP = Nothing
 
                         dblCommChrg = ds.Tables(0).Rows(j)("CommAmt")
                         ' These two values are overwritten only when the column exists and is not
-                        ' null. Otherwise the previous instrument's value stays in effect.
+                        ' null. Otherwise they stay cleared for this instrument.
+                        strOBChrgDetYN = "" : dblOBChrg = 0
                         If ds.Tables(0).Columns.Contains("WaiveOthBnkChrg") Then
                             If Not IsDBNull(ds.Tables(0).Rows(j)("WaiveOthBnkChrg")) Then
                                 strOBChrgDetYN = ds.Tables(0).Rows(j)("WaiveOthBnkChrg")
@@ -157,6 +168,7 @@ Namespace BRS_OM
                                     StrLclRet(0) = "0"
                                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "V082", "VALIDATION", objthedll.FNReadResource("V082", "en-US", "MSG"), "")
                                     StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+                                    objDATxn.FuncRollbackTransaction(strunqid)
                                     Return StrLclRet
                                 End If
                             End If
@@ -174,9 +186,11 @@ Namespace BRS_OM
                                 GoTo ExitFunction
                             End If
                             StrChrgerrcd = objBnkSys.Fn_SAM_sGetChrgs(strunqid, strMnuID, StrTxnDtlID, "BCHK", dsnew.Tables(0).Rows(j)("BRID_BRS_tInstrAcctLink"), dsnew.Tables(0).Rows(j)("PrdID"), dsnew.Tables(0).Rows(j)("AcctID"), strBusnDt)
-                            ' An empty result means no charges, and dsChrgs is not rebuilt.
+                            ' An empty result means no charges, and dsChrgs is emptied.
                             If Not StrChrgerrcd = "" Then
                                 dsChrgs = objthedll.FnXMLToDS(StrChrgerrcd, "")
+                            Else
+                                ProcClearDS(dsChrgs)
                             End If
                             If dsChrgs.Tables.Count > 0 Then
                                 If dsChrgs.Tables(0).Rows.Count > 0 Then
@@ -331,6 +345,7 @@ Namespace BRS_OM
                         End If
                         ' Commits once per instrument, not once for the whole grid.
                         objDATxn.FuncCommitTransaction(strunqid)
+                        If j < dsnew.Tables(0).Rows.Count - 1 Then objDATxn.FuncBeginTransaction(strunqid, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadCommitted)
                         ProcClearDS(dsxml)
                         ProcClearDS(dsOppxml)
                         ProcClearDS(dsfas)
@@ -338,12 +353,17 @@ Namespace BRS_OM
                         StrXMLPost = "" : StrFASPost = ""
                         StrHdrXML = "" : StrOppXML = "" : StrComm = ""
                     Next j
+                    BlnAllPosted = True
 ExitFunction:
-                    ' An empty status means the posting call failed. The transaction is rolled
-                    ' back and the instrument is recorded as failed.
-                    If StrRtnILP(0) = vbNullString Then
-                        StrErrMsg = StrRtnILP(1)
-                        ProcFailedInstrNo(InstrNo)
+                    ' An instrument left unposted sets status "0" and rolls the transaction back. A
+                    ' refused posting also records the instrument as failed (a failed forming step
+                    ' has recorded it already), and an empty status keeps its message.
+                    If Not BlnAllPosted Then
+                        If StrRtnILP IsNot Nothing Then
+                            If StrRtnILP(0) = vbNullString Then StrErrMsg = StrRtnILP(1)
+                            ProcFailedInstrNo(InstrNo)
+                        End If
+                        StrLclRet(0) = "0"
                         objDATxn.FuncRollbackTransaction(strunqid)
                     ElseIf StrRtnILP(0) = "-1" Then
                         Dim ProcessMsg As String
@@ -352,10 +372,10 @@ ExitFunction:
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P020", "Process", objthedll.FNReadResource("P020", strlang, "MSG"), "")
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P023", "Process", ProcessMsg, "")
                     End If
-                    ' P037 is added when a failed instrument was recorded and the last status is
-                    ' not "-1". Otherwise the entry fields and grid are blanked so the screen
+                    ' P037 is added when a failed instrument was recorded and an instrument was left
+                    ' unposted. Otherwise the entry fields and grid are blanked so the screen
                     ' resets.
-                    If StrInstrNo <> "" And (StrRtnILP(0) = vbNullString Or Not StrRtnILP(0) = "-1") Then
+                    If StrInstrNo <> "" And Not BlnAllPosted Then
                         StrErrMsg1 = objthedll.FNReadResource("P037", strlang, "MSG")
                         Dim Process1 As String
                         Process1 = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(StrInstrNo, StrErrMsg1)
@@ -373,6 +393,10 @@ ExitFunction:
                     ' The rollback runs on any exception, including one raised after an earlier
                     ' commit.
                     objDATxn.FuncRollbackTransaction(strunqid)
+                    StrLclRet(0) = "0"
+                    StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "", "PROCESS", ex.Message, "")
+                    StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+                    Return StrLclRet
                 End Try
             Finally
                 objDATxn.FuncCloseConnection(strunqid)
@@ -388,8 +412,8 @@ ExitFunction:
         End Function
         ''' <summary>
         ''' Computes one charge and folds it into the appropriation rows. Only row 0 of the charge
-        ''' result is read. StrApprXML is read but never reassigned. On exception the function
-        ''' returns Nothing.
+        ''' result is read. StrApprXML is read but never reassigned. An exception is passed on to
+        ''' the caller.
         ''' </summary>
         Private Function FnAppendAdjChrgs(StrUnqID As String, DsChrg As DataSet, intChrg As Integer, StrPrdID As String, ByRef StrApprXML As String) As DataSet
             Try
@@ -425,7 +449,7 @@ ExitFunction:
                 Next
                 Return dsAppr
             Catch ex As Exception
-
+                Throw
             End Try
         End Function
         ''' <summary>
