@@ -438,7 +438,7 @@ Partial Public Class OM_BillsRecStat_CCC
                 If dsXMLCode.Tables.Count > 0 Then
                     If dsXMLCode.Tables(0).Rows.Count > 0 Then
                         PrevVal = dsXMLCode.Tables(0).Rows(0).Item("Value")
-                        dsXML_RtStatus = objthedll.FnXMLToDS(.SetNextValue(strunqid, PrevVal, strPurpose, "", "022"), "")
+                        dsXML_RtStatus = objthedll.FnXMLToDS(.SetNextValue(strunqid, PrevVal, strPurpose, "", strBrID), "")
                         Return PrevVal
                     End If
                 End If
