@@ -194,7 +194,7 @@ Partial Public Class OM_BillsRecStat_CCC
                     ' loaded.
                     If StrRet(0) = "6" Then
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", objthedll.FNReadResource("P010", "en-US", "MSG"), "")
-                        StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsBrd, StrErrMsg)
+                        StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                     ElseIf StrRet(0) <> "0" Then
                         dsUnAuthXml = objthedll.FnXMLToDS(StrRet(1), "")
                         ' The unauthorised record arrives as XML whose first cell of the first
