@@ -212,6 +212,7 @@ Partial Public Class OM_BillsRecStat_EMP
                         ' FnBRS_sPosting1 returns "-1" on success. Any other value rolls back
                         ' explicitly, and its message text fills the parameter of P037.
                         If Not StrLclRet(0) = "-1" Then
+                            TxnFlag = False
                             objDATxn.FuncRollbackTransaction(strunqid)
                             StrLclRet(0) = "0"
                             StrErrMsg1 = objthedll.FNReadResource("P037", strlang, "MSG")
@@ -220,6 +221,7 @@ Partial Public Class OM_BillsRecStat_EMP
                             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                             Return StrLclRet
                         End If
+                        TxnFlag = False
                         objDATxn.FuncCommitTransaction(strunqid)
 
                         StrLclRet(0) = "-1"
@@ -324,17 +326,17 @@ Partial Public Class OM_BillsRecStat_EMP
                             Flag = "0"
                         End If
                     End If
-                    ' Flag "-1" commits; anything else rolls back. In both cases the method still
-                    ' returns P001 together with the status of the last queue call.
+                    ' Flag "-1" commits and returns P001; anything else rolls back and returns
+                    ' the status of the last queue call without P001.
                     If Flag = "-1" Then
                         objDATxn.FuncCommitTransaction(strunqid)
                         TxnFlag = False
+                        ' P001 is read with "en-US" here regardless of strlang.
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", (objthedll.FNReadResource("P001", "en-US", "MSG")), "")
                     Else
+                        TxnFlag = False
                         objDATxn.FuncRollbackTransaction(strunqid)
-                        TxnFlag = True
                     End If
-                    ' P001 is read with "en-US" here regardless of strlang.
-                    StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", (objthedll.FNReadResource("P001", "en-US", "MSG")), "")
                     StrLclRet(1) = StrErrMsg
 
 
@@ -457,11 +459,14 @@ Partial Public Class OM_BillsRecStat_EMP
 
                                 StrRet = objdal.FnBRS_sBillsEntry_Upd(strunqid, objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg), RecBits, AllowOverride)
 
-                                If Not StrLclRet(0) = "-1" Then
+                                If Not StrRet(0) = "-1" Then
                                     ' TxnFlag is cleared before ending the transaction so Finally
                                     ' does not end it again.
                                     TxnFlag = False
                                     objDATxn.FuncRollbackTransaction(strunqid)
+                                    StrLclRet(0) = "0"
+                                    StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+                                    Return StrLclRet
 
                                 Else
                                     TxnFlag = False
@@ -489,6 +494,11 @@ Partial Public Class OM_BillsRecStat_EMP
                                 ' This path updates the bills with the unchanged grid, then posts
                                 ' through FnBRS_sPosting, which takes no value date.
                                 StrLclRet = objdal.FnBRS_sBills_Upd(strunqid, strXMLData)
+                                If Not StrLclRet(0) = "-1" Then
+                                    StrLclRet(0) = "0"
+                                    StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+                                    Return StrLclRet
+                                End If
                                 dsnew = objthedll.FnXMLToDS(strXMLData, "")
                                 For j = 0 To dsnew.Tables(0).Rows.Count - 1
                                     strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + DSTemp2.Tables(0).Rows(rowidx)("BRSPrdId") + "|" + DSTemp2.Tables(0).Rows(0)("BRSAcctID") + "|" + dsobj.Tables(0).Rows(0)("UptoDate")
@@ -537,12 +547,14 @@ Partial Public Class OM_BillsRecStat_EMP
                                     Return StrLclRet
 
                                 End If
-                                objDATxn.FuncBeginTransaction(strunqid, DAComCon.UdtTransactionLevel.ReadCommitted)
                                 StrRet = objdal.FnBRS_sBillsEntry_Upd(strunqid, objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg), RecBits, AllowOverride)
 
-                                If Not StrLclRet(0) = "-1" Then
+                                If Not StrRet(0) = "-1" Then
                                     TxnFlag = False
                                     objDATxn.FuncRollbackTransaction(strunqid)
+                                    StrLclRet(0) = "0"
+                                    StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+                                    Return StrLclRet
 
                                 Else
                                     TxnFlag = False
@@ -602,10 +614,9 @@ Partial Public Class OM_BillsRecStat_EMP
                     FnAssignToDS(ds2Temp, "RealzSendToEdit", "N")
 
                     For i = 0 To DSUnAuth1.Tables(0).Rows.Count - 1
-                        ' strXMLData starts as Nothing, which VB concatenates as an empty string.
-                        ' The detail XML is appended once per grid row, so with 2 rows its content
-                        ' appears twice before it is rewrapped below.
-                        strXMLData = strXMLData + dsobj.Tables("TBLCONTROL").Rows(0).Item("GrdActDet_GrdXml")
+                        ' Each pass takes the detail XML afresh, so its content appears once
+                        ' before it is rewrapped below.
+                        strXMLData = CStr(dsobj.Tables("TBLCONTROL").Rows(0).Item("GrdActDet_GrdXml"))
 
                         strXMLData = Replace(strXMLData, "<NewDataSet>", "")
                         strXMLData = Replace(strXMLData, "</NewDataSet>", "")
