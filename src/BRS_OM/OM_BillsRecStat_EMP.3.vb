@@ -135,7 +135,7 @@ Partial Public Class OM_BillsRecStat_EMP
                         Next
                     Next
                     For iRowInd = 0 To dsgrid.Tables(0).Rows.Count - 1
-                        strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + dsgrid.Tables(0).Rows(iRowInd)("Brdid") + "|" + dsgrid.Tables(0).Rows(0)("AccountID") + "|" + dsobj.Tables(0).Rows(0)("BRSPrdId")
+                        strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + dsgrid.Tables(0).Rows(iRowInd)("Brdid") + "|" + dsgrid.Tables(0).Rows(iRowInd)("AccountID") + "|" + dsobj.Tables(0).Rows(0)("BRSPrdId")
                         StrLclRet = objuna.FnFetchFrmUnAuth(strunqid, strMnuID, strScrMVal, StrOprBrId)
                         ' Only a "-1" status is treated as carrying the stored screen XML in
                         ' element 1. Any other status leaves the grid unchanged.
@@ -150,7 +150,7 @@ Partial Public Class OM_BillsRecStat_EMP
                             Dim drGridnew As DataRow = dsHdr.Tables("ITEMDET").NewRow()
                             dsHdr.Tables("ITEMDET").Rows.Add(drGridnew)
                             For j As Integer = 0 To ds.Tables(0).Columns.Count - 1
-                                FnAssignToDS1(dsHdr, ds.Tables(0).Columns(j).ColumnName, ds.Tables(0).Rows(0).Item(j), 1)
+                                FnAssignToDS1(dsHdr, ds.Tables(0).Columns(j).ColumnName, ds.Tables(0).Rows(0).Item(j), dsHdr.Tables("ITEMDET").Rows.Count - 1)
                             Next
                         End If
                     Next
@@ -175,7 +175,7 @@ Partial Public Class OM_BillsRecStat_EMP
 
                             ' The first fetched screen becomes the base. Grid rows from later
                             ' entries are appended to its DataGrid1.
-                            If icInd = 0 Then
+                            If Not dslist3.Tables.Contains("TBLCONTROL") Then
                                 dslist3 = dsobj.Copy()
                             Else
                                 strGridval = dsobj.Tables("TBLCONTROL").Rows(0)("DataGrid1")
@@ -188,7 +188,7 @@ Partial Public Class OM_BillsRecStat_EMP
                                 Dim drGridnew As DataRow = dsitemnew.Tables("ITEMDET").NewRow()
                                 dsitemnew.Tables("ITEMDET").Rows.Add(drGridnew)
                                 For j As Integer = 0 To dsnew.Tables(0).Columns.Count - 1
-                                    FnAssignToDS1(dsitemnew, dsnew.Tables(0).Columns(j).ColumnName, dsnew.Tables(0).Rows(0).Item(j), icInd)
+                                    FnAssignToDS1(dsitemnew, dsnew.Tables(0).Columns(j).ColumnName, dsnew.Tables(0).Rows(0).Item(j), dsitemnew.Tables("ITEMDET").Rows.Count - 1)
                                 Next
                                 ' The grid is written back after every append, so the next
                                 ' iteration parses the grown grid.
