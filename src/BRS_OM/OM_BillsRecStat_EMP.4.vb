@@ -17,7 +17,7 @@ Partial Public Class OM_BillsRecStat_EMP
     ''' Posts every realised instrument in the grid. Each one gets a ledger entry for the amount,
     ''' and entries for commission and other-bank charge where they apply. Element 0 of the returned
     ''' array is the status and element 1 is the message XML. When an exception is caught, the
-    ''' function falls through and returns Nothing.
+    ''' transaction is rolled back, the status is "0" and the exception's message is added.
     ''' </summary>
     Public Function FnPostSetToDB(ByVal XMLStr As String, ByVal AllowOverride As Boolean) As String()
         Dim TempAmt As String
@@ -83,15 +83,17 @@ Partial Public Class OM_BillsRecStat_EMP
             ' read below. Only rows marked "Realised" feed dsnew.
             If ds.Tables(0).Columns.Contains("hdnaccdet") Then
                 ds.Tables(0).Columns.Remove("hdnaccdet")
+                Dim blnSeeded As Boolean = False
                 For i = 0 To Dsnew1.Tables(0).Rows.Count - 1
                     If Dsnew1.Tables(0).Rows(i)("Instrstat") = "Realised" Then
                         StrAccDetlXml = Dsnew1.Tables(0).Rows(i)("hdnaccdet")
                         Dsact = objthedll.FnXMLToDS(StrAccDetlXml)
 
-                        ' The first row's account-detail set is copied whole. Later realised rows
+                        ' The first realised row's account-detail set is copied whole. Later realised rows
                         ' are appended as new ITEMDET rows.
-                        If i = 0 Then
+                        If Not blnSeeded Then
                             dsnew = Dsact.Copy
+                            blnSeeded = True
                         Else
 
                             ' This is the row count before the add, which is the index of the new
@@ -113,8 +115,17 @@ Partial Public Class OM_BillsRecStat_EMP
                     End If
                 Next
 
+                ' Only realised rows were taken into dsnew, so ds keeps the same rows in the same
+                ' order.
+                For i = ds.Tables(0).Rows.Count - 1 To 0 Step -1
+                    If ds.Tables(0).Rows(i)("Instrstat") <> "Realised" Then
+                        ds.Tables(0).Rows.RemoveAt(i)
+                    End If
+                Next
+
             End If
             Dim blnanypost As Boolean = False
+            Dim blnTxnOpen As Boolean = False
             Dim blnCommChrg As Boolean = False
             StrXMLPost = ""
             StrFASPost = ""
@@ -128,17 +139,19 @@ Partial Public Class OM_BillsRecStat_EMP
             ' must stay aligned.
             For j = 0 To dsnew.Tables(0).Rows.Count - 1
                 IntHdrCnt = j
+                blnTxnOpen = True
+                StrRtnILP = Nothing
                 dblCommChrg = ds.Tables(0).Rows(j)("CommAmt") 'Change 2023/10/24 EMP
-                ' When the column value is DBNull, strfilchrg1 keeps whatever it held from the
-                ' previous row.
+                strfilchrg1 = ""
+                dblOBChrg = 0
+                ' When the column value is DBNull, strfilchrg1 stays empty.
                 If ds.Tables(0).Columns.Contains("WaiveOthBnkChrg") Then
                     If IsDBNull(ds.Tables(0).Rows(j)("WaiveOthBnkChrg")) = False Then
                         strfilchrg1 = ds.Tables(0).Rows(j)("WaiveOthBnkChrg")
                     End If
                 End If
                 If ds.Tables(0).Columns.Contains("OthBnkChrg") Then
-                    ' Likewise, dblOBChrg keeps the previous row's value when this column is
-                    ' DBNull.
+                    ' Likewise, dblOBChrg stays 0 when this column is DBNull.
                     If IsDBNull(ds.Tables(0).Rows(j)("OthBnkChrg")) = False Then
                         dblOBChrg = ds.Tables(0).Rows(j)("OthBnkChrg")
                     End If
@@ -172,6 +185,7 @@ Partial Public Class OM_BillsRecStat_EMP
                             StrLclRet(0) = "0"
                             StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "V082", "VALIDATION", objthedll.FNReadResource("V082", "en-US", "MSG"), "")
                             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+                            objDATxn.FuncRollbackTransaction(strunqid)
                             Return StrLclRet
                         End If
                     End If
@@ -191,6 +205,8 @@ Partial Public Class OM_BillsRecStat_EMP
                     strChrgDtsls = objBnkSys.Fn_SAM_sGetChrgs(strunqid, strMnuID, OperationID, "BCHK", dsnew.Tables(0).Rows(j)("BRID_BRS_tInstrAcctLink"), dsnew.Tables(0).Rows(j)("PrdID"), dsnew.Tables(0).Rows(j)("AcctID"), strBusnDt)
                     If strChrgDtsls <> "" Then
                         DsChrgTrn = objthedll.FnXMLToDS(strChrgDtsls)
+                    Else
+                        ProcClearDS(DsChrgTrn)
                     End If
                     If DsChrgTrn.Tables.Count > 0 Then
                         If DsChrgTrn.Tables(0).Rows.Count > 0 Then
@@ -349,6 +365,10 @@ Partial Public Class OM_BillsRecStat_EMP
                     Exit For
                 End If
                 objDATxn.FuncCommitTransaction(strunqid)
+                blnTxnOpen = False
+                If j < dsnew.Tables(0).Rows.Count - 1 Then
+                    objDATxn.FuncBeginTransaction(strunqid, DAComCon.UdtTransactionLevel.ReadCommitted)
+                End If
                 ProcClearDS(dsxml)
                 ProcClearDS(dsOppxml)
                 ProcClearDS(dsfas)
@@ -360,9 +380,16 @@ Partial Public Class OM_BillsRecStat_EMP
                 strIntPostXML = ""
             Next
 
-            If StrRtnILP(0) = Nothing Then
-                StrErrMsg = StrRtnILP(1)
-                ProcFailedInstrNo(InstrNo)
+            ' An item left uncommitted sets status "0" and rolls back. A refused posting also
+            ' lists the item as failed (a failed form step has listed it already).
+            If blnTxnOpen Then
+                If StrRtnILP IsNot Nothing Then
+                    If StrRtnILP(0) = Nothing Then
+                        StrErrMsg = StrRtnILP(1)
+                    End If
+                    ProcFailedInstrNo(InstrNo)
+                End If
+                StrLclRet(0) = "0"
                 objDATxn.FuncRollbackTransaction(strunqid)
             Else
                 If StrRtnILP(0) = "-1" Then
@@ -373,9 +400,9 @@ Partial Public Class OM_BillsRecStat_EMP
                 End If
             End If
 
-            ' A pending StrInstrNo together with a failed or missing status adds P037 naming that
+            ' A pending StrInstrNo together with an uncommitted item adds P037 naming that
             ' instrument.
-            If StrInstrNo <> "" And (StrRtnILP(0) = Nothing Or StrRtnILP(0) <> "-1") Then
+            If StrInstrNo <> "" And blnTxnOpen Then
                 StrErrMsg1 = objthedll.FNReadResource("P037", strlang, "MSG")
                 strstatmsg = FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(StrInstrNo, StrErrMsg1)
                 StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P037", "PROCESS", strstatmsg, "")
@@ -394,6 +421,10 @@ Partial Public Class OM_BillsRecStat_EMP
         Catch ex As Exception
             ' Rolls back whatever the current iteration had not committed.
             objDATxn.FuncRollbackTransaction(strunqid)
+            StrLclRet(0) = "0"
+            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "", "PROCESS", ex.Message, "")
+            StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+            Return StrLclRet
         Finally
             objDATxn.FuncCloseConnection(strunqid)
             ProcClearDS(dsxml)
@@ -412,7 +443,7 @@ Partial Public Class OM_BillsRecStat_EMP
     ''' <summary>
     ''' Recomputes one charge and adds its ChrgAmt to the appropriation rows with the same
     ''' OptnTypeID, then zeroes PendAmt. For example, OptnAmt 500 plus a charge of 50 gives 550.
-    ''' Returns Nothing on an exception.
+    ''' An exception is passed on to the caller.
     ''' </summary>
     Private Function FnAppendAdjChrgs(ByVal StrUnqID As String, ByVal DsChrg As DataSet, ByVal intChrg As Integer, ByVal StrPrdID As String, ByRef StrApprXML As String) As DataSet
         Dim dsChrgTrn As DataSet
@@ -449,6 +480,7 @@ Partial Public Class OM_BillsRecStat_EMP
             Next
             Return dsChrgTrn1
         Catch ex As Exception
+            Throw
         End Try
     End Function
 
