@@ -242,8 +242,8 @@ Namespace BRS_OM
                 HeaderLdgrNewRow = dsxml.Tables("HeaderLdgr").NewRow()
                 dsxml.Tables("HeaderLdgr").Rows.Add(HeaderLdgrNewRow)
                 HeaderLdgrCols = dsxml.Tables("HeaderLdgr").Columns
-                ' The branch is taken from the first dsnew row whatever j holds.
-                strBrID = CType(dsnew.Tables(0).Rows(0).Item("BRID_BRS_tInstrAcctLink"), String)
+                ' The branch is taken from dsnew row j, the current instrument.
+                strBrID = CType(dsnew.Tables(0).Rows(j).Item("BRID_BRS_tInstrAcctLink"), String)
                 strPrdID = strTxnPrdID
                 strTxnType = "BRSComm"
                 strxml = objdal1.FnFrameBRSComm(strunqid, strBrID, strPrdID, dblCommChrg, strBusnDt, strUsrID, strTxnType, strInsGrpID)
