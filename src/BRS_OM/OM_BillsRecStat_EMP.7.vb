@@ -156,7 +156,7 @@ Partial Public Class OM_BillsRecStat_EMP
                 FnAssignToDS2(dsOppxml, "BusnsDt", strBusnDt, 0)
                 FnAssignToDS2(dsOppxml, "GrdRecStatus", "I", 0)
                 FnAssignToDS2(dsOppxml, "CyFK", "INR", 0)
-                FnAssignToDS2(dsOppxml, "LstApprvdB0", strUsrID, 0)
+                FnAssignToDS2(dsOppxml, "LstApprvdBy", strUsrID, 0)
                 FnAssignToDS2(dsOppxml, "LstApprvdDt", strCrtdDt, 0)
                 FnAssignToDS2(dsOppxml, "Approve", "0", 0)
                 FnAssignToDS2(dsOppxml, "Reject", "N", 0)
