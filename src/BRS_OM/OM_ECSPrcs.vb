@@ -218,8 +218,8 @@ Public Class OM_ECSPrcs
                             StrRet(0) = "-1"
                         Else
                             StrRet(0) = "0"
-                            ' V017 is always read in "en-us", whatever the user's language.
-                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "V017", "VALIDATION", objthedll.FNReadResource("V017", "en-us", "MSG"), "")
+                            ' V017 is read in the user's browser language.
+                            StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "V017", "VALIDATION", objthedll.FNReadResource("V017", strlang, "MSG"), "")
                         End If
                     End If
                     XMLStr = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
@@ -406,12 +406,14 @@ Public Class OM_ECSPrcs
                     ' The transaction starts only after validation and confirmation pass. Because
                     ' of this, every earlier return leaves nothing to roll back.
                     objDATxn.FuncBeginTransaction(strunqid, TTDataAccess.FRW.TTDataAccess.DAComCon.UdtTransactionLevel.ReadUnCommitted)
+                    TxnFlag = True
 
                     StrLclRet = objdal.FnUpdtBrStatus(strunqid, dsobj.Tables(strTblName).Rows(0).Item("BrID"), dsobj.Tables(strTblName).Rows(0).Item("CBOPurpose"), dsobj.Tables("TBLCONTROL").Rows(0).Item("ValueDate"), strUsrID)
                     ' Only "-1" from the update counts as success. Any other result rolls back the
                     ' branch's records and reports P037.
                     If StrLclRet(0) <> "-1" Then
                         objDATxn.FuncRollbackTransaction(strunqid)
+                        TxnFlag = False
                         StrLclRet(0) = "0"
                         StrErrMsg1 = objthedll.FNReadResource("P037", strlang, "MSG")
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P037", "PROCESS", StrErrMsg1, "")
@@ -421,6 +423,7 @@ Public Class OM_ECSPrcs
                     ' On success StrLclRet(0) still holds "-1" from the update, and the caller
                     ' reads that as success.
                     objDATxn.FuncCommitTransaction(strunqid)
+                    TxnFlag = False
                     StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P020", "Process", objthedll.FNReadResource("P020", strlang, "MSG"), "")
                     StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                     Return StrLclRet
@@ -437,6 +440,7 @@ Public Class OM_ECSPrcs
             ' Whether this runs or not, the connection for strunqid is closed below on every path,
             ' including thrown exceptions.
             If TxnFlag Then
+                TxnFlag = False
                 objDATxn.FuncRollbackTransaction(strunqid)
             End If
             objDATxn.FuncCloseConnection(strunqid)
