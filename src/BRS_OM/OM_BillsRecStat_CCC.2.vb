@@ -149,7 +149,7 @@ Namespace BRS_OM
                         ControlDS.Tables.Add(dt)
 
                         '###############  Approval rights facility  ###############
-                        TxnFlag = True '  "TxnFlag" will be set true write from transaction-Begin/Rollback/Commit
+                        TxnFlag = False '  "TxnFlag" will be set true write from transaction-Begin/Rollback/Commit
                         ' A result of "0" posts immediately with "Auto" as the approver. Any other
                         ' result goes to the unauthorised queue further down.
                         FnChkApprvRet = objuna.FnChkApprv(strUnqId, strMnuId)
@@ -268,14 +268,16 @@ Namespace BRS_OM
 
                             ' transaction
                             objDATxn.FuncBeginTransaction(strUnqId, DAComCon.UdtTransactionLevel.LockTransactions)
+                            TxnFlag = True
 
                             '1.Posting Changes only if status=0.Thw changes are made to tblBilsReceivDet only-deductions are made there.
                             StrLclRet = objDAL.FnBRS_sPosting1(strUnqId, dsObj.Tables(strTblName).Rows(0)("BrID"), strBusnDt, strUsrID, dsObj.Tables("TBLCONTROL").Rows(0)("ValueDate"), strMnuId, dsObj.Tables(strTblName).Rows(0)("BRSPrdId"), dsObj.Tables(strTblName).Rows(0)("BRSAcctID"), strPostXml)
 
-                            ' On failure the P037 message is returned. TxnFlag is still True, so
-                            ' the Finally block also calls rollback.
+                            ' On failure the P037 message is returned. TxnFlag is cleared first, so
+                            ' the Finally block does not roll back again.
                             If (StrLclRet(0) <> "-1") Then
 
+                                TxnFlag = False
                                 objDATxn.FuncRollbackTransaction(strUnqId)
                                 StrLclRet(0) = "0"
                                 StrErrMsg1 = objthedll.FNReadResource("P037", strlang, "MSG")
@@ -283,13 +285,8 @@ Namespace BRS_OM
                                 StrLclRet(1) = objXMLMsg.FuncSetXMLString(colnEntVar, dsObj, StrErrMsg)
                                 Return StrLclRet
 
-                            Else
-
-                                objDATxn.FuncCommitTransaction(strUnqId)
-
                             End If
 
-                            objDATxn.FuncBeginTransaction(strUnqId, DAComCon.UdtTransactionLevel.LockTransactions)
                             StrRet = objDAL.FnBRS_sBillsEntry_Upd(strUnqId, objXMLMsg.FuncSetXMLString(colnEntVar, dsObj, StrErrMsg), strcmpnyid, AllowOverride)
                             If (StrRet(0) <> "-1") Then
                                 TxnFlag = False
@@ -389,16 +386,14 @@ Namespace BRS_OM
                         ObjOldSet.Tables("TBLCONTROL").Rows(0)("DataGrid1") = objthedll.FnXMLInAttrFrmt(DSTran)
                         strscreenxml = objthedll.FnDSToXML(ObjOldSet)
 
-                        ' A pending record is written only when FnFetchFrmUnAuth returns "0".
-                        ' strOldGenMod stays "-1" only if every insert or update call made returns
-                        ' "-1", and any other result sends the transaction to rollback below.
+                        ' A pending record is written only when FnFetchFrmUnAuth returns "0"; if the
+                        ' insert fails, the same key is updated instead. strOldGenMod stays "-1"
+                        ' unless the last call fails, which sends the transaction to rollback below.
                         FnChkUnAuthRet = objuna.FnFetchFrmUnAuth(strUnqId, strMnuId, strScrMVal, StrOprBrId)
                         If FnChkUnAuthRet(0) = "0" Then
                             StrLclRet = objuna.FnInsertUnAuth(strUnqId, strMnuId, strScrMVal, StrOprBrId, StrDispFldName, strUsrID, _
                                                                  strCrtdDt, strscreenxml)
                             If StrLclRet(0) <> "-1" Then
-                                strOldGenMod = "0"
-                            Else
                                 StrLclRet = objuna.FnUpdateUnAuth(strUnqId, strMnuId, strScrMVal, StrOprBrId, StrDispFldName, _
                                                                       strscreenxml, strUsrID, strCrtdDt)
                             End If
@@ -411,13 +406,13 @@ Namespace BRS_OM
                         If strOldGenMod = "-1" Then
                             objDATxn.FuncCommitTransaction(strUnqId)
                             TxnFlag = False
+                            ' This message is always read in en-US, whatever strlang is.
+                            StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", "en-US", "MSG"))
                         Else
                             objDATxn.FuncRollbackTransaction(strUnqId)
-                            TxnFlag = True
+                            TxnFlag = False
                         End If
 
-                        ' This message is always read in en-US, whatever strlang is.
-                        StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", "en-US", "MSG"))
                         StrLclRet(1) = StrErrMsg
 
                     Case "A"
@@ -583,6 +578,11 @@ Namespace BRS_OM
                                     ' The bills table is updated from the approved control grid
                                     ' before posting.
                                     StrLclRet = objDAL.FnBRS_sBills_Upd(strUnqId, grddetdsxml)
+                                    If (StrLclRet(0) <> "-1") Then
+                                        StrLclRet(0) = "0"
+                                        StrLclRet(1) = objXMLMsg.FuncSetXMLString(colnEntVar, dsObj, StrErrMsg)
+                                        Return StrLclRet
+                                    End If
 
                                     dsnew = objthedll.FnXMLToDS(grddetdsxml, "")
 
