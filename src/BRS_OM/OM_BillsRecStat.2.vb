@@ -559,6 +559,12 @@ Partial Public Class OM_BillsRecStat
                                                 strMnuID, _
                                                 strScrMVal, _
                                                 StrOprBrId)
+                                    If Not strdelunauth(0) = "-1" Then
+                                        objDATxn.FuncRollbackTransaction(strunqid)
+                                        StrLclRet(0) = "0"
+                                        StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+                                        Return StrLclRet
+                                    End If
                                     objDATxn.FuncCommitTransaction(strunqid)
                                 End If
                                 StrLclRet(0) = "-1"
@@ -603,9 +609,9 @@ Partial Public Class OM_BillsRecStat
                                 dsmain3 = objthedll.FnXMLToDS(strapr1, "")
                                 FnAssignToDS1(dsmain3, "RealzLstApprvdBy", "", i)
                                 FnAssignToDS1(dsmain3, "RealzLstApprvdDt", "", i)
-                                FnAssignToDS1(dsmain3, "RealzApprove", "N", i)
-                                FnAssignToDS1(dsmain3, "RealzReject", "", i)
-                                FnAssignToDS1(dsmain3, "RealzSendToEdit", "Y", i)
+                                FnAssignToDS1(dsmain3, "RealzApprove", "Y", i)
+                                FnAssignToDS1(dsmain3, "RealzReject", "N", i)
+                                FnAssignToDS1(dsmain3, "RealzSendToEdit", "N", i)
                                 FnAssignToDS1(dsmain3, "RealzLstModBy", strUsrID, i)
                                 FnAssignToDS1(dsmain3, "RealzLstModDt", strCrtdDt, i)
                                 strapr1 = objthedll.FnXMLInAttrFrmt(dsmain2)
@@ -648,6 +654,13 @@ Partial Public Class OM_BillsRecStat
                                 Return StrLclRet
                             Else
                                 TxnFlag = False
+                                strdelunauth = objuna.FnDeleteUnAuth(strunqid, strMnuID, strScrMVal, StrOprBrId)
+                                If Not strdelunauth(0) = "-1" Then
+                                    objDATxn.FuncRollbackTransaction(strunqid)
+                                    StrLclRet(0) = "0"
+                                    StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+                                    Return StrLclRet
+                                End If
                                 objDATxn.FuncCommitTransaction(strunqid)
                             End If
                             StrLclRet(0) = "-1"
