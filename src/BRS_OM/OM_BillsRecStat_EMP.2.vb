@@ -109,9 +109,9 @@ Partial Public Class OM_BillsRecStat_EMP
                     DSUnAuth = objthedll.FnXMLToDS(strxml, "")
                     tblList = DSUnAuth.Tables(0).Copy
                     DSData1.Tables.Add(tblList)
-                    ' TxnFlag is set before any transaction is opened. From here on, a return or
-                    ' exception also reaches the rollback in Finally unless the flag is cleared.
-                    TxnFlag = True
+                    ' TxnFlag is set only once a transaction is open, so a return before that
+                    ' does not reach the rollback in Finally.
+                    TxnFlag = False
 
                     ' A result of "0" means no checker is configured for this menu. The entries
                     ' are then stamped as approved by "Auto" and posted at once. Any other result
@@ -198,6 +198,7 @@ Partial Public Class OM_BillsRecStat_EMP
                         ' The transaction opens only after every validation has passed, so the
                         ' checks above write nothing that needs undoing.
                         objDATxn.FuncBeginTransaction(strunqid, DAComCon.UdtTransactionLevel.ReadCommitted)
+                        TxnFlag = True
                         StrLclRet = objdal.FnBRS_sPosting1(strunqid, _
                                                           CType(dsobj.Tables(strTblName).Rows(0).Item("BrID"), String), _
                                                           strBusnDt, _
@@ -310,16 +311,14 @@ Partial Public Class OM_BillsRecStat_EMP
                     dsfnchkapregrid.Tables("TBLCONTROL").Rows(0).Item("DataGrid1") = ""
                     dsfnchkapregrid.Tables("TBLCONTROL").Rows(0).Item("DataGrid1") = objthedll.FnXMLInAttrFrmt(DsUnAuth2)
                     strscreenxml = objthedll.FnDSToXML(dsfnchkapregrid)
-                    ' A result of "0" from the fetch leads to an insert. After a successful insert
-                    ' the record is also updated, and a failure of either call sets Flag to "0".
+                    ' A result of "0" from the fetch leads to an insert. After a failed insert the
+                    ' record is updated instead, and a failure of the last call sets Flag to "0".
                     ' Any other fetch result writes nothing and leaves Flag at "-1", which
                     ' commits.
                     LsFnFetchUnAuth = objuna.FnFetchFrmUnAuth(strunqid, strMnuID, strScrMVal, StrOprBrId)
                     If LsFnFetchUnAuth(0) = "0" Then
                         StrLclRet = objuna.FnInsertUnAuth(strunqid, strMnuID, strScrMVal, StrOprBrId, StrDispFldName, strUsrID, strCrtdDt, strscreenxml)
                         If Not StrLclRet(0) = "-1" Then
-                            Flag = "0"
-                        Else
                             StrLclRet = objuna.FnUpdateUnAuth(strunqid, strMnuID, strScrMVal, StrOprBrId, StrDispFldName, strscreenxml, strUsrID, strCrtdDt)
                         End If
                         If Not StrLclRet(0) = "-1" Then
@@ -474,6 +473,12 @@ Partial Public Class OM_BillsRecStat_EMP
                                     ' the posting, so the commit removes it from the queue
                                     ' together with the posted entries.
                                     vtDrw = objuna.FnDeleteUnAuth(strunqid, strMnuID, strScrMVal, StrOprBrId)
+                                    If Not vtDrw(0) = "-1" Then
+                                        objDATxn.FuncRollbackTransaction(strunqid)
+                                        StrLclRet(0) = "0"
+                                        StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+                                        Return StrLclRet
+                                    End If
                                     objDATxn.FuncCommitTransaction(strunqid)
                                 End If
 
@@ -516,9 +521,9 @@ Partial Public Class OM_BillsRecStat_EMP
 
                                     FnAssignToDS1(DSUnAuth1, "RealzLstApprvdBy", "", j)
                                     FnAssignToDS1(DSUnAuth1, "RealzLstApprvdDt", "", j)
-                                    FnAssignToDS1(DSUnAuth1, "RealzApprove", "N", j)
-                                    FnAssignToDS1(DSUnAuth1, "RealzReject", "", j)
-                                    FnAssignToDS1(DSUnAuth1, "RealzSendToEdit", "Y", j)
+                                    FnAssignToDS1(DSUnAuth1, "RealzApprove", "Y", j)
+                                    FnAssignToDS1(DSUnAuth1, "RealzReject", "N", j)
+                                    FnAssignToDS1(DSUnAuth1, "RealzSendToEdit", "N", j)
                                     FnAssignToDS1(DSUnAuth1, "RealzLstModBy", strUsrID, j)
                                     FnAssignToDS1(DSUnAuth1, "RealzLstModDt", strCrtdDt, j)
                                     strxml1 = objthedll.FnXMLInAttrFrmt(DSData2)
@@ -558,6 +563,13 @@ Partial Public Class OM_BillsRecStat_EMP
 
                                 Else
                                     TxnFlag = False
+                                    vtDrw = objuna.FnDeleteUnAuth(strunqid, strMnuID, strScrMVal, StrOprBrId)
+                                    If Not vtDrw(0) = "-1" Then
+                                        objDATxn.FuncRollbackTransaction(strunqid)
+                                        StrLclRet(0) = "0"
+                                        StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
+                                        Return StrLclRet
+                                    End If
                                     objDATxn.FuncCommitTransaction(strunqid)
                                 End If
 
