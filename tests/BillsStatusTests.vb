@@ -262,6 +262,16 @@ Public Class BillsStatusTests
         Assert.Equal("", Scalar("SELECT * FROM SAM_tUnAuth"))
     End Sub
 
+    <Theory>
+    <MemberData(NameOf(RecScreens))>
+    Public Sub CheckerDroppedBeforeApproval_ApprovesTheAccountsAndClearsThePending(ByVal strScreen As String)
+        SetToDB(strScreen, "MC", RecSave())
+        NoChecker()
+        Assert.Equal("-1", SetToDB(strScreen, "A", RecSave(), "CHECKER")(0))
+        Assert.Equal("Y|N|N", Scalar("SELECT RealzApprove, RealzReject, RealzSendToEdit FROM BRS_tInstrAcctLink WHERE BRDID = '1'"))
+        Assert.Equal("", Scalar("SELECT * FROM SAM_tUnAuth"))
+    End Sub
+
     <Fact>
     Public Sub SameUserApproving_PayStatAnswersP014AndKeepsThePending()
         SetToDB(Pay, "MC", PaySave())
