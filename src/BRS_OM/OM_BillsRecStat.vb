@@ -204,7 +204,7 @@ Partial Public Class OM_BillsRecStat
                     ' any entries.
                     If StrRet(0) = "6" Then
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", objthedll.FNReadResource("P010", "en-US", "MSG"), "")
-                        StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsSub2, StrErrMsg)
+                        StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                         Return StrRet
                     ElseIf StrRet(0) <> "0" Then 'table has record
                         dsUnAuthXML = objthedll.FnXMLToDS(StrRet(1), "")
