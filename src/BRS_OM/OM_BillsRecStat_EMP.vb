@@ -177,7 +177,7 @@ Namespace BRS_OM
                         ' XML.
                         If StrRet(0) = "6" Then
                             StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", objthedll.FNReadResource("P010", "en-US", "MSG"), "")
-                            StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsBills, StrErrMsg)
+                            StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                         ElseIf StrRet(0) <> "0" Then
                             dsUnAuthXml = objthedll.FnXMLToDS(StrRet(1), "")
                             dsBills = objthedll.FnXMLToDS(CStr(dsUnAuthXml.Tables(0).Rows(0)(0)), "")
