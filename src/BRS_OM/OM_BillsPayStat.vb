@@ -111,7 +111,7 @@ Public Function FnFetchFrmDB(ByVal XMLStr As String, ByVal allowoverride As Bool
                     StrRet = objuna.FnFetchFrmUnAuth(strunqid, strMnuID, strScrMVal, StrOprBrId)
                     If StrRet(0) = "6" Then
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", objthedll.FNReadResource("P010", "en-US", "MSG"), "")
-                        StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsnew, StrErrMsg)
+                        StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                     Else
                         If StrRet(0) <> "0" Then
                             DsTemp = objthedll.FnXMLToDS(StrRet(1), "")
