@@ -131,7 +131,7 @@ Partial Public Class OM_BRSPosting
 
                     If StrRet(0) = "6" Then
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", objthedll.FNReadResource("P010", "en-US"), "")
-                        StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsXMLDet, StrErrMsg)
+                        StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                     ElseIf Not (StrRet(0) = "0") Then
                         dsscreenresult = objthedll.FnXMLToDS(StrRet(1))
                         dsXMLDet = objthedll.FnXMLToDS(dsscreenresult.Tables(0).Rows(0).Item(0))
