@@ -136,10 +136,10 @@ Partial Public Class OM_BRSPosting_BRS
                     ' The pending record is looked up by the strScrMVal key built in
                     ' FnAssgnEvToStr.
                     StrRet = objuna.FnFetchFrmUnAuth(strunqid, strMnuID, strScrMVal, StrOprBrId)
-                    ' "6" adds P010 and returns a screen built from the empty dsInitData.
+                    ' "6" adds P010 to the screen as received.
                     If StrRet(0) = "6" Then
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", objthedll.FNReadResource("P010", "en-US", "MSG"), "")
-                        StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsInitData, StrErrMsg)
+                        StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                     ElseIf StrRet(0) <> "0" Then
                         ' The pending record arrives wrapped: its XML sits in the first cell of
                         ' the first table and is parsed a second time.
