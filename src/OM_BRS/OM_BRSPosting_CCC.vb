@@ -182,7 +182,7 @@ Namespace OM_BRS
                         ' returned when it has rows. "0" returns the current screen with "-1".
                         If StrRet(0) = "6" Then
                             StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P010", "PROCESS", objthedll.FNReadResource("P010", "en-US", "MSG"), "")
-                            StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsFas, StrErrMsg)
+                            StrRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                         ElseIf StrRet(0) <> "0" Then
                             dsResult = objthedll.FnXMLToDS(StrRet(1), "")
                             dsFas = objthedll.FnXMLToDS(dsResult.Tables(0).Rows(0)(0), "")
