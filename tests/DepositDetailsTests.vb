@@ -194,6 +194,17 @@ Public Class DepositDetailsTests
         Assert.Equal(0, GridOf(strRet(1)).Rows.Count)
     End Sub
 
+    ''' <summary>A pending entry of another branch: P010 comes back with the screen as sent, not an empty one.</summary>
+    <Theory>
+    <InlineData("BRS_OM.OM_BillsDepDetls")>
+    <InlineData("BRS_OM.OM_BillsDepDetls_BRS")>
+    Public Sub FetchM_PendingOfAnotherBranch_P010WithTheScreen(ByVal strScreen As String)
+        TestDb.Exec("INSERT INTO SAM_tUnAuth (MnuId, KeyVal, BrId) VALUES (@p0, '001|P1|A1|2026-12-15', '002')", Mnu)
+        Dim strRet() As String = TestDb.NewScreen(strScreen).FnFetchFrmDB(Req("M"), False)
+        Assert.Equal("6|P010", strRet(0) & "|" & TestDb.Codes(strRet(1)))
+        Assert.Contains("BRSAcctID=""A1""", strRet(1))
+    End Sub
+
     <Fact>
     Public Sub BRS_FetchM_CoversTheBranchRange()
         Dim strRet() As String = New OM_BillsDepDetls_BRS().FnFetchFrmDB(Req("M", strFrmTo:="001|002"), False)
