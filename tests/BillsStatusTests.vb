@@ -368,6 +368,22 @@ Public Class BillsStatusTests
         Assert.Equal(",,Paid,Paid", GridCol(r(1), "GrdPayDet_GrdXml", "InstrStat"))
     End Sub
 
+    ''' <summary>
+    ''' Bills 1 (account A1) and 2 (account A2) picked, a pending save only under bill 2's key: its row
+    ''' follows both bills. Bills 8 and 9, not stored, with the save only under bill 9's key: its screen.
+    ''' </summary>
+    <Theory>
+    <MemberData(NameOf(RecScreens))>
+    Public Sub CallFrmUIEvent_AddsThePendingOfALaterAccount(ByVal strScreen As String)
+        SetToDB(strScreen, "MC", RecDetail(Grid(Bill("2", "100002", "2026-12-12", "HDFC"))))
+        TestDb.Exec("UPDATE SAM_tUnAuth SET KeyVal = '001|2|A2|BP1'")
+        Dim r As String() = UIEvent(strScreen, RecDetail(strMulti:=Grid(Row("Table", "Brdid", "1", "AccountID", "A1"), Row("Table", "Brdid", "2", "AccountID", "A2"))))
+        Assert.Equal("1,2,2|,,Realised", GridCol(r(1), "DataGrid1", "BRDID") & "|" & GridCol(r(1), "DataGrid1", "Instrstat"))
+        TestDb.Exec("UPDATE SAM_tUnAuth SET KeyVal = '001|9|A2|BP1'")
+        r = UIEvent(strScreen, RecDetail(strMulti:=Grid(Row("Table", "Brdid", "8", "AccountID", "A1"), Row("Table", "Brdid", "9", "AccountID", "A2"))))
+        Assert.Equal("2", GridCol(r(1), "DataGrid1", "BRDID"))
+    End Sub
+
     ''' <summary>The maker saves the pay grid exactly as the event loaded it: bill 11 with its account, bill 12 without.</summary>
     <Theory>
     <InlineData("11")>
