@@ -203,8 +203,8 @@ Partial Public Class OM_BillsRecStat
             HdrRowDetl = dsxml.Tables("HeaderLdgr").NewRow()
             dsxml.Tables("HeaderLdgr").Rows.Add(HdrRowDetl)
             HdrCols = dsxml.Tables("HeaderLdgr").Columns
-            ' This always reads row 0 of dsnew, whatever j is.
-            lOprID = dsnew.Tables(0).Rows(0)("BRID_BRS_tInstrAcctLink")
+            ' This reads row j of dsnew, the current instrument.
+            lOprID = dsnew.Tables(0).Rows(j)("BRID_BRS_tInstrAcctLink")
             strPrdID = strTxnPrdID
             strPrdCode = "BRSComm"
             strxml = objdal1.FnFrameBRSComm(strunqid, lOprID, strPrdID, dblCommChrg, strBusnDt, strUsrID, strPrdCode, strInsGrpID)
