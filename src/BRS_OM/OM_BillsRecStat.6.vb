@@ -20,9 +20,8 @@ Namespace BRS_OM
                 Dim dr As DataRow = dsxml.Tables("HeaderLdgr").NewRow()
                 dsxml.Tables("HeaderLdgr").Rows.Add(dr)
                 Dim colhdr As DataColumnCollection = dsxml.Tables("HeaderLdgr").Columns
-                ' The branch always comes from row 0 of dsnew, while the opposite entries use row
-                ' j.
-                Dim IndBrnID As String = dsnew.Tables(0).Rows(0).Item("BRID_BRS_tInstrAcctLink")
+                ' The branch comes from row j of dsnew, as the opposite entries use.
+                Dim IndBrnID As String = dsnew.Tables(0).Rows(j).Item("BRID_BRS_tInstrAcctLink")
                 Dim IndPrd As String = Me.strTxnPrdID
                 Dim ydsBrnPrd(2) As String
                 Dim Strprodcd As String
