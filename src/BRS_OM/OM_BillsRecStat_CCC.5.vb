@@ -205,9 +205,9 @@ Partial Public Class OM_BillsRecStat_CCC
             dsxml.Tables("HeaderLdgr").Rows.Add(drPTHdrInd)
             dcPTHdrInd = dsxml.Tables("HeaderLdgr").Columns
 
-            ' The branch comes from the first row of dsnew whatever j is, and the product from
+            ' The branch comes from row j of dsnew, the current instrument, and the product from
             ' strTxnPrdID.
-            BrID = dsnew.Tables(0).Rows(0)("BRID_BRS_tInstrAcctLink")
+            BrID = dsnew.Tables(0).Rows(j)("BRID_BRS_tInstrAcctLink")
             PrdID = strTxnPrdID
             strBRSComm = "BRSComm"
             strxml = objdal1.FnFrameBRSComm(strunqid, BrID, PrdID, dblCommChrg, strBusnDt, strUsrID, strBRSComm, strInsGrpID)
