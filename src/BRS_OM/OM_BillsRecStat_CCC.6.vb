@@ -32,9 +32,8 @@ Partial Public Class OM_BillsRecStat_CCC
             Dim strBrnID As String
             Dim strPrdID As String
             Dim strSubID As String
-            ' The branch is always taken from row 0 of dsnew, while the opposite ledger reads row
-            ' j.
-            strBrnID = dsnew.Tables(0).Rows(0).Item("BRID_BRS_tInstrAcctLink")
+            ' The branch is taken from row j of dsnew, as the opposite ledger reads.
+            strBrnID = dsnew.Tables(0).Rows(j).Item("BRID_BRS_tInstrAcctLink")
             strPrdID = strTxnPrdID
             strSubID = "BRSOthBnkCom"
 
