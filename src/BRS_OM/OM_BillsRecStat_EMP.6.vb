@@ -19,9 +19,9 @@ Partial Public Class OM_BillsRecStat_EMP
             row = dsxml.Tables("HeaderLdgr").NewRow
             dsxml.Tables("HeaderLdgr").Rows.Add(row)
             cols = dsxml.Tables("HeaderLdgr").Columns
-            ' The branch passed to FnFrameBRSComm always comes from the first row of dsnew,
-            ' whatever j is.
-            Dim strBrID As String = CStr(dsnew.Tables(0).Rows(0).Item("BRID_BRS_tInstrAcctLink"))
+            ' The branch passed to FnFrameBRSComm comes from row j of dsnew, the current
+            ' instrument.
+            Dim strBrID As String = CStr(dsnew.Tables(0).Rows(j).Item("BRID_BRS_tInstrAcctLink"))
             Dim strPrdID As String = strTxnPrdID
             Dim strTxnCode As String = "BRSOthBnkCom"
             strxml = objdal1.FnFrameBRSComm(strunqid, strBrID, strPrdID, dblCommChrg, strBusnDt, strUsrID, strTxnCode, strInsGrpID)
