@@ -193,8 +193,8 @@ Partial Public Class OM_BillsDepDetls
             dcHdr = dsxml.Tables("HeaderLdgr").Columns
 
             Dim ProductId, BrnchId, TransactionId As String
-            ' The branch comes from the first row of dsnew, not from row j.
-            BrnchId = dsnew.Tables(0).Rows(0).Item("BRID_BRS_tInstrAcctLink")
+            ' The branch comes from row j of dsnew, the current account row.
+            BrnchId = dsnew.Tables(0).Rows(j).Item("BRID_BRS_tInstrAcctLink")
             ProductId = strTxnPrdID
             TransactionId = "BRSComm"
             strxml = objdal1.FnFrameBRSComm(strunqid, BrnchId, ProductId, dblCommChrg, strBusnDt, strUsrID, TransactionId, strInsGrpID)
