@@ -222,8 +222,8 @@ Partial Public Class OM_BillsDepDetls_BRS
             dsxml.Tables("HeaderLdgr").Rows.Add(dr)
             dc1 = dsxml.Tables("HeaderLdgr").Columns
 
-            ' The branch is read from link row 0, not row j.
-            strBrID = dsnew.Tables(0).Rows(0).Item("BRID_BRS_tInstrAcctLink")
+            ' The branch is read from link row j, the current one.
+            strBrID = dsnew.Tables(0).Rows(j).Item("BRID_BRS_tInstrAcctLink")
 
 
             strPrdId = strTxnPrdID
