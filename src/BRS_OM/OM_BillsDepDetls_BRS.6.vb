@@ -35,8 +35,8 @@ Partial Public Class OM_BillsDepDetls_BRS
             Dim strBrId As String
             Dim strPrdId As String
             Dim strOprType As String
-            ' Takes the branch from row 0 of dsnew, so dsnew must hold at least one row.
-            strBrId = dsnew.Tables(0).Rows(0)("BRID_BRS_tInstrAcctLink")
+            ' Takes the branch from row j of dsnew, the current link row.
+            strBrId = dsnew.Tables(0).Rows(j)("BRID_BRS_tInstrAcctLink")
             strPrdId = strTxnPrdID
             strOprType = "BRSOthBnkCom"
 
