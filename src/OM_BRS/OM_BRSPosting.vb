@@ -834,8 +834,8 @@ Partial Public Class OM_BRSPosting
 
             dcCol = dsxml.Tables("HeaderLdgr").Columns
 
-            ' The branch comes from the first account row in dsnew, not from the current one.
-            StrBrId = dsnew.Tables(0).Rows(0).Item("BRID_BRS_tInstrAcctLink")
+            ' The branch comes from the current account row in dsnew.
+            StrBrId = dsnew.Tables(0).Rows(j).Item("BRID_BRS_tInstrAcctLink")
             strPrdID = strTxnPrdID
             strXMLType = "BRSComm"
             strxml = objdal.FnFrameBRSComm(strunqid, StrBrId, strPrdID, dblCommChrg, strBusnDt, strUsrID, strXMLType, strInsGrpID)
@@ -957,7 +957,7 @@ Partial Public Class OM_BRSPosting
 
             dcCol = dsxml.Tables("HeaderLdgr").Columns
 
-            StrBrId = dsnew.Tables(0).Rows(0).Item("BRID_BRS_tInstrAcctLink")
+            StrBrId = dsnew.Tables(0).Rows(j).Item("BRID_BRS_tInstrAcctLink")
             strPrdID = strTxnPrdID
             strXMLType = "BRSOthBnkCom"
             strxml = objdal.FnFrameBRSComm(strunqid, StrBrId, strPrdID, dblCommChrg, strBusnDt, strUsrID, strXMLType, strInsGrpID)
@@ -1331,7 +1331,7 @@ Partial Public Class OM_BRSPosting
                 FnAssignToDS2(dsOppxml, "BusnsDt", strBusnDt, 0)
                 FnAssignToDS2(dsOppxml, "GrdRecStatus", "I", 0)
                 FnAssignToDS2(dsOppxml, "CyFK", "INR", 0)
-                FnAssignToDS2(dsOppxml, "LstApprvdB0", strUsrID, 0)
+                FnAssignToDS2(dsOppxml, "LstApprvdBy", strUsrID, 0)
                 FnAssignToDS2(dsOppxml, "LstApprvdDt", strCrtdDt, 0)
                 FnAssignToDS2(dsOppxml, "Approve", "0", 0)
                 FnAssignToDS2(dsOppxml, "Reject", "N", 0)
