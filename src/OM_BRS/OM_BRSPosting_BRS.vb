@@ -819,8 +819,8 @@ Partial Public Class OM_BRSPosting_BRS
 
             col = dsxml.Tables("HeaderLdgr").Columns
 
-            ' The branch comes from dsnew row 0, the first link row of the batch, not row j.
-            strbrdid = CType(dsnew.Tables(0).Rows(0)("BRID_BRS_tInstrAcctLink"), String)
+            ' The branch comes from dsnew row j, the current link row.
+            strbrdid = CType(dsnew.Tables(0).Rows(j)("BRID_BRS_tInstrAcctLink"), String)
             strprdid = strTxnPrdID
             strcomm = "BRSComm"
             strxml = objdal.FnFrameBRSComm(strunqid, strbrdid, strprdid, dblCommChrg, strBusnDt, strUsrID, strcomm, strInsGrpID)
@@ -940,7 +940,7 @@ Partial Public Class OM_BRSPosting_BRS
 
             col = dsxml.Tables("HeaderLdgr").Columns
 
-            strbrdid = CType(dsnew.Tables(0).Rows(0)("BRID_BRS_tInstrAcctLink"), String)
+            strbrdid = CType(dsnew.Tables(0).Rows(j)("BRID_BRS_tInstrAcctLink"), String)
             strprdid = strTxnPrdID
             strcomm = "BRSOthBnkCom"
             ' The framing call receives dblCommChrg, while the amounts written below use
@@ -1306,7 +1306,7 @@ Partial Public Class OM_BRSPosting_BRS
                 FnAssignToDS2(dsOppxml, "BusnsDt", strBusnDt, 0)
                 FnAssignToDS2(dsOppxml, "GrdRecStatus", "I", 0)
                 FnAssignToDS2(dsOppxml, "CyFK", "INR", 0)
-                FnAssignToDS2(dsOppxml, "LstApprvdB0", strUsrID, 0)
+                FnAssignToDS2(dsOppxml, "LstApprvdBy", strUsrID, 0)
                 FnAssignToDS2(dsOppxml, "LstApprvdDt", strCrtdDt, 0)
                 FnAssignToDS2(dsOppxml, "Approve", "0", 0)
                 FnAssignToDS2(dsOppxml, "Reject", "N", 0)
