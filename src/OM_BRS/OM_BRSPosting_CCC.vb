@@ -943,8 +943,8 @@ RollBack:               Next
                 Dim strPrdID As String
                 Dim strOptnID As String
 
-                ' The branch comes from the first account row of the batch, not from row j.
-                strBrID = dsnew.Tables(0).Rows(0).Item("BRID_BRS_tInstrAcctLink")
+                ' The branch comes from the current account row, row j.
+                strBrID = dsnew.Tables(0).Rows(j).Item("BRID_BRS_tInstrAcctLink")
                 strPrdID = strTxnPrdID
                 strOptnID = "BRSComm"
                 strxml = objdal.FnFrameBRSComm(strunqid, strBrID, strPrdID, dblCommChrg, strBusnDt, strUsrID, strOptnID, strInsGrpID)
@@ -1061,7 +1061,7 @@ RollBack:               Next
                 Dim strPrdID As String
                 Dim strOptnID As String
 
-                strBrID = dsnew.Tables(0).Rows(0).Item("BRID_BRS_tInstrAcctLink")
+                strBrID = dsnew.Tables(0).Rows(j).Item("BRID_BRS_tInstrAcctLink")
                 strPrdID = strTxnPrdID
                 strOptnID = "BRSOthBnkCom"
                 strxml = objdal.FnFrameBRSComm(strunqid, strBrID, strPrdID, dblCommChrg, strBusnDt, strUsrID, strOptnID, strInsGrpID)
@@ -1410,7 +1410,7 @@ RollBack:               Next
                     Call FnAssignToDS2(dsOppxml, "BusnsDt", strBusnDt, 0)
                     Call FnAssignToDS2(dsOppxml, "GrdRecStatus", "I", 0)
                     Call FnAssignToDS2(dsOppxml, "CyFK", "INR", 0)
-                    Call FnAssignToDS2(dsOppxml, "LstApprvdB0", strUsrID, 0)
+                    Call FnAssignToDS2(dsOppxml, "LstApprvdBy", strUsrID, 0)
                     Call FnAssignToDS2(dsOppxml, "LstApprvdDt", strCrtdDt, 0)
                     Call FnAssignToDS2(dsOppxml, "Approve", "0", 0)
                     Call FnAssignToDS2(dsOppxml, "Reject", "N", 0)
