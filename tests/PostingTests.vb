@@ -126,6 +126,21 @@ Public Class PostingTests
         DepositPostsEachInstrumentOnce(New OM_BillsDepDetls_BRS())
     End Sub
 
+    ' CHQ2, the second instrument, is realised into an account of branch 002 and carries both
+    ' charges: their ledgers go to branch 002, and every ledger header names its approver.
+    <Theory>
+    <InlineData("BRS_OM.OM_BillsRecStat")>
+    <InlineData("BRS_OM.OM_BillsRecStat_CCC")>
+    <InlineData("BRS_OM.OM_BillsRecStat_EMP")>
+    Public Sub RecStat_ChargesPostedInTheInstrumentsBranch(ByVal strScreen As String)
+        TestDb.Exec("INSERT INTO BRS_tCommDef VALUES ('BRS1','BRSOthBnkCom',0,'BRS1','BRSPOOL','Chrg','BROC','1','Charge','GL-BRS1','Bills','BCHK','Bills cheque','D','BRS')," &
+                    "('BRS1','BRSOthBnkCom',1,'INC1','OBCINC','Chrg','BROC','1','Charge','GL-OBC','Other bank','BCHK','Bills cheque','C','GL')")
+        Dim strChq2 As String = Instr("2", "CHQ2", "25", Acct("SB1", "S101", "3000").Replace("""001""", """002""")).Replace("""N"" OthBnkChrg=""0""", """Y"" OthBnkChrg=""10""")
+        AssertBothPosted(Post(TestDb.NewScreen(strScreen), Instr("1", "CHQ1", "0", Acct("SB1", "S100", "5000")) & strChq2))
+        Assert.Equal("COMMINC:002,OBCINC:002", TestDb.Scalar("SELECT group_concat(AcctID || ':' || BrID) FROM SAM_tLdgrHdr WHERE AcctID LIKE '%INC'"))
+        Assert.Equal(0, Count("SELECT COUNT(*) FROM SAM_tLdgrHdr WHERE RowXml NOT LIKE '%LstApprvdBy=%'"))
+    End Sub
+
     ' A closure of L100 (dues 10000) realised at 10200 with commission 100 passes the check on
     ' 10100; the two charges (100 then 50) both land on the charge row, and the principal row
     ' takes what is left: 10100 - 150 - 200 = 9750.
