@@ -175,9 +175,9 @@ Namespace BRS_OM
                     ' AutoNumXML.
                     strInsGrpID = FnSetAutoNum(strunqid, "IGRP", StrOprBrId)
                     dblCommChrg = ds.Tables(0).Rows(i).Item("CommAmt")
-                    ' strOBChrg and dblOBChrg change only when the column exists and is not null.
-                    ' Otherwise they keep the previous row's value, and dblOBChrg, an instance
-                    ' field, can even keep the previous call's.
+                    ' strOBChrg and dblOBChrg are reset for each row and stay empty or zero when
+                    ' the column is absent or null.
+                    strOBChrg = "" : dblOBChrg = 0
                     If ds.Tables(0).Columns.Contains("WaiveOthBnkChrg") Then
                         If Not IsDBNull(ds.Tables(0).Rows(i).Item("WaiveOthBnkChrg")) Then
                             strOBChrg = ds.Tables(0).Rows(i).Item("WaiveOthBnkChrg")
@@ -219,9 +219,11 @@ Namespace BRS_OM
 
                             strOutChrgsXML = objBnkSys.Fn_SAM_sGetChrgs(strunqid, strMnuID, strEntType, "BCHK", dsnew.Tables(0).Rows(j).Item("BRID_BRS_tInstrAcctLink"), dsnew.Tables(0).Rows(j).Item("PrdID"), dsnew.Tables(0).Rows(j).Item("AcctID"), strBusnDt)
 
-                            ' An empty charge XML leaves dsChrg as the previous pass loaded it.
+                            ' An empty charge XML leaves dsChrg empty.
                             If Not (strOutChrgsXML = "") Then
                                 dsChrg = objthedll.FnXMLToDS(strOutChrgsXML, "")
+                            Else
+                                dsChrg = New DataSet
                             End If
 
                             If dsChrg.Tables.Count > 0 Then
