@@ -118,8 +118,9 @@ Namespace BRS_OM
                     strInsGrpID = FnSetAutoNum(strunqid, "IGRP", StrOprBrId)
                     dblCommChrg = CDbl(ds.Tables(0).Rows(i).Item("CommAmt"))
 
-                    ' strAuto1 and dblOBChrg are not reset per row, so a row with no value or a
-                    ' null value keeps the previous row's value.
+                    ' strAuto1 and dblOBChrg are reset per row, so a row with no value or a null
+                    ' value has no other-bank charge.
+                    strAuto1 = "" : dblOBChrg = 0
                     If ds.Tables(0).Columns.Contains("WaiveOthBnkChrg") Then
                         If Not IsDBNull(ds.Tables(0).Rows(i).Item("WaiveOthBnkChrg")) Then
                             strAuto1 = CStr(ds.Tables(0).Rows(i).Item("WaiveOthBnkChrg"))
@@ -155,9 +156,9 @@ Namespace BRS_OM
                             If Not FnFormHeaderLdgr(dsxml) Then Exit For
 
                             strPR = objBnkSys.Fn_SAM_sGetChrgs(strunqid, strMnuID, strOprtnID, "BCHK", CStr(dsnew.Tables(0).Rows(j).Item("BRID_BRS_tInstrAcctLink")), CStr(dsnew.Tables(0).Rows(j).Item("PrdID")), CStr(dsnew.Tables(0).Rows(j).Item("AcctID")), strBusnDt)
-                            ' ds4 is replaced only when charges are returned; otherwise the
-                            ' earlier ds4 is used, which starts with no tables.
-                            If strPR <> "" Then ds4 = objthedll.FnXMLToDS(strPR, "")
+                            ' ds4 is replaced when charges are returned; otherwise it is set to an
+                            ' empty dataset.
+                            If strPR <> "" Then ds4 = objthedll.FnXMLToDS(strPR, "") Else ds4 = New DataSet
                             If ds4.Tables.Count > 0 Then
                                 If ds4.Tables(0).Rows.Count > 0 Then
                                     For intChrgRow = 0 To ds4.Tables(0).Rows.Count - 1
