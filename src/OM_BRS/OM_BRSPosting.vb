@@ -263,8 +263,9 @@ Partial Public Class OM_BRSPosting
                         ' Catch below rolls back the whole batch.
                         dblCommChrg = ds.Tables(0).Rows(i)("CommAmt")
 
-                        ' These two fields keep the previous instrument's value when the column is
-                        ' absent or null, because they are class fields and are not reset per row.
+                        ' These two fields are reset per row and stay empty or zero when the column
+                        ' is absent or null.
+                        blnWaiveOBChrg = "" : dblOBChrg = 0
                         If ds.Tables(0).Columns.Contains("WaiveOthBnkChrg") Then
                             If Not IsDBNull(ds.Tables(0).Rows(i)("WaiveOthBnkChrg")) Then
                                 blnWaiveOBChrg = ds.Tables(0).Rows(i)("WaiveOthBnkChrg")
@@ -310,10 +311,12 @@ Partial Public Class OM_BRSPosting
 
                                 If FnFormHeaderLdgr(dsxml) = False Then Exit For
                                 ' Charges for this account row under operation type BCHK. An empty
-                                ' reply leaves dsChrgDet as it was.
+                                ' reply leaves dsChrgDet empty.
                                 StrChrgs = objBnkSys.Fn_SAM_sGetChrgs(strunqid, strMnuID, strOprType, "BCHK", dsnew.Tables(0).Rows(j).Item("BRID_BRS_tInstrAcctLink"), dsnew.Tables(0).Rows(j).Item("PrdID"), dsnew.Tables(0).Rows(j).Item("AcctID"), strBusnDt)
                                 If Not (StrChrgs = "") Then
                                     dsChrgDet = objTdll.FnXMLToDS(StrChrgs)
+                                Else
+                                    dsChrgDet = New DataSet
                                 End If
 
                                 If dsChrgDet.Tables.Count > 0 Then
