@@ -282,9 +282,9 @@ Partial Public Class OM_BRSPosting_BRS
                         ' CommAmt must not be DBNull; the conversion throws, and the Catch then
                         ' rolls back the whole batch.
                         dblCommChrg = CType(ds.Tables(0).Rows(i)("CommAmt"), Double)
-                        ' blnWaiveOBChrg and dblOBChrg are fields and are only assigned when the
-                        ' grid has a non-null value. A null cell keeps the previous instrument's
-                        ' value.
+                        ' blnWaiveOBChrg and dblOBChrg are reset per instrument and only assigned
+                        ' when the grid has a non-null value. A null cell leaves them empty or zero.
+                        blnWaiveOBChrg = "" : dblOBChrg = 0
                         If ds.Tables(0).Columns.Contains("WaiveOthBnkChrg") Then
                             If Not IsDBNull(ds.Tables(0).Rows(i)("WaiveOthBnkChrg")) Then
                                 blnWaiveOBChrg = CType(ds.Tables(0).Rows(i)("WaiveOthBnkChrg"), String)
@@ -333,9 +333,9 @@ Partial Public Class OM_BRSPosting_BRS
                                 If FnFormHeaderLdgr(dsxml) = False Then Exit For
 
                                 strChrgXml = objBnkSys.Fn_SAM_sGetChrgs(strunqid, strMnuID, strOprtnID, "BCHK", CType(dsnew.Tables(0).Rows(j)("BRID_BRS_tInstrAcctLink"), String), CType(dsnew.Tables(0).Rows(j)("PrdID"), String), CType(dsnew.Tables(0).Rows(j)("AcctID"), String), strBusnDt)
-                                ' When the charge lookup returns an empty string, dsInitData keeps
-                                ' whatever an earlier link row left in it.
-                                If Not (strChrgXml = "") Then dsInitData = objTdll.FnXMLToDS(strChrgXml, "")
+                                ' When the charge lookup returns an empty string, dsInitData is set
+                                ' to an empty dataset.
+                                If Not (strChrgXml = "") Then dsInitData = objTdll.FnXMLToDS(strChrgXml, "") Else dsInitData = New DataSet
 
                                 If dsInitData.Tables.Count > 0 Then
                                     If dsInitData.Tables(0).Rows.Count > 0 Then
