@@ -339,8 +339,9 @@ Namespace OM_BRS
                             ' that the outer Catch handles by rolling back.
                             dblCommChrg = ds.Tables(0).Rows(i)("CommAmt")
 
-                            ' When the column is absent or null, blnWaiveOBChrg and dblOBChrg keep
-                            ' whatever the previous cheque left in them.
+                            ' When the column is absent or null, blnWaiveOBChrg and dblOBChrg stay
+                            ' empty or zero for this cheque.
+                            blnWaiveOBChrg = "" : dblOBChrg = 0
                             If ds.Tables(0).Columns.Contains("WaiveOthBnkChrg") Then
                                 If Not IsDBNull(ds.Tables(0).Rows(i)("WaiveOthBnkChrg")) Then
                                     blnWaiveOBChrg = ds.Tables(0).Rows(i)("WaiveOthBnkChrg")
@@ -386,10 +387,12 @@ Namespace OM_BRS
                                         GoTo RollBack
                                     End If
                                     ' Charge definitions for operation code "BCHK" on the linked
-                                    ' account. An empty reply leaves dsChrg as it was.
+                                    ' account. An empty reply leaves dsChrg empty.
                                     strDtls = objBnkSys.Fn_SAM_sGetChrgs(strunqid, strMnuID, strOpr, "BCHK", dsnew.Tables(0).Rows(j).Item("BRID_BRS_tInstrAcctLink"), dsnew.Tables(0).Rows(j).Item("PrdID"), dsnew.Tables(0).Rows(j).Item("AcctID"), strBusnDt)
                                     If strDtls <> "" Then
                                         dsChrg = objTdll.FnXMLToDS(strDtls, "")
+                                    Else
+                                        dsChrg = New DataSet
                                     End If
                                     If dsChrg.Tables.Count > 0 Then
                                         If dsChrg.Tables(0).Rows.Count > 0 Then
