@@ -168,12 +168,41 @@ Public Class PostingTests
     <Fact>
     Public Sub RefusedInstrument_ListedInP037_AndRolledBack()
         Dim StrRet() As String = Post(New OM_BillsRecStat_EMP(), Instr("1", "CHQ1", "0", Acct("SB1", "S100", "5000")) & Instr("2", "CHQ2", "0", Acct("LN2", "L200", "4000")))
-        Assert.Null(StrRet(0))
+        Assert.Equal("0", StrRet(0))
         Assert.Equal("E501,P037", TestDb.Codes(StrRet(1)))
         Assert.Contains("instruments: CHQ2", StrRet(1))
         Assert.Equal(0, Count("SELECT COUNT(*) FROM SAM_tLdgrHdr WHERE AcctID = 'L200' OR PrdID = 'LN2'"))
         Assert.Equal(2, Count("SELECT COUNT(*) FROM SAM_tLdgrHdr"))
         Assert.Equal(2, Count("SELECT COUNT(*) FROM FAS_tTxnDetails"))
         Assert.Equal(1, Count("SELECT COUNT(*) FROM SAM_tItemDet"))
+    End Sub
+
+    ' A returned cheque heads the grid; a repayment on L100 (which takes charges) and a deposit
+    ' without charges follow: each posts under its own cheque and BRDID, the deposit uncharged.
+    <Theory>
+    <InlineData("BRS_OM.OM_BillsRecStat")>
+    <InlineData("BRS_OM.OM_BillsRecStat_CCC")>
+    <InlineData("BRS_OM.OM_BillsRecStat_EMP")>
+    Public Sub ReturnedFirstRow_EachRealisedInstrumentPostsAsItself(ByVal strScreen As String)
+        Dim StrRet() As String = Post(TestDb.NewScreen(strScreen), Instr("1", "CHQ1", "0", Acct("SB1", "S100", "5000")).Replace("Realised", "Returned") &
+                                      Instr("2", "CHQ2", "0", Acct("LN1", "L100", "3000", "Repayment")) & Instr("3", "CHQ3", "0", Acct("SB1", "S101", "4000")))
+        Assert.Equal("-1", StrRet(0))
+        Assert.Equal("2:CHQ2,3:CHQ3", TestDb.Scalar("SELECT group_concat(c) FROM (SELECT DISTINCT BRDID || ':' || TxnChqNo AS c FROM SAM_tLdgrDet WHERE BRDID <> '' ORDER BY c)"))
+        Assert.Equal("L100", TestDb.Scalar("SELECT group_concat(DISTINCT AcctID) FROM SAM_tLdgrAppr"))
+    End Sub
+
+    ' CHQ2's other-bank charge has no charge set up, so its ledgers cannot be formed: the run
+    ' answers "0" with P037 naming CHQ2 once, not a success; CHQ1 stays posted.
+    <Theory>
+    <InlineData("BRS_OM.OM_BillsRecStat")>
+    <InlineData("BRS_OM.OM_BillsRecStat_CCC")>
+    <InlineData("BRS_OM.OM_BillsRecStat_EMP")>
+    Public Sub LaterInstrumentNotFormed_AnsweredAsFailed(ByVal strScreen As String)
+        Dim StrRet() As String = Post(TestDb.NewScreen(strScreen), Instr("1", "CHQ1", "0", Acct("SB1", "S100", "5000")) &
+                                      Instr("2", "CHQ2", "0", Acct("SB1", "S101", "4000")).Replace("WaiveOthBnkChrg=""N"" OthBnkChrg=""0""", "WaiveOthBnkChrg=""Y"" OthBnkChrg=""30"""))
+        Assert.Equal("0", StrRet(0))
+        Assert.Equal("P037", TestDb.Codes(StrRet(1)))
+        Assert.Contains("instruments: CHQ2""", StrRet(1))
+        Assert.Equal("S100", TestDb.Scalar("SELECT group_concat(DISTINCT AcctID) FROM SAM_tLdgrHdr WHERE AcctID <> 'BRSPOOL'"))
     End Sub
 End Class
