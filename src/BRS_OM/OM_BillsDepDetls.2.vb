@@ -118,7 +118,7 @@ Partial Public Class OM_BillsDepDetls
                         Call FnAssignToDS(TmpDS10, "RealzSendToEdit", "N")
 
                         For tcnt1 = 0 To dt.Rows.Count - 1
-                            TempStr = TempStr + dsobj.Tables("TBLCONTROL").Rows(0).Item("GrdActDet_GrdXml")
+                            TempStr = dsobj.Tables("TBLCONTROL").Rows(0).Item("GrdActDet_GrdXml")
                             TempStr = Replace(TempStr, "<NewDataSet>", "")
                             TempStr = Replace(TempStr, "</NewDataSet>", "")
                         Next
@@ -343,11 +343,10 @@ Partial Public Class OM_BillsDepDetls
                         Call FnAssignToDS(TmpDS13, "RealzReject", "N")
                         Call FnAssignToDS(TmpDS13, "RealzSendToEdit", "N")
 
-                        ' Each pass appends GrdActDet_GrdXml and strips the NewDataSet tags. The
-                        ' wrap that follows gives the combined string exactly one root element for
-                        ' FnXMLToDS.
+                        ' Each pass takes GrdActDet_GrdXml afresh and strips the NewDataSet tags. The
+                        ' wrap that follows gives the string exactly one root element for FnXMLToDS.
                         For tcnt1 = 0 To dt.Rows.Count - 1
-                            TempStr = TempStr + dsobj.Tables("TBLCONTROL").Rows(0).Item("GrdActDet_GrdXml")
+                            TempStr = dsobj.Tables("TBLCONTROL").Rows(0).Item("GrdActDet_GrdXml")
                             TempStr = Replace(TempStr, "<NewDataSet>", "")
                             TempStr = Replace(TempStr, "</NewDataSet>", "")
                         Next
