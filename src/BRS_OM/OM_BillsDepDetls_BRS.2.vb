@@ -159,7 +159,7 @@ Partial Public Class OM_BillsDepDetls_BRS
 
 
                         For RecArr = 0 To ds1.Tables(0).Rows.Count - 1
-                            xmlstrgrd = xmlstrgrd + dsobj.Tables("TBLCONTROL").Rows(0)("GrdActDet_GrdXml")
+                            xmlstrgrd = dsobj.Tables("TBLCONTROL").Rows(0)("GrdActDet_GrdXml")
                             xmlstrgrd = Replace(xmlstrgrd, "<NewDataSet>", "")
                             xmlstrgrd = Replace(xmlstrgrd, "</NewDataSet>", "")
                         Next
@@ -392,11 +392,10 @@ Partial Public Class OM_BillsDepDetls_BRS
                         FnAssignToDS(dsauth, "RealzReject", "N")
                         FnAssignToDS(dsauth, "RealzSendToEdit", "N")
 
-                        ' The action-detail XML is appended once per grid row and stripped of its
-                        ' root each time. With three rows it appears three times inside the single
-                        ' root added at 380.
+                        ' The action-detail XML is taken afresh on each pass and stripped of its
+                        ' root, so it appears once inside the single root added below.
                         For RecArr = 0 To ds2.Tables(0).Rows.Count - 1
-                            xmlstrgrd = xmlstrgrd + dsobj.Tables("TBLCONTROL").Rows(0)("GrdActDet_GrdXml")
+                            xmlstrgrd = dsobj.Tables("TBLCONTROL").Rows(0)("GrdActDet_GrdXml")
                             xmlstrgrd = Replace(xmlstrgrd, "<NewDataSet>", "")
                             xmlstrgrd = Replace(xmlstrgrd, "</NewDataSet>", "")
                         Next
