@@ -201,8 +201,8 @@ Partial Public Class OM_BillsDepDetls
 
             dsComm = objthedll.FnXMLToDS(strxml, "")
             If dsComm.Tables.Count > 0 Then
-                ' The first table of the framed result must have more than one row, and exactly
-                ' one row counts as failure. Only row 0 is read for the header.
+                ' Row 0 is this side and row 1 the opposite side, which FnFormOppCommLdgr reads;
+                ' fewer rows, like no table at all, count as a failure.
                 If dsComm.Tables(0).Rows.Count > 1 Then
                     drNewHdr = dsComm.Tables(0).Rows(0)
                     With dcHdr

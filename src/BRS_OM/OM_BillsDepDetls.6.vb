@@ -29,8 +29,8 @@ Partial Public Class OM_BillsDepDetls
 
             dsOBChrg = objthedll.FnXMLToDS(strxml, "")
             If dsOBChrg.Tables.Count > 0 Then
-                ' The first result table needs at least two rows, though only row 0 is copied; a
-                ' one-row result counts as a failure.
+                ' Row 0 is this side and row 1 the opposite side, which FnFormOppOBChrgLdgr reads;
+                ' fewer rows, like no table at all, count as a failure.
                 If dsOBChrg.Tables(0).Rows.Count > 1 Then
                     DetailDtRow = dsOBChrg.Tables(0).Rows(0)
                     With headerDtColumns

@@ -233,7 +233,7 @@ Partial Public Class OM_BillsDepDetls_BRS
             strxml = objdal1.FnFrameBRSComm(strunqid, strBrID, strPrdId, dblCommChrg, strBusnDt, strUsrID, strLdgr, strInsGrpID)
             dsComm = objthedll.FnXMLToDS(strxml, "")
             If dsComm.Tables.Count > 0 Then
-                ' Table 0 must hold more than one row; a single-row result is treated as failure.
+                ' Row 0 is this side and row 1 the opposite side, which FnFormOppCommLdgr reads.
                 ' Only table 0 is checked here, so a missing table 1 throws below and ends in the
                 ' Catch.
                 If dsComm.Tables(0).Rows.Count > 1 Then

@@ -45,8 +45,8 @@ Partial Public Class OM_BillsDepDetls_BRS
             strxml = objdal1.FnFrameBRSComm(strunqid, strBrId, strPrdId, dblCommChrg, strBusnDt, strUsrID, strOprType, strInsGrpID)
             dsOBChrg = objthedll.FnXMLToDS(strxml, "")
             If dsOBChrg.Tables.Count > 0 Then
-                ' A result with only one row in the first table is treated the same as an empty
-                ' result. Only row 0 is used.
+                ' Row 0 is this side and row 1 the opposite side, which FnFormOppOBChrgLdgr reads;
+                ' fewer rows, like no table at all, count as a failure.
                 If dsOBChrg.Tables(0).Rows.Count > 1 Then
                     drInv = dsOBChrg.Tables(0).Rows(0)
 

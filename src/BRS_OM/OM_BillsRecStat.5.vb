@@ -210,8 +210,8 @@ Partial Public Class OM_BillsRecStat
             strxml = objdal1.FnFrameBRSComm(strunqid, lOprID, strPrdID, dblCommChrg, strBusnDt, strUsrID, strPrdCode, strInsGrpID)
             dsComm = objthedll.FnXMLToDS(strxml, "")
             If dsComm.Tables.Count > 0 Then
-                ' The code goes on only when the first table has at least two rows. A single row
-                ' is treated as a failure, just like no table at all.
+                ' Row 0 is this side and row 1 the opposite side, which FnFormOppCommLdgr reads;
+                ' fewer rows, like no table at all, count as a failure.
                 If dsComm.Tables(0).Rows.Count > 1 Then
                     dr = dsComm.Tables(0).Rows(0)
 

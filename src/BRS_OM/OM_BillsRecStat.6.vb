@@ -30,8 +30,8 @@ Namespace BRS_OM
                 dsOBChrg = objthedll.FnXMLToDS(strxml, "")
 
                 If dsOBChrg.Tables.Count > 0 Then
-                    ' Only row 0 is read, yet a result with a single row goes to the failure
-                    ' branch. At least two rows are needed to proceed.
+                    ' Row 0 is this side and row 1 the opposite side, which FnFormOppOBChrgLdgr reads;
+                    ' fewer rows, like no table at all, count as a failure.
                     If dsOBChrg.Tables(0).Rows.Count > 1 Then
                         With dsOBChrg.Tables(0).Rows(0)
 

@@ -213,9 +213,9 @@ Partial Public Class OM_BillsRecStat_CCC
             strxml = objdal1.FnFrameBRSComm(strunqid, BrID, PrdID, dblCommChrg, strBusnDt, strUsrID, strBRSComm, strInsGrpID)
             dsComm = objthedll.FnXMLToDS(strxml, "")
             If dsComm.Tables.Count > 0 Then
-                ' At least two rows are needed in the first result table, though only row 0 is
-                ' read. The detail also needs a second table, and its absence throws into the
-                ' catch.
+                ' Row 0 is this side and row 1 the opposite side, which FnFormOppCommLdgr reads, so
+                ' at least two rows are needed. The detail also needs a second table, and its
+                ' absence throws into the catch.
                 If dsComm.Tables(0).Rows.Count > 1 Then
                     Dim drAdjuDtl As DataRow
 

@@ -44,8 +44,8 @@ Partial Public Class OM_BillsRecStat_CCC
 
             If dsOBChrg.Tables.Count > 0 Then
 
-                ' Two or more rows are needed in the first table, although only row 0 is read. A
-                ' single row, like an empty result, logs the instrument and returns False.
+                ' Row 0 is this side and row 1 the opposite side, which FnFormOppOBChrgLdgr reads;
+                ' fewer rows, like no table at all, count as a failure.
                 If dsOBChrg.Tables(0).Rows.Count > 1 Then
 
                     'Form Header Ledger

@@ -249,8 +249,8 @@ Namespace BRS_OM
                 strxml = objdal1.FnFrameBRSComm(strunqid, strBrID, strPrdID, dblCommChrg, strBusnDt, strUsrID, strTxnType, strInsGrpID)
                 dsComm = objthedll.FnXMLToDS(strxml, "")
                 If dsComm.Tables.Count > 0 Then
-                    ' Table 0 needs more than one row. A single row, or no tables at all, flags
-                    ' the instrument as failed.
+                    ' Row 0 is this side and row 1 the opposite side, which FnFormOppCommLdgr reads;
+                    ' fewer rows, like no table at all, count as a failure.
                     If dsComm.Tables(0).Rows.Count > 1 Then
                         ' The local now points at the returned row, which is only read. The empty
                         ' row added to dsxml above stays in place to receive the values.

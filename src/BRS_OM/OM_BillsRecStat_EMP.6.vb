@@ -28,9 +28,8 @@ Partial Public Class OM_BillsRecStat_EMP
 
             dsOBChrg = objthedll.FnXMLToDS(strxml, "")
             If dsOBChrg.Tables.Count > 0 Then
-                ' The commission result is used only when its first table has at least two rows,
-                ' yet only row 0 is read. Fewer rows, or no tables at all, record InstrNo as
-                ' failed.
+                ' Row 0 is this side and row 1 the opposite side, which FnFormOppOBChrgLdgr reads;
+                ' fewer rows, like no table at all, count as a failure.
                 If dsOBChrg.Tables(0).Rows.Count > 1 Then
                     LdgrRows = dsOBChrg.Tables(0).Rows(0)
                     With cols
