@@ -381,7 +381,7 @@ Partial Public Class OM_BillsDepDetls_BRS
 
                         strXml = dsobj.Tables("TBLCONTROL").Rows(0)("DataGrid1")
                         ds2 = objthedll.FnXMLToDS(strxml)
-                        ' This is copied for the same reason as at 146; the original table stays
+                        ' This is copied for the same reason as on the saving path; the original table stays
                         ' in ds2.
                         dtdifSession = ds2.Tables(0).Copy
                         dsauth.Tables.Add(dtdifSession)
@@ -419,7 +419,7 @@ Partial Public Class OM_BillsDepDetls_BRS
                         ds2 = New DataSet
 
                         strXml = ""
-                        ' DataGrid1 now holds the grid with the approval flags written at 386.
+                        ' DataGrid1 now holds the grid with the approval flags written above.
                         strXml = dsobj.Tables("TBLCONTROL").Rows(0)("DataGrid1")
 
                         ds2 = objthedll.FnXMLToDS(strXml)
@@ -479,7 +479,7 @@ Partial Public Class OM_BillsDepDetls_BRS
                     strXml = dsobj.Tables("TBLCONTROL").Rows(0)("DataGrid1")
                     Me.ds1 = objthedll.FnXMLToDS(strXml)
 
-                    ' StrLclRet is overwritten on each reject and again by the update at 487.
+                    ' StrLclRet is overwritten on each reject and again by the update after the loop.
                     ' Reject results alone never decide the commit.
                     For RecArr = 0 To Me.ds1.Tables(0).Rows.Count - 1
                         strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + Me.ds1.Tables(0).Rows(RecArr)("BRDID")

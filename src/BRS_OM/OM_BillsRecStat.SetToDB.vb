@@ -129,7 +129,7 @@ Partial Public Class OM_BillsRecStat
                     End If
 
                     ' This copy is taken before the grid columns are rewritten and before tables
-                    ' are removed. The maker-checker path at 222 and 261 rebuilds the stored
+                    ' are removed. The maker-checker path below rebuilds the stored
                     ' screen from this snapshot.
                     dsfetch = dsobj.Copy()
                     strxml = dsobj.Tables("TBLCONTROL").Rows(0)("DataGrid1")
@@ -140,7 +140,7 @@ Partial Public Class OM_BillsRecStat
                     TxnFlag = False
                     ' A result of "0" means this menu needs no checker. The batch is stamped as
                     ' approved by "Auto", posted and updated at once. Any other result falls
-                    ' through to 222, where the batch is queued for authorisation.
+                    ' through to the Else branch, where the batch is queued for authorisation.
                     strchkcheck = objuna.FnChkApprv(strunqid, strMnuID)
                     If (strchkcheck(0) = "0") Then
                         FnAssignToDS(dsmain, "RealzLstApprvdBy", "Auto")
@@ -228,8 +228,8 @@ Partial Public Class OM_BillsRecStat
                         objDATxn.FuncBeginTransaction(strunqid, _
                                                  UdtTransactionLevel.ReadCommitted)
                         TxnFlag = True
-                        ' The saving path posts with TBLCONTROL ValueDate. The approval paths at
-                        ' 428 and 510 pass UptoDate in the same position.
+                        ' The saving path posts with TBLCONTROL ValueDate. The approval paths (mode
+                        ' "A") pass UptoDate in the same position.
                         StrLclRet = objdal.FnBRS_sPosting1(strunqid, _
                                     dsobj.Tables(strTblName).Rows(0)("BrID"), _
                                     strBusnDt, _
@@ -311,7 +311,7 @@ Partial Public Class OM_BillsRecStat
                         FnAssignToDS1(dsmain3, "RealzSendToEdit", "Y", i)
                         FnAssignToDS1(dsmain3, "RealzLstModBy", strUsrID, i)
                         FnAssignToDS1(dsmain3, "RealzLstModDt", strCrtdDt, i)
-                        ' dsmain holds the grid copied at 111 with no flag changes, so DataGrid1
+                        ' dsmain holds the grid copied from DataGrid1 with no flag changes, so DataGrid1
                         ' gets the grid as submitted.
                         grouping = objthedll.FnXMLInAttrFrmt(dsmain)
                         xmlstrmain = objthedll.FnXMLInAttrFrmt(dsmain3)
@@ -488,11 +488,11 @@ Partial Public Class OM_BillsRecStat
                             dt = dsset.Tables(0).Copy()
                             dsmain2.Tables.Add(dt)
                             TxnFlag = True
-                            ' This test is the reverse of the one at 114. When FnChkApprv returns
+                            ' This test is the reverse of the one on the saving path. When FnChkApprv returns
                             ' something other than "0", the approval posts through FnBRS_sPosting1
                             ' and deletes the unauthorised entry. When it returns "0", control
-                            ' falls through to the FnBRS_sBills_Upd and FnBRS_sPosting path at
-                            ' 474.
+                            ' falls through to the FnBRS_sBills_Upd and FnBRS_sPosting path in the
+                            ' Else branch.
                             strchkcheck = objuna.FnChkApprv(strunqid, strMnuID)
                             If Not (strchkcheck(0) = "0") Then
                                 For j = 0 To dsset.Tables(0).Rows.Count - 1
@@ -516,7 +516,7 @@ Partial Public Class OM_BillsRecStat
                                 dsobj.Tables.Remove("TBLCONTROLDEF")
                                 dsobj.Tables.Remove("BRS_tInstrAcctLink")
 
-                                ' This runs inside the transaction begun at 341. On failure it
+                                ' This runs inside the transaction begun above. On failure it
                                 ' returns without rolling back and leaves TxnFlag True, so the
                                 ' Finally block does the rollback.
                                 StrLclRet = objdal.FnBRS_sPosting1(strunqid, _
@@ -554,7 +554,7 @@ Partial Public Class OM_BillsRecStat
                                     TxnFlag = False
                                     ' The unauthorised entry is deleted inside the same
                                     ' transaction as the update, so it is removed only if the
-                                    ' commit at 462 goes through.
+                                    ' commit below goes through.
                                     strdelunauth = objuna.FnDeleteUnAuth(strunqid, _
                                                 strMnuID, _
                                                 strScrMVal, _
@@ -620,7 +620,7 @@ Partial Public Class OM_BillsRecStat
                                 dsobj.Tables("TBLCONTROL").Rows(0)("GrdActDet_GrdXml") = xmlstrmain
                             Next
 
-                            ' strxml was last set at 399, to DataGrid1 as stamped at 392, so this
+                            ' strxml was last set before the FnChkApprv test, to DataGrid1 as stamped there, so this
                             ' posting sees the rows approved by strUsrID.
                             StrLclRet = objdal.FnBRS_sPosting(strunqid, _
                                            dsobj.Tables(strTblName).Rows(0)("BrID"), _
@@ -706,7 +706,7 @@ Partial Public Class OM_BillsRecStat
                     ds1 = objthedll.FnXMLToDS(strxml, "")
 
                     ' Each grid row's unauthorised entry is rejected under a key built the same
-                    ' way as at 270: the row's product, row 0's account, and UptoDate.
+                    ' way as on the maker-checker save: the row's product, row 0's account, and UptoDate.
                     For n = 0 To ds1.Tables(0).Rows.Count - 1
                         strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" _
                         + ds1.Tables(0).Rows(n)("BRSPrdId") + "|" _
