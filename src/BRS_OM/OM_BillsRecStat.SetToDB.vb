@@ -58,7 +58,7 @@ Partial Public Class OM_BillsRecStat
                     Dim strvalmsg As String
                     Dim strpostmsg As String
                     objbl.ScrXmlSchema = _ScrXmlSchema
-                    ' XMLStr is rebuilt from the parsed screen so that validation at 97 sees the
+                    ' XMLStr is rebuilt from the parsed screen so that FnRecordValdtion below sees the
                     ' same content as dsobj.
                     XMLStr = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                     objbl.ScrXmlCaption = _ScrXmlCaption
@@ -101,7 +101,7 @@ Partial Public Class OM_BillsRecStat
                     End If
                     ' Confirmation takes two passes. The first call, with AllowOverride False,
                     ' returns P002 with a yes/no box, and the caller must resubmit with
-                    ' AllowOverride True. Record validation at 97 and everything after it run only
+                    ' AllowOverride True. FnRecordValdtion and everything after it run only
                     ' on that second pass.
                     If AllowOverride = False Then
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P002", "BRExceptions", "Do you want to Confirm", "")
@@ -778,7 +778,7 @@ Partial Public Class OM_BillsRecStat
             Return StrLclRet
         Catch ex As Exception
             ' The rethrow keeps the original stack trace. The Finally block still runs, rolling
-            ' back when TxnFlag is set and always closing the connection opened at 36.
+            ' back when TxnFlag is set and always closing the connection opened at the start.
             Throw
         Finally
             ' TxnFlag is the only thing this Finally block uses to decide on a rollback. Every
