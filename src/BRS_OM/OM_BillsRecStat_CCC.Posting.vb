@@ -51,7 +51,6 @@ Namespace BRS_OM
                     Dim dsnew2 As DataSet
                     dsnew2 = New DataSet
                     Dim strAcctBRID, strBRID, strRowNo As String
-                    Dim blnBaseSet As Boolean = False
                     strBRID = "-1"
                     dsChrgs = New DataSet
                     dsrefund = New DataSet
@@ -77,15 +76,15 @@ Namespace BRS_OM
                     ' from dsn.
                     If ds.Tables(0).Columns.Contains("hdnaccdet") Then
                         ds.Tables(0).Columns.Remove("hdnaccdet")
+                        dsnew = New DataSet
                         For i = 0 To dsn.Tables(0).Rows.Count - 1
                             If dsn.Tables(0).Rows(i)("Instrstat") = "Realised" Then
                                 strAcctBRID = dsn.Tables(0).Rows(i)("hdnaccdet")
                                 dsnew2 = objthedll.FnXMLToDS(strAcctBRID, "")
                                 ' The first realised row's dataset becomes the base. Later rows are
                                 ' appended one ITEMDET row at a time.
-                                If Not blnBaseSet Then
+                                If dsnew.Tables.Count = 0 Then
                                     dsnew = dsnew2.Copy
-                                    blnBaseSet = True
                                 Else
                                     ' Taken before the Add, so it is the index of the new row.
                                     ' With 2 rows present, the new row is index 2.

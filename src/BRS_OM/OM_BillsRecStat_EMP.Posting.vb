@@ -83,7 +83,7 @@ Partial Public Class OM_BillsRecStat_EMP
             ' read below. Only rows marked "Realised" feed dsnew.
             If ds.Tables(0).Columns.Contains("hdnaccdet") Then
                 ds.Tables(0).Columns.Remove("hdnaccdet")
-                Dim blnSeeded As Boolean = False
+                dsnew = New DataSet
                 For i = 0 To Dsnew1.Tables(0).Rows.Count - 1
                     If Dsnew1.Tables(0).Rows(i)("Instrstat") = "Realised" Then
                         StrAccDetlXml = Dsnew1.Tables(0).Rows(i)("hdnaccdet")
@@ -91,9 +91,8 @@ Partial Public Class OM_BillsRecStat_EMP
 
                         ' The first realised row's account-detail set is copied whole. Later realised rows
                         ' are appended as new ITEMDET rows.
-                        If Not blnSeeded Then
+                        If dsnew.Tables.Count = 0 Then
                             dsnew = Dsact.Copy
-                            blnSeeded = True
                         Else
 
                             ' This is the row count before the add, which is the index of the new

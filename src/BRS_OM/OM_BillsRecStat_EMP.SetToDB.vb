@@ -628,7 +628,7 @@ Partial Public Class OM_BillsRecStat_EMP
                     For i = 0 To DSUnAuth1.Tables(0).Rows.Count - 1
                         ' Each pass takes the detail XML afresh, so its content appears once
                         ' before it is rewrapped below.
-                        strXMLData = CStr(dsobj.Tables("TBLCONTROL").Rows(0).Item("GrdActDet_GrdXml"))
+                        strXMLData = dsobj.Tables("TBLCONTROL").Rows(0).Item("GrdActDet_GrdXml")
 
                         strXMLData = Replace(strXMLData, "<NewDataSet>", "")
                         strXMLData = Replace(strXMLData, "</NewDataSet>", "")
