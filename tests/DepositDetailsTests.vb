@@ -148,9 +148,12 @@ Public Class DepositDetailsTests
     <InlineData("BRS_OM.OM_BillsDepDetls_BRS")>
     Public Sub Reject_DropsTheEntryAndMarksTheBillRejected(ByVal strScreen As String)
         SaveMC(TestDb.NewScreen(strScreen))
-        Dim strRet() As String = TestDb.NewScreen(strScreen).FnSetToDB(Req("R", Grid(Bill("B1", "100001")), strUsr:="CHECKER"), False)
+        Dim strLinks As String = Grid("BRID_BRS_tInstrAcctLink=001;BRDID_BRS_tInstrAcctLink=B1;AcctID=C1")
+        Dim strRet() As String = TestDb.NewScreen(strScreen).FnSetToDB(Req("R", Grid(Bill("B1", "100001")), strUsr:="CHECKER", strLinks:=strLinks), False)
         Assert.Equal("-1", strRet(0))
         Assert.Equal("P004", TestDb.Codes(strRet(1)))
+        ' The account grid comes back with the rejected entry.
+        Assert.Equal("C1", CStr(GridOf(strRet(1), "GrdActDet_GrdXml").Rows(0)("AcctID")))
         Assert.Equal("0", TestDb.Scalar("SELECT COUNT(*) FROM SAM_tUnAuth"))
         Assert.Equal("N|Y", TestDb.Scalar("SELECT RealzApprove || '|' || RealzReject FROM BRS_tBillsReceivDet WHERE BRDID = 'B1'"))
         ' A rejected deposit is listed again for entry.

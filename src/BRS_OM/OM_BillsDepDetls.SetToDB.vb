@@ -428,6 +428,7 @@ Partial Public Class OM_BillsDepDetls
                     Call FnAssignToDS(TmpDS10, "RealzReject", "Y")
                     Call FnAssignToDS(TmpDS10, "RealzSendToEdit", "N")
                     For tcnt1 = 0 To dt.Rows.Count - 1
+                        TempStr = dsobj.Tables("TBLCONTROL").Rows(0).Item("GrdActDet_GrdXml")
                         TempStr = Replace(TempStr, "<NewDataSet>", "")
                         TempStr = Replace(TempStr, "</NewDataSet>", "")
                     Next

@@ -499,6 +499,7 @@ Partial Public Class OM_BillsDepDetls_BRS
                     FnAssignToDS(dsauth, "RealzSendToEdit", "N")
 
                     For RecArr = 0 To ds2.Tables(0).Rows.Count - 1
+                        xmlstrgrd = dsobj.Tables("TBLCONTROL").Rows(0)("GrdActDet_GrdXml")
                         xmlstrgrd = Replace(xmlstrgrd, "<NewDataSet>", "")
                         xmlstrgrd = Replace(xmlstrgrd, "</NewDataSet>", "")
                     Next
