@@ -122,6 +122,22 @@ Public Class DepositDetailsTests
         Assert.Contains("AcctID=""C2""", CStr(dt.Rows(1)("hdnaccdet")))
     End Sub
 
+    ' The selected bills are no longer in the table: the grid is built from the pending entries
+    ' of B1 and B2 alone, whichever selected rows have none; with none pending the screen comes
+    ' back as sent.
+    <Theory>
+    <InlineData("BRS_OM.OM_BillsDepDetls")>
+    <InlineData("BRS_OM.OM_BillsDepDetls_BRS")>
+    Public Sub UIEvent_BillsGone_BuildsTheGridFromThePendingEntries(ByVal strScreen As String)
+        Dim strSave() As String = TestDb.NewScreen(strScreen).FnSetToDB(Req("MC", Grid(Bill("B1", "100001"), Bill("B2", "100002"))), False)
+        Assert.Equal("-1", strSave(0))
+        TestDb.Exec("DELETE FROM BRS_tBillsReceivDet")
+        Dim strRet() As String = TestDb.NewScreen(strScreen).FnCallFrmUIEvent(Req("M", strMulti:=Grid("Brdid=B9", "Brdid=B1", "Brdid=B8", "Brdid=B2")), "Multiselect", "onchange", False)
+        Assert.Equal("B1,B2", Ids(GridOf(strRet(1))))
+        strRet = TestDb.NewScreen(strScreen).FnCallFrmUIEvent(Req("M", strMulti:=Grid("Brdid=B9")), "Multiselect", "onchange", False)
+        Assert.Equal("A1", TestDb.Col(strRet(1), "BRS_tBillsReceivDet", "BRSAcctID"))
+    End Sub
+
     <Fact>
     Public Sub SaveMC_QueuesEachDepositedBillForApproval()
         Dim strRet() As String = SaveMC()

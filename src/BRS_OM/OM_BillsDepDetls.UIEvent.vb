@@ -152,7 +152,7 @@ Partial Public Class OM_BillsDepDetls
                             dsobj = objthedll.FnXMLToDS(DSAvlr.Tables(0).Rows(0)(0), "")
                             ' The first pending entry found becomes the base screen. Later entries
                             ' add only the first row of their grid to its DataGrid1.
-                            If j = 0 Then
+                            If lcldsXML.Tables.Count = 0 Then
                                 lcldsXML = dsobj.Copy
                             Else
                                 strMultiselect = dsobj.Tables("TBLCONTROL").Rows(0)("DataGrid1")
@@ -164,7 +164,7 @@ Partial Public Class OM_BillsDepDetls
                                 drbrdpot = str.Tables("ITEMDET").NewRow()
                                 str.Tables("ITEMDET").Rows.Add(drbrdpot)
                                 For ClCnt = 0 To dsnew.Tables(0).Columns.Count - 1
-                                    FnAssignToDS1(str, dsnew.Tables(0).Columns(ClCnt).ColumnName, dsnew.Tables(0).Rows(0)(ClCnt), j)
+                                    FnAssignToDS1(str, dsnew.Tables(0).Columns(ClCnt).ColumnName, dsnew.Tables(0).Rows(0)(ClCnt), str.Tables("ITEMDET").Rows.Count - 1)
                                 Next
                                 strAvl = objthedll.FnDSToXML(str)
                                 lcldsXML.Tables("TBLCONTROL").Rows(0)("DataGrid1") = strAvl
@@ -172,7 +172,8 @@ Partial Public Class OM_BillsDepDetls
                         End If
                     Next
                     ' This returns lcldsXML, not dsobj, because dsobj was replaced by each fetched
-                    ' entry.
+                    ' entry. With no entry found, dsobj is still the screen as sent.
+                    If lcldsXML.Tables.Count = 0 Then lcldsXML = dsobj
                     xmlstr = objxmlmsg.FuncSetXMLString(colnEntVar, lcldsXML, StrErrMsg)
                     StrRet(0) = "-1"
                     StrRet(1) = xmlstr

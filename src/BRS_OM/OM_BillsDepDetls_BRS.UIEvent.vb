@@ -143,9 +143,9 @@ Partial Public Class OM_BillsDepDetls_BRS
                             DsPKID = objthedll.FnXMLToDS(StrLclRet(1), "")
                             ' This replaces the dsobj field with the pending entry's screen data.
                             dsobj = objthedll.FnXMLToDS(CStr(DsPKID.Tables(0).Rows(0).Item(0)), "")
-                            ' The first pending entry becomes the base response. Later entries are
-                            ' added to its DataGrid1 grid, each at row index i.
-                            If i = 0 Then
+                            ' The first pending entry found becomes the base response. Later
+                            ' entries are added to its DataGrid1 grid, each as a new last row.
+                            If dsResult.Tables.Count = 0 Then
                                 dsResult = dsobj.Copy()
                             Else
 
@@ -156,13 +156,15 @@ Partial Public Class OM_BillsDepDetls_BRS
                                 rowobj = dsGrid.Tables("ITEMDET").NewRow()
                                 dsGrid.Tables("ITEMDET").Rows.Add(rowobj)
                                 For k = 0 To dsnew.Tables(0).Columns.Count - 1
-                                    FnAssignToDS1(dsGrid, dsnew.Tables(0).Columns(k).ColumnName, dsnew.Tables(0).Rows(0).Item(k), i)
+                                    FnAssignToDS1(dsGrid, dsnew.Tables(0).Columns(k).ColumnName, dsnew.Tables(0).Rows(0).Item(k), dsGrid.Tables("ITEMDET").Rows.Count - 1)
                                 Next k
                                 Ssoutnew = objthedll.FnDSToXML(dsGrid)
                                 dsResult.Tables("TBLCONTROL").Rows(0).Item("DataGrid1") = Ssoutnew
                             End If
                         End If
                     Next i
+                    ' With no pending entry found, dsobj is still the screen as sent.
+                    If dsResult.Tables.Count = 0 Then dsResult = dsobj
                     FnCallFrmUIEvent = objxmlmsg.FuncSetXMLString(colnEntVar, dsResult, StrErrMsg)
                     StrRet(0) = "-1"
                     StrRet(1) = FnCallFrmUIEvent
