@@ -87,6 +87,23 @@ Public Class PostingTests
         Assert.Equal("1:CHQ1:1,2:CHQ2:2,3:CHQ2:2", TestDb.Scalar("SELECT group_concat(c) FROM (SELECT PostRef || ':' || group_concat(DISTINCT TxnChqNo) || ':' || MAX(BRDID) AS c FROM SAM_tLdgrDet GROUP BY PostRef ORDER BY PostRef)"))
     End Sub
 
+    ' CHQ1 is realised into a product with no GL head, so its posting is refused; CHQ2 would
+    ' post. Nothing is committed and CHQ1 is named.
+    <Theory>
+    <InlineData("BRS_OM.OM_BillsDepDetls")>
+    <InlineData("BRS_OM.OM_BillsDepDetls_BRS")>
+    Public Sub DepDetls_EarlierInstrumentRefused_NothingCommitted(ByVal strScreen As String)
+        TestDb.Exec("INSERT INTO BRS_tInstrAcctLink (BrID, BRDID, AcctID, PrdID, PrdType, OprtnId, OprType) VALUES ('001','2','S101','SB1','SB','BRCR','Deposit');" &
+                    "INSERT INTO BRS_tBillsReceivDet (BRDID, BrID, InstrNo, InstrStat) VALUES ('1','001','CHQ1','R'),('2','001','CHQ2','R')")
+        Dim StrRet() As String = Post(TestDb.NewScreen(strScreen), Instr("1", "CHQ1", "0", DepAcct("1", "S100", "5000", True).Replace("SB1", "LN2")) & Instr("2", "CHQ2", "0", Nothing),
+                                      Attrs("GrdActDet_GrdXml", DepAcct("2", "S101", "3000", False)))
+        Assert.Equal("0", StrRet(0))
+        Assert.Equal("E501,P037", TestDb.Codes(StrRet(1)))
+        Assert.Contains("instruments: CHQ1", StrRet(1))
+        Assert.Equal(0, Count("SELECT COUNT(*) FROM SAM_tLdgrHdr"))
+        Assert.Equal(0, Count("SELECT COUNT(*) FROM BRS_tBillsReceivDet WHERE InstrStat = 'Posted'"))
+    End Sub
+
     ' Two realised instruments, the first with commission 25, the second a repayment on L100.
     Private Shared ReadOnly TwoInstr As String = Instr("1", "CHQ1", "25", Acct("SB1", "S100", "5000")) & Instr("2", "CHQ2", "0", Acct("LN1", "L100", "3000", "Repayment"))
 

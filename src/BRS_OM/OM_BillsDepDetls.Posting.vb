@@ -401,8 +401,10 @@ Namespace BRS_OM
                             Else
                                 StrRtnILP = objILP.FnInsertInstLdgrEntry(strunqid, StrXMLPost, "", StrFASPost, AutoNumXML, "MT", strlang, StrErrMsg, True, strMnuID, strMBTxnIDOB)
 
+                                ' A refused posting leaves both loops at once, so no later
+                                ' instrument can overwrite StrRtnILP and the batch is rolled back.
                                 If StrRtnILP(0) <> "-1" Then
-                                    Exit For
+                                    GoTo LdgrRefused
                                 End If
                                 objdal1.FnBRS_sUpdInstrStatus(strunqid, ActBrID, AcctID)
                             End If
@@ -420,7 +422,7 @@ Namespace BRS_OM
 
                     Next
                 Next
-
+LdgrRefused:
 
                 ' One transaction covers all instruments, and commit or rollback is decided only
                 ' by the last FnInsertInstLdgrEntry result.

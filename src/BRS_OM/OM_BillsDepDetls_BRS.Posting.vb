@@ -265,9 +265,9 @@ Namespace BRS_OM
                             End If
 
                             StrRtnILP = objILP.FnInsertInstLdgrEntry(strunqid, StrXMLPost, "", StrFASPost, strSchdRow, "MT", strlang, StrErrMsg, True, strMnuID, PrvOppacct)
-                            ' A failed insert leaves only the account loop. Later instruments
-                            ' still run and can overwrite StrRtnILP.
-                            If StrRtnILP(0) <> "-1" Then Exit For
+                            ' A failed insert leaves both loops at once, so no later instrument
+                            ' can overwrite StrRtnILP and the batch is rolled back.
+                            If StrRtnILP(0) <> "-1" Then GoTo LdgrRefused
                             objdal1.FnBRS_sUpdInstrStatus(strunqid, strBrIDIDS, strBrDIDIDS)
                         End If
 
@@ -282,6 +282,7 @@ Namespace BRS_OM
                         strSchdRow = ""
                     Next
                 Next
+LdgrRefused:
                 ' Only the last StrRtnILP value decides commit or rollback for the whole batch.
                 If StrRtnILP(0) = "-1" Then
                     StrLclRet(0) = StrRtnILP(0)
