@@ -369,6 +369,20 @@ Public Class BillsStatusTests
     End Sub
 
     ''' <summary>
+    ''' Bills 21, 22 and 23, not stored, each with a pending save, picked: the first pending screen,
+    ''' then the row of each later one.
+    ''' </summary>
+    <Theory>
+    <InlineData("21,22,23", "21,22,23")>
+    Public Sub CallFrmUIEvent_PayStatMergesThePendingOfBillsNotStored(ByVal strPicked As String, ByVal strRows As String)
+        For Each strBRDID As String In {"21", "22", "23"}
+            SetToDB(Pay, "MC", PayDetail(Grid(PayBill(strBRDID, "3000" & strBRDID))))
+        Next
+        Dim r As String() = UIEvent(Pay, PayDetail(strMulti:=Grid(strPicked.Split(","c).Select(Function(b) Row("Table", "Brdid", b)).ToArray())))
+        Assert.Equal(strRows, GridCol(r(1), "GrdPayDet_GrdXml", "BRDID"))
+    End Sub
+
+    ''' <summary>
     ''' Bills 1 (account A1) and 2 (account A2) picked, a pending save only under bill 2's key: its row
     ''' follows both bills. Bills 8 and 9, not stored, with the save only under bill 9's key: its screen.
     ''' </summary>

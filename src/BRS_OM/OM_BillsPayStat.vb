@@ -845,7 +845,7 @@ End Function
 
 
                                 For l = 0 To dsnew.Tables(0).Columns.Count - 1
-                                    FnAssignToDS1(dstemp2, dsnew.Tables(0).Columns(l).ColumnName, dsnew.Tables(0).Rows(0).Item(l), 1)
+                                    FnAssignToDS1(dstemp2, dsnew.Tables(0).Columns(l).ColumnName, dsnew.Tables(0).Rows(0).Item(l), dstemp2.Tables("ITEMDET").Rows.Count - 1)
                                 Next
                                 strgooddesc = objthedll.FnDSToXML(dstemp2)
 
