@@ -369,11 +369,12 @@ Public Class BillsStatusTests
     End Sub
 
     ''' <summary>
-    ''' Bills 21, 22 and 23, not stored, each with a pending save, picked: the first pending screen,
-    ''' then the row of each later one.
+    ''' Bills 21, 22 and 23, not stored, each with a pending save, picked alone or after bill 20 that
+    ''' has none: the first pending screen, then the row of each later one.
     ''' </summary>
     <Theory>
     <InlineData("21,22,23", "21,22,23")>
+    <InlineData("20,21,22,23", "21,22,23")>
     Public Sub CallFrmUIEvent_PayStatMergesThePendingOfBillsNotStored(ByVal strPicked As String, ByVal strRows As String)
         For Each strBRDID As String In {"21", "22", "23"}
             SetToDB(Pay, "MC", PayDetail(Grid(PayBill(strBRDID, "3000" & strBRDID))))

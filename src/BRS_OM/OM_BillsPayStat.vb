@@ -827,7 +827,7 @@ End Function
                             dsscrdetls = objthedll.FnXMLToDS(StrLclRet(1), "")
                             dsobj = objthedll.FnXMLToDS(dsscrdetls.Tables(0).Rows(0)(0), "")
 
-                            If k = 0 Then
+                            If dsmerge.Tables.Count = 0 Then
                                 dsmerge = dsobj.Copy()
                             Else
                                 strinprdt = dsobj.Tables("TBLCONTROL").Rows(0).Item("GrdPayDet_GrdXml")
