@@ -370,11 +370,12 @@ Public Class BillsStatusTests
 
     ''' <summary>
     ''' Bills 21, 22 and 23, not stored, each with a pending save, picked alone or after bill 20 that
-    ''' has none: the first pending screen, then the row of each later one.
+    ''' has none: the first pending screen, then the row of each later one; bill 20 alone: the request.
     ''' </summary>
     <Theory>
     <InlineData("21,22,23", "21,22,23")>
     <InlineData("20,21,22,23", "21,22,23")>
+    <InlineData("20", "")>
     Public Sub CallFrmUIEvent_PayStatMergesThePendingOfBillsNotStored(ByVal strPicked As String, ByVal strRows As String)
         For Each strBRDID As String In {"21", "22", "23"}
             SetToDB(Pay, "MC", PayDetail(Grid(PayBill(strBRDID, "3000" & strBRDID))))

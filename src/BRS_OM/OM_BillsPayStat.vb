@@ -854,7 +854,7 @@ End Function
 
                         End If
                     Next
-                    xmlstr = objxmlmsg.FuncSetXMLString(colnEntVar, dsmerge, StrErrMsg)
+                    xmlstr = objxmlmsg.FuncSetXMLString(colnEntVar, If(dsmerge.Tables.Count = 0, dsobj, dsmerge), StrErrMsg)
 
                     StrRet(0) = "-1"
                     StrRet(1) = xmlstr
