@@ -235,6 +235,7 @@ Namespace OM_BRS
                         FnAssignToDS(dsRtn, "LstModBy", strUsrID)
 
                         objDATxn.FuncBeginTransaction(strUnqID, DAComCon.UdtTransactionLevel.RepeatableRead)
+                        TxnFlag = True
                         strXML = objTheDll.FnDSToXML(dsRtn)
                         StrLclRet = objdal.FuncCUS_sUpdEnt(strUnqID, strXML, AllowOverride)
 
@@ -243,6 +244,7 @@ Namespace OM_BRS
                             ' the commit, on the same strUnqID.
                             Dim strCouCode As String = FnSetAutoNum(strUnqID, "CONMT", "")
                             objDATxn.FuncCommitTransaction(strUnqID)
+                            TxnFlag = False
                             StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objTheDll.FNReadResource("P001", "en-US", "MSG"))
                             StrRet(0) = "-1"
                             StrRet(1) = objXMLMsg.FuncSetXMLString(ColnEntVar, dsRtn, StrErrMsg)
