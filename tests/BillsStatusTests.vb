@@ -410,6 +410,16 @@ Public Class BillsStatusTests
         Assert.Equal(strBRDID & "|P", Scalar("SELECT KeyVal, Status FROM SAM_tUnAuth"))
     End Sub
 
+    ''' <summary>Bill 11 pending, then bills 11 and 12 saved together: 11's pending is replaced, 12 is marked and queued.</summary>
+    <Fact>
+    Public Sub PayStatMakerSave_OfAPendingBillWithANewOne()
+        SetToDB(Pay, "MC", PaySave())
+        Dim r As String() = SetToDB(Pay, "MC", PayDetail(Grid(PayBill("11", "200001"), PayBill("12", "200002"))))
+        Assert.Equal("P001", TestDb.Codes(r(1)))
+        Assert.Equal("11|P,12|P", Scalar("SELECT KeyVal, Status FROM SAM_tUnAuth ORDER BY KeyVal"))
+        Assert.Equal("N|Y", Scalar("SELECT ColltApprove, ColltSendToEdit FROM BRS_tBillsPayableDet WHERE BRDID = '12'"))
+    End Sub
+
     ''' <summary>A save without checker of bills 1, already posted, and 2: P037 names bill 1 and bill 2 stays unposted.</summary>
     <Theory>
     <MemberData(NameOf(RecScreens))>

@@ -913,7 +913,7 @@ End Function
 
     Private Function FnAssignToDS1(ByRef DSet As DataSet, ByVal ItmName As String, ByVal ItmVal As String, ByVal RowID As Integer)
         Try
-            If RowID = 0 Then DSet.Tables(0).Columns.Add(ItmName, Type.GetType("System.String"))
+            If Not DSet.Tables(0).Columns.Contains(ItmName) Then DSet.Tables(0).Columns.Add(ItmName, Type.GetType("System.String"))
             DSet.Tables(0).Rows(RowID).Item(ItmName) = ItmVal.ToString
         Catch Excp As Exception
             Throw
