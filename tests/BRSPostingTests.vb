@@ -156,6 +156,20 @@ Public Class BRSPostingTests
         Assert.Equal("0", TestDb.Scalar("SELECT COUNT(*) FROM SAM_tLdgrHdr WHERE AcctID = 'S200'"))
     End Sub
 
+    ' The ledger of the first cheque is refused (empty GL head) while cheque 2 could post: the
+    ' whole batch is rolled back, the answer is 0 and cheque 1 is listed.
+    <Theory, MemberData(NameOf(Screens))>
+    Public Sub SetToDB_E_RefusedFirstPostingRollsBackBatch(ByVal strName As String)
+        TestDb.Exec("INSERT INTO SAM_tOprGLHead VALUES ('BRCR','BCHK','Bills cheque','SB9',1,'1','Deposit','','Old savings','C');" &
+                    "UPDATE BRS_tInstrAcctLink SET PrdID = 'SB9' WHERE BRDID = '1'")
+        Dim StrRet() As String = Post(strName, "1,2")
+        Assert.Equal("0", StrRet(0))
+        Assert.Equal("E501,P037", TestDb.Codes(StrRet(1)))
+        Assert.Contains("CHQ1", StrRet(1))
+        Assert.Equal("0", TestDb.Scalar("SELECT COUNT(*) FROM SAM_tLdgrHdr"))
+        Assert.Equal("0", TestDb.Scalar("SELECT COUNT(*) FROM BRS_tBillsReceivDet WHERE InstrStat = 'Posted' AND BRDID <> '3'"))
+    End Sub
+
     ' The ledger of the last cheque is refused (empty GL head): the whole batch is rolled back,
     ' nothing is posted, the answer is 0 and the cheque is listed.
     <Theory, MemberData(NameOf(Screens))>

@@ -487,10 +487,10 @@ Partial Public Class OM_BRSPosting
                                 StrRtnILP = objILP.FnInsertInstLdgrEntry(strunqid, StrXMLPost, "", StrFASPost, accdet, "MT", strlang, StrErrMsg, True, strMnuID, strDpFASTxnID)
 
 
-                                ' Leaving the loop here keeps StrRtnILP at the failed result, and
-                                ' that result decides the rollback after the loops.
+                                ' A refused posting leaves both loops at once, so StrRtnILP keeps
+                                ' the failed result and the whole batch is rolled back after them.
                                 If Not (StrRtnILP(0) = "-1") Then
-                                    Exit For
+                                    GoTo LdgrRefused
                                 End If
                                 ' Each posted instrument's status is updated inside the batch
                                 ' transaction.
@@ -510,7 +510,7 @@ Partial Public Class OM_BRSPosting
                             accdet = ""
                         Next
                     Next
-
+LdgrRefused:
                     If StrRtnILP(0) = "-1" Then
                         StrLclRet(0) = StrRtnILP(0)
 

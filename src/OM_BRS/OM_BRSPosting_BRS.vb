@@ -496,10 +496,10 @@ Partial Public Class OM_BRSPosting_BRS
                                 End If
                                 ' Ledger XML, FAS XML, ITEMDET row XML and firstrow go to the
                                 ' insert in one call, and "-1" means success. Any other result
-                                ' ends this instrument's j loop.
+                                ' leaves both loops, and the whole batch is rolled back below.
                                 StrRtnILP = objILP.FnInsertInstLdgrEntry(strunqid, StrXMLPost, "", StrFASPost, strRowXML, "MT", strlang, StrErrMsg, True, strMnuID, firstrow)
                                 If StrRtnILP(0) <> "-1" Then
-                                    Exit For
+                                    GoTo LdgrRefused
                                 End If
                                 ' Each posted instrument's status is updated inside the batch
                                 ' transaction.
@@ -518,7 +518,7 @@ Partial Public Class OM_BRSPosting_BRS
                             strRowXML = ""
                         Next
                     Next
-
+LdgrRefused:
                     ' This test uses StrRtnILP as left by the last FnInsertInstLdgrEntry call.
                     If StrRtnILP(0) = "-1" Then
                         StrLclRet(0) = StrRtnILP(0)

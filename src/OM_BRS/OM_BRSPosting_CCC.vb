@@ -583,12 +583,11 @@ Namespace OM_BRS
                                     ''Get Header & Detail Ldgr element and post them into Ldgr tables
                                     StrRtnILP = objILP.FnInsertInstLdgrEntry(strunqid, StrXMLPost, "", StrFASPost, strDOppLdgr, "MT", strlang, StrErrMsg, True, strMnuID, strAmount)
 
-                                    ' Any result other than "-1" abandons this cheque. StrRtnILP
-                                    ' keeps this result, and unless a later cheque posts and
-                                    ' overwrites it, the whole batch is rolled back after the
-                                    ' loop.
+                                    ' Any result other than "-1" leaves both loops. StrRtnILP
+                                    ' keeps this result, and the whole batch is rolled back after
+                                    ' them.
                                     If StrRtnILP(0) <> "-1" Then
-                                        GoTo RollBack
+                                        GoTo LdgrRefused
                                     End If
                                     ' Each posted cheque's status is updated inside the batch
                                     ' transaction.
@@ -614,7 +613,7 @@ Namespace OM_BRS
 ' the next one. Nothing is rolled back at the jump itself. Whether to commit or roll back is
 ' decided once, after the loop.
 RollBack:               Next
-
+LdgrRefused:
                         ' The batch is committed only when the last posting call returned "-1".
                         ' Otherwise the whole batch is rolled back, including earlier cheques that
                         ' posted, and the last InstrNo is added to the failed list.
