@@ -116,15 +116,18 @@ Public Class BRSPostingTests
         Assert.Contains("Posting reference: " & TestDb.Scalar("SELECT MAX(PostRef) FROM SAM_tLdgrHdr"), StrRet(1))
     End Sub
 
+    ' The two sides of the commission and of the other-bank charge of product BRS1.
+    Private Const CommDef As String =
+        "INSERT INTO BRS_tCommDef VALUES ('BRS1','BRSComm',0,'BRS1','BRSPOOL','Comm','BRCM','1','Commission','GL-BRS1','Bills','BCHK','Bills cheque','D','BRS')," &
+        "('BRS1','BRSComm',1,'INC1','COMMINC','Comm','BRCM','1','Commission','GL-COMM','Commission','BCHK','Bills cheque','C','GL')," &
+        "('BRS1','BRSOthBnkCom',0,'BRS1','BRSPOOL','Chrg','BROC','1','Charge','GL-BRS1','Bills','BCHK','Bills cheque','D','BRS')," &
+        "('BRS1','BRSOthBnkCom',1,'INC1','OBCINC','Chrg','BROC','1','Charge','GL-OBC','Other bank','BCHK','Bills cheque','C','GL');"
+
     ' Cheque 1 carries commission 40 and cheque 2 an other-bank charge of 15: each charge posts
     ' its own customer and income ledgers and two FAS lines beside the cheque's, all balanced.
     <Theory, MemberData(NameOf(Screens))>
     Public Sub SetToDB_E_PostsCommissionAndOtherBankCharge(ByVal strName As String)
-        TestDb.Exec("INSERT INTO BRS_tCommDef VALUES ('BRS1','BRSComm',0,'BRS1','BRSPOOL','Comm','BRCM','1','Commission','GL-BRS1','Bills','BCHK','Bills cheque','D','BRS')," &
-                    "('BRS1','BRSComm',1,'INC1','COMMINC','Comm','BRCM','1','Commission','GL-COMM','Commission','BCHK','Bills cheque','C','GL')," &
-                    "('BRS1','BRSOthBnkCom',0,'BRS1','BRSPOOL','Chrg','BROC','1','Charge','GL-BRS1','Bills','BCHK','Bills cheque','D','BRS')," &
-                    "('BRS1','BRSOthBnkCom',1,'INC1','OBCINC','Chrg','BROC','1','Charge','GL-OBC','Other bank','BCHK','Bills cheque','C','GL');" &
-                    "DELETE FROM BRS_tInstrAcctLink WHERE AcctID = 'S102'; UPDATE BRS_tBillsReceivDet SET CommAmt = '40' WHERE BRDID = '1';" &
+        TestDb.Exec(CommDef & "DELETE FROM BRS_tInstrAcctLink WHERE AcctID = 'S102'; UPDATE BRS_tBillsReceivDet SET CommAmt = '40' WHERE BRDID = '1';" &
                     "UPDATE BRS_tBillsReceivDet SET OthBnkChrg = '15', WaiveOthBnkChrg = 'Y' WHERE BRDID = '2'")
         Dim StrRet() As String = Post(strName, "1,2")
         Assert.Equal("-1", StrRet(0))
@@ -133,6 +136,17 @@ Public Class BRSPostingTests
         Assert.Equal("GL-COMM:40,GL-OBC:15", TestDb.Scalar("SELECT group_concat(GLHeadID || ':' || CrAmt) FROM FAS_tTxnDetails WHERE GLHeadID IN ('GL-COMM','GL-OBC')"))
         Assert.Equal("0", TestDb.Scalar("SELECT SUM(DrAmt) - SUM(CrAmt) FROM FAS_tTxnDetails"))
         Assert.Equal("1=Posted,2=Posted", TestDb.Scalar("SELECT group_concat(BRDID || '=' || InstrStat) FROM BRS_tBillsReceivDet WHERE BRDID IN ('1','2')"))
+    End Sub
+
+    ' Cheque 2, realised into S101 and S102, carries commission 40 and an other-bank charge of 15:
+    ' each charge posts once for the cheque, not once for each of its accounts.
+    <Theory, MemberData(NameOf(Screens))>
+    Public Sub SetToDB_E_ChargesOfAChequeInTwoAccountsPostOnce(ByVal strName As String)
+        TestDb.Exec(CommDef & "UPDATE BRS_tBillsReceivDet SET CommAmt = '40', OthBnkChrg = '15', WaiveOthBnkChrg = 'Y' WHERE BRDID = '2'")
+        Dim StrRet() As String = Post(strName, "2")
+        Assert.Equal("-1", StrRet(0))
+        Assert.Equal("S101,S102", TestDb.Scalar("SELECT group_concat(AcctID) FROM (SELECT AcctID FROM SAM_tLdgrHdr WHERE AcctID LIKE 'S%' ORDER BY AcctID)"))
+        Assert.Equal("GL-COMM:40,GL-OBC:15", TestDb.Scalar("SELECT group_concat(GLHeadID || ':' || CrAmt) FROM FAS_tTxnDetails WHERE GLHeadID IN ('GL-COMM','GL-OBC')"))
     End Sub
 
     ' Cheque 2 is realised into accounts of branch 002: the postings of the two branches get

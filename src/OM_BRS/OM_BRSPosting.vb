@@ -451,11 +451,15 @@ Partial Public Class OM_BRSPosting
                                     StrOppXML = StrOppXML & "<Ledger>" & objthedll.FnXMLInAttrFrmt(dsOppxml) & "</Ledger>"
                                     ProcClearDS(dsxml)
                                     ProcClearDS(dsOppxml)
+                                    ' The commission is the instrument's: it posts with its first
+                                    ' account row only, not again with the others.
+                                    dblCommChrg = 0
                                 End If
 
                                 ' Other-bank charges are posted only when the flag is Y and the
-                                ' amount is positive. As with commission, FnFormOBChrgLdgr fills
-                                ' dsOBChrg for the two builders after it.
+                                ' amount is positive, once per instrument like the commission.
+                                ' As with commission, FnFormOBChrgLdgr fills dsOBChrg for the two
+                                ' builders after it.
                                 If blnWaiveOBChrg = "Y" And dblOBChrg > 0 Then
                                     If FnFormOBChrgLdgr(dsxml) = False Then Exit For
                                     If FnFormOppOBChrgLdgr(dsOppxml) = False Then Exit For
@@ -465,6 +469,7 @@ Partial Public Class OM_BRSPosting
                                     End If
                                     StrHdrXML = StrHdrXML & "<Ledger>" & objthedll.FnXMLInAttrFrmt(dsxml) & "</Ledger>"
                                     StrOppXML = StrOppXML & "<Ledger>" & objthedll.FnXMLInAttrFrmt(dsOppxml) & "</Ledger>"
+                                    dblOBChrg = 0
                                 End If
 
                                 ' Debit ledgers come first and contra ledgers after them, in both

@@ -460,9 +460,13 @@ Partial Public Class OM_BRSPosting_BRS
                                     StrOppXML = StrOppXML & "<" & "Ledger" & ">" & objthedll.FnXMLInAttrFrmt(dsOppxml) & "</" & "Ledger" & ">"
                                     ProcClearDS(dsxml)
                                     ProcClearDS(dsOppxml)
+                                    ' The commission is the instrument's: it posts with its first
+                                    ' link row only, not again with the others.
+                                    dblCommChrg = 0
                                 End If
                                 ' The other-bank charge is posted only when WaiveOthBnkChrg is "Y"
-                                ' and the amount is positive. Its two builders and receipt read
+                                ' and the amount is positive, once per instrument like the
+                                ' commission. Its two builders and receipt read
                                 ' dsOBChrg from FnFormOBChrgLdgr, so their order is fixed in the
                                 ' same way.
                                 If blnWaiveOBChrg = "Y" And dblOBChrg > 0 Then
@@ -475,6 +479,7 @@ Partial Public Class OM_BRSPosting_BRS
                                     End If
                                     StrHdrXML = StrHdrXML & "<" & "Ledger" & ">" & objthedll.FnXMLInAttrFrmt(dsxml) & "</" & "Ledger" & ">"
                                     StrOppXML = StrOppXML & "<" & "Ledger" & ">" & objthedll.FnXMLInAttrFrmt(dsOppxml) & "</" & "Ledger" & ">"
+                                    dblOBChrg = 0
                                 End If
 
                                 ' In the posted XML, all main-side Ledger elements precede all

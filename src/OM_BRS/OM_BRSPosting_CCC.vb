@@ -209,9 +209,10 @@ Namespace OM_BRS
         ''' Posts the selected cheques, in mode "E" only. Each grid row of GrdStatUpd_GrdXml is one
         ''' cheque, and its hdnaccdet column carries the account rows the cheque is realised into.
         ''' For each matching account row this builds customer-side and opposite-side ledger XML and
-        ''' FAS voucher rows, adds commission and other-bank charge entries, runs BR validation and
-        ''' posts through FnInsertInstLdgrEntry. All of this happens inside one ReadCommitted
-        ''' transaction opened on strunqid. Failed cheques are collected in StrInstrNo.
+        ''' FAS voucher rows, adds the cheque's commission and other-bank charge entries to the first
+        ''' of them, runs BR validation and posts through FnInsertInstLdgrEntry. All of this happens
+        ''' inside one ReadCommitted transaction opened on strunqid. Failed cheques are collected in
+        ''' StrInstrNo.
         ''' </summary>
         Public Function FnSetToDB(ByVal XMLStr As String, ByVal AllowOverride As Boolean) As String()
             Try
@@ -512,9 +513,9 @@ Namespace OM_BRS
 
 
 
-                                ' Commission and other-bank charges are formed on each pass that
-                                ' still has blnTxnFlag set; the ledgers are then validated and
-                                ' posted.
+                                ' Commission and other-bank charges are formed on the cheque's
+                                ' first pass that still has blnTxnFlag set; each such pass's
+                                ' ledgers are then validated and posted.
                                 If blnTxnFlag = True Then
                                     'Form Commission XML if Comm is enabled
                                     If dblCommChrg > 0 Then
@@ -542,8 +543,11 @@ Namespace OM_BRS
                                         Call ProcClearDS(dsxml)
                                         Call ProcClearDS(dsOppxml)
                                         'FAS for both dr and cr is present in one DS
+                                        ' The commission is the cheque's: it posts with its first
+                                        ' account row only, not again with the others.
+                                        dblCommChrg = 0
                                     End If
-                                    'Form Other Bank Chrg
+                                    'Form Other Bank Chrg, once per cheque like the commission
                                     If blnWaiveOBChrg = "Y" And dblOBChrg > 0 Then
                                         If Not FnFormOBChrgLdgr(dsxml) Then
                                             GoTo RollBack
@@ -561,6 +565,7 @@ Namespace OM_BRS
 
                                         StrHdrXML = StrHdrXML & "<Ledger>" & objthedll.FnXMLInAttrFrmt(dsxml) & "</Ledger>"
                                         StrOppXML = StrOppXML & "<Ledger>" & objthedll.FnXMLInAttrFrmt(dsOppxml) & "</Ledger>"
+                                        dblOBChrg = 0
                                     End If
 
                                     ' All customer-side ledgers come first, then all opposite-side
