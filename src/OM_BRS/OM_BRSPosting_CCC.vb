@@ -362,6 +362,15 @@ Namespace OM_BRS
                             StrXMLPost = ""
                             StrFASPost = ""
                             Dim strDOppLdgr As String = ""
+                            ' GoTo RollBack skips the resets at the end of the account row. They are
+                            ' done here, so this cheque starts with empty ledger and voucher sets
+                            ' and with no pre-close or appropriation left from a failed one.
+                            Call ProcClearDS(dsxml)
+                            Call ProcClearDS(dsOppxml)
+                            Call ProcClearDS(dsfas)
+                            dblPreClose = 0
+                            blnPreClose = False
+                            strODAmtXML = ""
                             ' Every account row of the whole batch is visited. Only rows whose
                             ' BRDID equals the cheque's BRDID get customer and opposite ledgers.
                             For j = 0 To dsnew.Tables(0).Rows.Count - 1
