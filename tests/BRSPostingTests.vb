@@ -184,6 +184,23 @@ Public Class BRSPostingTests
         Assert.Equal("0", TestDb.Scalar("SELECT COUNT(*) FROM BRS_tBillsReceivDet WHERE InstrStat = 'Posted' AND BRDID <> '3'"))
     End Sub
 
+    ' Cheque 1 comes first and its account S100 appropriates nothing (realised 0, after a charge
+    ' of 50 that applies to S100 alone): it is listed in P037, and cheque 2 still posts its full
+    ' 2000 and 1000, with no charge or appropriation left over from cheque 1.
+    <Theory, MemberData(NameOf(Screens))>
+    Public Sub SetToDB_E_FailingFirstChequeLeavesNothingToLaterCheques(ByVal strName As String)
+        TestDb.Exec("UPDATE BRS_tInstrAcctLink SET AcctRealzAmt = '0' WHERE BRDID = '1';" &
+                    "INSERT INTO SAM_tChrgApplc (MnuID, OprtnID, SetlmntOptnID, PrdID, AcctID, PrdChrgID) VALUES ('BRSMPost','BRCR','BCHK','SB1','S100','FEE');" &
+                    "INSERT INTO SAM_tPrdChrg (PrdID, PrdChrgID, OptnTypeID, OptnType, GLHeadID, CalcType, ChrgRate) VALUES ('SB1','FEE','15','Fee','GL-FEE','F',50)")
+        Dim StrRet() As String = Post(strName, "1,2")
+        Assert.Equal("P020,P023,P037", TestDb.Codes(StrRet(1)))
+        Assert.Contains("CHQ1", StrRet(1))
+        Assert.Equal("1=R,2=Posted", TestDb.Scalar("SELECT group_concat(BRDID || '=' || InstrStat) FROM BRS_tBillsReceivDet WHERE BRDID IN ('1','2')"))
+        Assert.Equal("S101:2000,S102:1000", TestDb.Scalar("SELECT group_concat(a) FROM (SELECT h.AcctID || ':' || SUM(d.Amount) AS a FROM SAM_tLdgrHdr h JOIN SAM_tLdgrDet d USING (PostRef, LdgrSlNo) WHERE h.AcctID LIKE 'S%' GROUP BY h.AcctID ORDER BY a)"))
+        Assert.Equal("0", TestDb.Scalar("SELECT COUNT(*) FROM SAM_tLdgrAppr WHERE AcctID = 'S100'"))
+        Assert.Equal("0", TestDb.Scalar("SELECT SUM(DrAmt) - SUM(CrAmt) FROM FAS_tTxnDetails"))
+    End Sub
+
     ' The ledger of the last cheque is refused (empty GL head): the whole batch is rolled back,
     ' nothing is posted, the answer is 0 and the cheque is listed.
     <Theory, MemberData(NameOf(Screens))>

@@ -283,6 +283,16 @@ Partial Public Class OM_BRSPosting
                         StrXMLPost = ""
                         StrFASPost = ""
                         accdet = ""
+                        ' A builder that failed for the previous instrument left its account
+                        ' loop before the resets at the end of the row. They are done here, so
+                        ' this instrument starts with empty ledger and voucher sets and with no
+                        ' pre-close or appropriation left over.
+                        ProcClearDS(dsxml)
+                        ProcClearDS(dsOppxml)
+                        ProcClearDS(dsfas)
+                        dblPreClose = 0
+                        blnPreClose = False
+                        strODAmt = ""
 
                         For j = 0 To dsnew.Tables(0).Rows.Count - 1
                             strBRID_BRS_tInstrAcctLink = dsnew.Tables(0).Rows(j).Item("BRID_BRS_tInstrAcctLink")

@@ -302,6 +302,16 @@ Partial Public Class OM_BRSPosting_BRS
                         StrFASPost = ""
 
                         strRowXML = ""
+                        ' A builder that failed for the previous instrument left its j loop
+                        ' before the resets at the end of the link row. They are done here, so
+                        ' this instrument starts with empty ledger and voucher sets and with no
+                        ' overdue entry or appropriation left over.
+                        ProcClearDS(dsxml)
+                        ProcClearDS(dsOppxml)
+                        ProcClearDS(dsfas)
+                        dblPreClose = 0
+                        blnOvdFlg = False
+                        strValStr = ""
 
                         ' Every Exit For below leaves only this j loop. A failing instrument is
                         ' abandoned at that point and the outer loop moves on to the next
