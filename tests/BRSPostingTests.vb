@@ -201,6 +201,20 @@ Public Class BRSPostingTests
         Assert.Equal("0", TestDb.Scalar("SELECT SUM(DrAmt) - SUM(CrAmt) FROM FAS_tTxnDetails"))
     End Sub
 
+    ' One screen object posts three times: cheque 1, cheque 4 (which cannot form its ledger), then
+    ' cheque 2. Each call answers for its own cheques: the second 0, the third -1 with the screen
+    ' cleared.
+    <Theory, MemberData(NameOf(Screens))>
+    Public Sub SetToDB_E_EachPostOnOneScreenAnswersForItsOwnCheques(ByVal strName As String)
+        Dim objScreen As Object = Screen(strName)
+        Dim StrRet() As String = Nothing
+        For Each strPicked As String In {"1", "4", "2"}
+            StrRet = objScreen.FnSetToDB(Req("E", "BRSPOOL", strPicked, LoadGrid(strName, strPicked)), False)
+            Assert.Equal(If(strPicked = "4", "0", "-1"), StrRet(0))
+        Next
+        Assert.Equal("", Col(StrRet(1), "BRS_tBillsReceivDet", "BRSAcctID"))
+    End Sub
+
     ' The ledger of the last cheque is refused (empty GL head): the whole batch is rolled back,
     ' nothing is posted, the answer is 0 and the cheque is listed.
     <Theory, MemberData(NameOf(Screens))>

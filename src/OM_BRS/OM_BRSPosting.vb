@@ -55,8 +55,8 @@ Partial Public Class OM_BRSPosting
     Dim strBusnDt, strInputDate, strTxnPrdID, strTxnAcctID, strPrdType, InstrNo, strTxnBrID, strTxnID, strInsGrpID As String
     Dim StrRtnILP(4) As String
     ''' <summary>
-    ''' Comma-separated numbers of failed instruments for the P037 message. It is not cleared when
-    ''' FnSetToDB starts.
+    ''' Comma-separated numbers of failed instruments for the P037 message. FnSetToDB clears it
+    ''' when it starts.
     ''' </summary>
     Private StrInstrNo As String = ""
     Dim IntHdrCnt As Long
@@ -190,6 +190,10 @@ Partial Public Class OM_BRSPosting
 
             strconn = objBConfg.GetCnStr
             objDATxn.FuncCreateConnection(strunqid, strconn)
+            ' The insert result and the failed list of an earlier call on this object are not
+            ' this call's.
+            ReDim StrRtnILP(4)
+            StrInstrNo = ""
 
             ' Only mode E posts; any other mode goes straight to the message handling after this
             ' block.

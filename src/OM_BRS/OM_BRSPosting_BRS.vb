@@ -58,9 +58,9 @@ Partial Public Class OM_BRSPosting_BRS
     Private strTxnBrID As String
     Private strTxnID, strInsGrpID As String
     ''' <summary>
-    ''' StrRtnILP starts as an array of Nothing, which the check after the posting loop sends to the
-    ''' rollback branch. Otherwise it keeps the result of the most recent insert, including one from
-    ''' an earlier call on this instance.
+    ''' StrRtnILP starts each FnSetToDB call as an array of Nothing, which the check after the
+    ''' posting loop sends to the rollback branch. Otherwise it keeps the result of the most recent
+    ''' insert of the call.
     ''' </summary>
     Private StrRtnILP(4) As String
     Private StrInstrNo As String = ""
@@ -215,6 +215,10 @@ Partial Public Class OM_BRSPosting_BRS
             'Set connection string
             strconn = objBConfg.GetCnStr
             objDATxn.FuncCreateConnection(strunqid, strconn)
+            ' The insert result and the failed list of an earlier call on this instance are not
+            ' this call's.
+            ReDim StrRtnILP(4)
+            StrInstrNo = ""
 
             ' Only mode "E" posts. Any other mode goes straight to message building with StrLclRet
             ' unchanged.
@@ -557,8 +561,7 @@ LdgrRefused:
 
             ' StrInstrNo lists every failed instrument. When it is empty, the inputs below are
             ' blanked so the screen returns cleared; when it is not, the inputs are kept.
-            ' FnSetToDB never clears this field, so a later call on the same instance still
-            ' carries the earlier list.
+            ' FnSetToDB clears this field when it starts.
             If StrInstrNo <> "" Then
                 StrErrMsg1 = objTdll.FNReadResource("P037", strlang, "MSG")
                 Dim strArrMsg As String = clsXMLMessage.FnAssgnMsgParam(StrInstrNo, StrErrMsg1)

@@ -259,6 +259,10 @@ Namespace OM_BRS
                 ' The connection is keyed by strunqid, built from user, menu and timestamp. Every
                 ' data-layer call and the transaction must use the same key.
                 Call objDATxn.FuncCreateConnection(strunqid, strconn)
+                ' The insert result and the failed list of an earlier call on this instance are
+                ' not this call's.
+                ReDim StrRtnILP(4)
+                StrInstrNo = ""
 
                 Select Case strmode
                     Case "E"
