@@ -113,7 +113,10 @@ Public Class DepositDetailsTests
     <InlineData("BRS_OM.OM_BillsDepDetls_BRS")>
     Public Sub UIEvent_LoadsSelectedBillsAndTheirPendingEntries(ByVal strScreen As String)
         SaveMC()
-        Dim strRet() As String = TestDb.NewScreen(strScreen).FnCallFrmUIEvent(Req("M", strMulti:=Grid("Brdid=B1", "Brdid=B2")), "Multiselect", "onchange", False)
+        ' A second pick on the same screen object reads its own bills, not the first call's.
+        Dim objScr As Object = TestDb.NewScreen(strScreen)
+        objScr.FnCallFrmUIEvent(Req("M", strMulti:=Grid("Brdid=B1", "Brdid=B2")), "Multiselect", "onchange", False)
+        Dim strRet() As String = objScr.FnCallFrmUIEvent(Req("M", strMulti:=Grid("Brdid=B1", "Brdid=B2")), "Multiselect", "onchange", False)
         Assert.Equal("-1", strRet(0))
         Dim dt As DataTable = GridOf(strRet(1))
         ' The pending entry of B1 is appended after the stored bills, which stay as they are.

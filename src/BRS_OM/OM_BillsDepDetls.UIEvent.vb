@@ -83,6 +83,7 @@ Partial Public Class OM_BillsDepDetls
                     DSAvlrb.Tables.Add(tblitmdetd)
                     DSAvlrb.Tables(0).TableName = "ITEMDET"
                     StrRcptNum = objthedll.FnXMLInAttrFrmt(DSAvlrb)
+                    ds = New DataSet
                     ds.Tables.Add(tblHdu)
                     For i = 0 To strdet.Tables(0).Rows.Count - 1
                         For K = 0 To ds.Tables(0).Rows.Count - 1

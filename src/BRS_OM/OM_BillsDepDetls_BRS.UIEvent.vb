@@ -71,6 +71,7 @@ Partial Public Class OM_BillsDepDetls_BRS
                     Ssdata = objthedll.FnXMLInAttrFrmt(dsTmp)
                     ' The third result table supplies the BRDID values that are matched against
                     ' the grid rows below.
+                    ds = New DataSet
                     ds.Tables.Add(datagrid2)
                     For j = 0 To dsobj1.Tables(0).Rows.Count - 1
                         For i = 0 To ds.Tables(0).Rows.Count - 1
