@@ -144,7 +144,7 @@ Partial Public Class OM_BillsDepDetls
                         ' FnBRS_sBillsEntry_Upd.
                         dsobj.Tables.Remove("TBLCONTROLDEF")
                         dsobj.Tables.Remove("BRS_tInstrAcctLink")
-                        StrLclRet = objdal.FnBRS_sBillsEntry_Upd(strunqid, objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg), strMnuID, AllowOverride)
+                        StrLclRet = objdal.FnBRS_sBillsEntry_Upd(strunqid, objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg), GroupID, AllowOverride)
                         If Not StrLclRet(0) = "-1" Then
                             CommitStatue = "0"
                         End If

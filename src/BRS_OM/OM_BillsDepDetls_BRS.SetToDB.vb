@@ -189,7 +189,7 @@ Partial Public Class OM_BillsDepDetls_BRS
                         dsobj.Tables.Remove("TBLCONTROLDEF")
                         dsobj.Tables.Remove("BRS_tInstrAcctLink")
 
-                        StrLclRet = objdal.FnBRS_sBillsEntry_Upd(strunqid, objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg), strMnuID, AllowOverride)
+                        StrLclRet = objdal.FnBRS_sBillsEntry_Upd(strunqid, objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg), grpID, AllowOverride)
                         If StrLclRet(0) <> "-1" Then AuthDel = "0"
 
                     Else
