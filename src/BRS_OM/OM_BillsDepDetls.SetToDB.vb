@@ -256,15 +256,16 @@ Partial Public Class OM_BillsDepDetls
                     End If
 
                     ' One failed row rolls back the saves and queue entries of every row in the
-                    ' batch.
+                    ' batch, and the save answers "0" without P006.
                     If CommitStatue = "-1" Then
                         objDATxn.FuncCommitTransaction(strunqid)
                         TxnFlag = False
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", "en-US", "MSG"), "")
                     Else
                         objDATxn.FuncRollbackTransaction(strunqid)
                         TxnFlag = False
+                        StrLclRet(0) = "0"
                     End If
-                    StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006", "en-US", "MSG"), "")
                     StrLclRet(1) = StrErrMsg
                 ' Approve mode. Pending entries are approved, the bills entry is updated, and the
                 ' queue entries are deleted, all in one transaction.

@@ -312,17 +312,19 @@ Partial Public Class OM_BillsDepDetls_BRS
                     End If
 
                     ' AuthDel stays "-1" only if every update and queue call in this mode returned
-                    ' "-1". A single other result rolls back the whole batch.
+                    ' "-1". A single other result rolls back the whole batch, and the save answers
+                    ' "0" without P006.
                     If AuthDel = "-1" Then
                         objDATxn.FuncCommitTransaction(strunqid)
                         TxnFlag = False
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006"))
                     Else
                         'Procedure to rollback whole database related transaction here
                         objDATxn.FuncRollbackTransaction(strunqid)
                         TxnFlag = False
+                        StrLclRet(0) = "0"
                     End If
 
-                    StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P006", "PROCESS", objthedll.FNReadResource("P006"))
 
                     StrLclRet(1) = StrErrMsg
 
