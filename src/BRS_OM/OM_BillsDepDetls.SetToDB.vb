@@ -379,8 +379,9 @@ Partial Public Class OM_BillsDepDetls
                             strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + TmpDS3.Tables(0).Rows(tCnt).Item("BRDID")
                             StrDispFldName = TmpDS3.Tables(0).Rows(tCnt).Item("InstrNo") + "|" + TmpDS3.Tables(0).Rows(tCnt).Item("InstrDepDt") + "|" + TmpDS3.Tables(0).Rows(tCnt).Item("InstrAmt") + "|" + TmpDS3.Tables(0).Rows(tCnt).Item("InstrDepDt")
                             InstrNoArr = objuna.FnDeleteUnAuth(strunqid, strMnuID, strScrMVal, StrOprBrId)
+                            If InstrNoArr(0) <> "-1" Then StrLclRet(0) = "0"
                         Next
-                        ' Commit requires both the bills update and the queue delete to report
+                        ' Commit requires the bills update and every queue delete to report
                         ' "-1". Multiselect is cleared only on commit, so the selection survives a
                         ' rollback.
                         If StrLclRet(0) = "-1" And InstrNoArr(0) = "-1" Then

@@ -426,9 +426,8 @@ Partial Public Class OM_BillsDepDetls_BRS
 
                         ds2 = objthedll.FnXMLToDS(strXml)
 
-                        ' Each row is approved and then removed from the unauthorized queue.
-                        ' DelFromUnAuth is overwritten on every pass, so only the last row's
-                        ' delete result reaches the commit test.
+                        ' Each row is approved and then removed from the unauthorized queue. A
+                        ' failed delete of any row sets StrLclRet to "0", so nothing is committed.
                         For RecArr = 0 To ds2.Tables(0).Rows.Count - 1
                             strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + ds2.Tables(0).Rows(RecArr)("BRDID")
 
@@ -442,6 +441,7 @@ Partial Public Class OM_BillsDepDetls_BRS
 
 
                             DelFromUnAuth = objuna.FnDeleteUnAuth(strunqid, strMnuID, strScrMVal, StrOprBrId)
+                            If DelFromUnAuth(0) <> "-1" Then StrLclRet(0) = "0"
 
                         Next
 
