@@ -281,6 +281,25 @@ Public Class BillsStatusTests
         Assert.Equal("P", Scalar("SELECT Status FROM SAM_tUnAuth"))
     End Sub
 
+    ''' <summary>
+    ''' A checker's approve or reject of bills 11 and 12 where one of them cannot take it (11 is the
+    ''' checker's own save; then 12 is no longer pending) applies to neither.
+    ''' </summary>
+    <Fact>
+    Public Sub PayStatCheckerActionWithABillItCannotTake_AppliesToNone()
+        Dim strBoth As String = PayDetail(Grid(PayBill("11", "200001"), PayBill("12", "200002")))
+        SetToDB(Pay, "MC", PaySave(), "CHECKER")
+        SetToDB(Pay, "MC", PayDetail(Grid(PayBill("12", "200002"))))
+        Dim r As String() = SetToDB(Pay, "A", strBoth, "CHECKER")
+        Assert.Equal("0", r(0))
+        Assert.Contains("P014", TestDb.Codes(r(1)))
+        Assert.Equal("11|N,12|N", Scalar("SELECT BRDID, ColltApprove FROM BRS_tBillsPayableDet ORDER BY BRDID"))
+        Assert.Equal("P003", TestDb.Codes(SetToDB(Pay, "A", PayDetail(Grid(PayBill("12", "200002"))), "CHECKER")(1)))
+        Assert.Equal("0", SetToDB(Pay, "R", strBoth, "MAKER")(0))
+        Assert.Equal("11|N|,12|Y|N", Scalar("SELECT BRDID, ColltApprove, IFNULL(ColltReject, '') FROM BRS_tBillsPayableDet ORDER BY BRDID"))
+        Assert.Equal("11|P", Scalar("SELECT KeyVal, Status FROM SAM_tUnAuth"))
+    End Sub
+
     <Fact>
     Public Sub SameUserApproving_RecStatApprovesNothing()
         SetToDB(Rec, "MC", RecSave())

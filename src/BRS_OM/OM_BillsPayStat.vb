@@ -496,6 +496,7 @@ End Function
                             StrLclRet(0) = "0"
                             StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, strMsgID, "PROCESS", objthedll.FNReadResource(strMsgID, "en-US", "MSG") & ":" & strScrMVal, "")
                         End If
+                        If StrApprvRet(0) <> "1" Then Exit For
                     Next
 
                     If StrApprvRet(0) = "1" Then  '@ When both the Maker and Checker are  different and Pending Records exist for the combination of strUnqid and MnuId in Unauthorised Database
@@ -579,6 +580,7 @@ End Function
                         strScrMVal = ds1.Tables(0).Rows(i).Item("BRDID")
 
                         StrLclRet = objuna.FnReject(strunqid, strMnuID, strScrMVal, StrOprBrId)
+                        If StrLclRet(0) <> "-1" Then strstatus = "0"
 
                     Next
 
@@ -613,6 +615,7 @@ End Function
 
                     objdal.ScrXmlSchema = _ScrXmlSchema
                     StrLclRet = objdal.FnBRS_sBillsEntry_Upd(strunqid, strxml, strgroupid, AllowOverride)
+                    If strstatus <> "-1" Then StrLclRet(0) = "0"
                     If StrLclRet(0) = "-1" Then
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P004", "PROCESS", objthedll.FNReadResource("P004", "en-US", "MSG"), "")
                         StrLclRet(1) = StrErrMsg
