@@ -544,6 +544,7 @@ End Function
                         For rr As Integer = 0 To DsTemp1.Tables(0).Rows.Count - 1
                             strScrMVal = DsTemp1.Tables(0).Rows(rr).Item("BRDID")
                             StrDelRet = objuna.FnDeleteUnAuth(strunqid, strMnuID, strScrMVal, StrOprBrId)
+                            If StrDelRet(0) <> "-1" Then StrLclRet(0) = "0"
                         Next
                         If StrLclRet(0) = "-1" And StrDelRet(0) = "-1" Then
 
