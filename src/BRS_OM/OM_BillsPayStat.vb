@@ -452,11 +452,12 @@ End Function
                     If strstatus = "-1" Then
                         objDATxn.FuncCommitTransaction(strunqid)
                         TxnFlag = False
+                        StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", "en-US", "MSG"), "")
                     Else
                         objDATxn.FuncRollbackTransaction(strunqid)
                         TxnFlag = False
+                        StrLclRet(0) = "0"
                     End If
-                    StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P001", "PROCESS", objthedll.FNReadResource("P001", "en-US", "MSG"), "")
                     StrLclRet(1) = StrErrMsg
 
                 Case "A" ' Approve Starts here
