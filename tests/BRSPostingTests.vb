@@ -201,6 +201,18 @@ Public Class BRSPostingTests
         Assert.Equal("0", TestDb.Scalar("SELECT SUM(DrAmt) - SUM(CrAmt) FROM FAS_tTxnDetails"))
     End Sub
 
+    ' Account S100 has dues 1000 and 9000 and a charge of 50, but no overdue (option 15) row to
+    ' take it: cheque 1 posts its full 5000 into both dues, each with its voucher, all balanced.
+    <Theory, MemberData(NameOf(Screens))>
+    Public Sub SetToDB_E_ChargeWithNoOverdueRowPostsTheFullAmountBalanced(ByVal strName As String)
+        TestDb.Exec("INSERT INTO LON_tAcctDues VALUES ('001','SB1','S100',1,'1','Principal','GL-SB1','Savings','C',1000),('001','SB1','S100',2,'2','Interest','GL-INT','Interest','C',9000);" &
+                    "INSERT INTO SAM_tChrgApplc (MnuID, OprtnID, SetlmntOptnID, PrdID, AcctID, PrdChrgID) VALUES ('BRSMPost','BRCR','BCHK','SB1','S100','FEE');" &
+                    "INSERT INTO SAM_tPrdChrg (PrdID, PrdChrgID, OptnTypeID, OptnType, GLHeadID, CalcType, ChrgRate) VALUES ('SB1','FEE','15','Fee','GL-FEE','F',50)")
+        Assert.Equal("-1", Post(strName, "1")(0))
+        Assert.Equal("GL-INT:4000,GL-SB1:1000", TestDb.Scalar("SELECT group_concat(g) FROM (SELECT GLHeadID || ':' || CrAmt AS g FROM FAS_tTxnDetails WHERE AcctID = 'S100' ORDER BY g)"))
+        Assert.Equal("0", TestDb.Scalar("SELECT SUM(DrAmt) - SUM(CrAmt) FROM FAS_tTxnDetails"))
+    End Sub
+
     ' One screen object posts three times: cheque 1, cheque 4 (which cannot form its ledger), then
     ' cheque 2. Each call answers for its own cheques: the second 0, the third -1 with the screen
     ' cleared.

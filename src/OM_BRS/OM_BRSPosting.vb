@@ -338,8 +338,8 @@ Partial Public Class OM_BRSPosting
                                         For precnt = 0 To dsChrgDet.Tables(0).Rows.Count - 1
                                             ' Each charge is computed here and again inside
                                             ' FnAppendAdjChrgs. dblPreClose takes the current
-                                            ' charge's amount until an option '15' row replaces it
-                                            ' below.
+                                            ' charge's amount until the option '15' scan below
+                                            ' replaces it.
                                             dsPrecloseChrg = ObjChrgCal.FnChrgRoutine(strunqid, dsnew.Tables(0).Rows(j).Item("PrdID"), _
                                                 dsChrgDet.Tables(0).Rows(precnt).Item("PrdChrgID"), _
                                                 dsChrgDet.Tables(0).Rows(precnt).Item("Amt"), _
@@ -379,6 +379,9 @@ Partial Public Class OM_BRSPosting
                                             End If
                                         End If
                                     Next
+                                    ' With no such row no pre-close row is posted, so no charge is
+                                    ' held back from the realised amount or its vouchers.
+                                    If blnPreClose = False Then dblPreClose = 0
                                     ' Clearing here does not make dtr unreadable, because
                                     ' ProcClearDS removes the tables before clearing.
                                     ProcClearDS(dsAcctPrecXml)

@@ -375,7 +375,7 @@ Partial Public Class OM_BRSPosting_BRS
                                     ' positive OverDueAmt turns on the overdue entry. dblPreClose
                                     ' takes that OverDueAmt, and dtrAcctDetail keeps the row for
                                     ' FnFormPreCloseChrgDet. If no such row is found, dblPreClose
-                                    ' keeps the last charge amount from the loop above.
+                                    ' is 0: no overdue row is posted, so no charge is held back.
                                     For intloop = 0 To dsChrgAppr.Tables(0).Rows.Count - 1
                                         If dsChrgAppr.Tables(0).Rows(intloop).Item("OptnTypeID") = "15" Then
                                             dtrAcctDetail = dsChrgAppr.Tables(0).Rows(intloop)
@@ -386,6 +386,7 @@ Partial Public Class OM_BRSPosting_BRS
                                             End If
                                         End If
                                     Next
+                                    If blnOvdFlg = False Then dblPreClose = 0
                                     ' dtrAcctDetail stays readable after this call because
                                     ' ProcClearDS detaches tables before clearing rows.
                                     ProcClearDS(dsChrgAppr)

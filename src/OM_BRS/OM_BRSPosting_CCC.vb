@@ -417,9 +417,9 @@ Namespace OM_BRS
                                                 ' matching appropriation row. Example: AcctRealzAmt
                                                 ' 10000 and ChrgAmt 150 request the split of 9850.
                                                 dsChrgAmt = ObjChrgCal.FnChrgRoutine(strunqid, dsnew.Tables(0).Rows(j).Item("PrdID"), dsChrg.Tables(0).Rows(g).Item("PrdChrgID"), dsChrg.Tables(0).Rows(g).Item("Amt"), dsChrg.Tables(0).Rows(g).Item("Yrs"), dsChrg.Tables(0).Rows(g).Item("Mnths"), dsChrg.Tables(0).Rows(g).Item("Days"), dsChrg.Tables(0).Rows(g).Item("CalcDays"))
-                                                ' After this loop dblPreClose holds the last charge
-                                                ' amount, unless the OverDueAmt scan below replaces
-                                                ' it. FnFormDetailLdgr subtracts it from the
+                                                ' dblPreClose holds this charge here; the OverDueAmt
+                                                ' scan below replaces it with the pre-close amount,
+                                                ' or 0. FnFormDetailLdgr subtracts it from the
                                                 ' realised amount, and FnGetFASXml tests it.
                                                 dblPreClose = dsChrgAmt.Tables(0).Rows(0)("ChrgAmt")
                                                 strODAmtXML = objdal.FnGetODAmt(strunqid, dsnew.Tables(0).Rows(j).Item("AcctID"), dsnew.Tables(0).Rows(j).Item("PrdID"), dsnew.Tables(0).Rows(j).Item("BRID_BRS_tInstrAcctLink"), (dblAcctRealzAmt - dblPreClose), dsnew.Tables(0).Rows(j).Item("OprtnId"), strBusnDt, ds.Tables(0).Rows(i).Item("InstrStatDt"), dsnew.Tables(0).Rows(j).Item("OprType"))
@@ -447,6 +447,9 @@ Namespace OM_BRS
                                                 End If
                                             End If
                                         Next
+                                        ' With no such row no pre-close row is posted, so no
+                                        ' charge is held back from the realised amount.
+                                        If blnPreClose = False Then dblPreClose = 0
                                         Call ProcClearDS(dsFasBuf)
                                     End If
                                     ' This must run before the pre-close row is added.
