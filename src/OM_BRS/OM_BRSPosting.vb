@@ -364,27 +364,27 @@ Partial Public Class OM_BRSPosting
                                         dsAcctPrecXml.DataSetName = "Apprptn"
                                         dsAcctPrecXml.Tables(0).TableName = "ApprRec"
                                         strODAmt = objthedll.FnXMLInAttrFrmt(dsAcctPrecXml)
-                                    End If
-                                    For intRow = 0 To dsAcctPrecXml.Tables(0).Rows.Count - 1
-                                        ' The first row with option type '15' and a positive
-                                        ' OverDueAmt turns on the pre-close posting. Its
-                                        ' OverDueAmt becomes dblPreClose, and the row is kept in
-                                        ' dtr for FnFormPreCloseChrgDet.
-                                        If dsAcctPrecXml.Tables(0).Rows(intRow).Item("OptnTypeID") = "15" Then
-                                            dtr = dsAcctPrecXml.Tables(0).Rows(intRow)
-                                            dblPreClose = dtr.Item("OverDueAmt")
-                                            If dblPreClose > 0 Then
-                                                blnPreClose = True
-                                                Exit For
+                                        For intRow = 0 To dsAcctPrecXml.Tables(0).Rows.Count - 1
+                                            ' The first row with option type '15' and a positive
+                                            ' OverDueAmt turns on the pre-close posting. Its
+                                            ' OverDueAmt becomes dblPreClose, and the row is kept in
+                                            ' dtr for FnFormPreCloseChrgDet.
+                                            If dsAcctPrecXml.Tables(0).Rows(intRow).Item("OptnTypeID") = "15" Then
+                                                dtr = dsAcctPrecXml.Tables(0).Rows(intRow)
+                                                dblPreClose = dtr.Item("OverDueAmt")
+                                                If dblPreClose > 0 Then
+                                                    blnPreClose = True
+                                                    Exit For
+                                                End If
                                             End If
-                                        End If
-                                    Next
-                                    ' With no such row no pre-close row is posted, so no charge is
-                                    ' held back from the realised amount or its vouchers.
-                                    If blnPreClose = False Then dblPreClose = 0
-                                    ' Clearing here does not make dtr unreadable, because
-                                    ' ProcClearDS removes the tables before clearing.
-                                    ProcClearDS(dsAcctPrecXml)
+                                        Next
+                                        ' With no such row no pre-close row is posted, so no charge is
+                                        ' held back from the realised amount or its vouchers.
+                                        If blnPreClose = False Then dblPreClose = 0
+                                        ' Clearing here does not make dtr unreadable, because
+                                        ' ProcClearDS removes the tables before clearing.
+                                        ProcClearDS(dsAcctPrecXml)
+                                    End If
                                 End If
 
                                 ' The pre-close row has to be appended after the appropriation

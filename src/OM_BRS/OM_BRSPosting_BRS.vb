@@ -369,27 +369,27 @@ Partial Public Class OM_BRSPosting_BRS
                                         dsChrgAppr.DataSetName = "Apprptn"
                                         dsChrgAppr.Tables(0).TableName = "ApprRec"
                                         strValStr = objthedll.FnXMLInAttrFrmt(dsChrgAppr)
-                                    End If
 
-                                    ' The first appropriation row with OptnTypeID "15" and a
-                                    ' positive OverDueAmt turns on the overdue entry. dblPreClose
-                                    ' takes that OverDueAmt, and dtrAcctDetail keeps the row for
-                                    ' FnFormPreCloseChrgDet. If no such row is found, dblPreClose
-                                    ' is 0: no overdue row is posted, so no charge is held back.
-                                    For intloop = 0 To dsChrgAppr.Tables(0).Rows.Count - 1
-                                        If dsChrgAppr.Tables(0).Rows(intloop).Item("OptnTypeID") = "15" Then
-                                            dtrAcctDetail = dsChrgAppr.Tables(0).Rows(intloop)
-                                            dblPreClose = CType(dtrAcctDetail("OverDueAmt"), Double)
-                                            If dblPreClose > 0 Then
-                                                blnOvdFlg = True
-                                                Exit For
+                                        ' The first appropriation row with OptnTypeID "15" and a
+                                        ' positive OverDueAmt turns on the overdue entry. dblPreClose
+                                        ' takes that OverDueAmt, and dtrAcctDetail keeps the row for
+                                        ' FnFormPreCloseChrgDet. If no such row is found, dblPreClose
+                                        ' is 0: no overdue row is posted, so no charge is held back.
+                                        For intloop = 0 To dsChrgAppr.Tables(0).Rows.Count - 1
+                                            If dsChrgAppr.Tables(0).Rows(intloop).Item("OptnTypeID") = "15" Then
+                                                dtrAcctDetail = dsChrgAppr.Tables(0).Rows(intloop)
+                                                dblPreClose = CType(dtrAcctDetail("OverDueAmt"), Double)
+                                                If dblPreClose > 0 Then
+                                                    blnOvdFlg = True
+                                                    Exit For
+                                                End If
                                             End If
-                                        End If
-                                    Next
-                                    If blnOvdFlg = False Then dblPreClose = 0
-                                    ' dtrAcctDetail stays readable after this call because
-                                    ' ProcClearDS detaches tables before clearing rows.
-                                    ProcClearDS(dsChrgAppr)
+                                        Next
+                                        If blnOvdFlg = False Then dblPreClose = 0
+                                        ' dtrAcctDetail stays readable after this call because
+                                        ' ProcClearDS detaches tables before clearing rows.
+                                        ProcClearDS(dsChrgAppr)
+                                    End If
                                 End If
 
                                 ' FnFormDetailLdgr copies SetlmntID and SetlmntOptnName into

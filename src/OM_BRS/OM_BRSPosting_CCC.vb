@@ -432,25 +432,25 @@ Namespace OM_BRS
                                             dsFasBuf.DataSetName = "Apprptn"
                                             dsFasBuf.Tables(0).TableName = "ApprRec"
                                             strODAmtXML = objthedll.FnXMLInAttrFrmt(dsFasBuf)
-                                        End If
-                                        ' The first appropriation row with OptnTypeID "15" and a
-                                        ' positive OverDueAmt switches on the pre-close entry.
-                                        ' That row is kept in drPreClose, and its OverDueAmt
-                                        ' becomes dblPreClose.
-                                        For drCnt = 0 To dsFasBuf.Tables(0).Rows.Count - 1
-                                            If dsFasBuf.Tables(0).Rows(drCnt).Item("OptnTypeID") = "15" Then
-                                                drPreClose = dsFasBuf.Tables(0).Rows(drCnt)
-                                                dblPreClose = drPreClose.Item("OverDueAmt")
-                                                If dblPreClose > 0.0 Then
-                                                    blnPreClose = True
-                                                    Exit For
+                                            ' The first appropriation row with OptnTypeID "15" and a
+                                            ' positive OverDueAmt switches on the pre-close entry.
+                                            ' That row is kept in drPreClose, and its OverDueAmt
+                                            ' becomes dblPreClose.
+                                            For drCnt = 0 To dsFasBuf.Tables(0).Rows.Count - 1
+                                                If dsFasBuf.Tables(0).Rows(drCnt).Item("OptnTypeID") = "15" Then
+                                                    drPreClose = dsFasBuf.Tables(0).Rows(drCnt)
+                                                    dblPreClose = drPreClose.Item("OverDueAmt")
+                                                    If dblPreClose > 0.0 Then
+                                                        blnPreClose = True
+                                                        Exit For
+                                                    End If
                                                 End If
-                                            End If
-                                        Next
-                                        ' With no such row no pre-close row is posted, so no
-                                        ' charge is held back from the realised amount.
-                                        If blnPreClose = False Then dblPreClose = 0
-                                        Call ProcClearDS(dsFasBuf)
+                                            Next
+                                            ' With no such row no pre-close row is posted, so no
+                                            ' charge is held back from the realised amount.
+                                            If blnPreClose = False Then dblPreClose = 0
+                                            Call ProcClearDS(dsFasBuf)
+                                        End If
                                     End If
                                     ' This must run before the pre-close row is added.
                                     ' FnFormPreCloseChrgDet appends after the last detail row, and
