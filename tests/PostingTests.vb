@@ -87,6 +87,19 @@ Public Class PostingTests
         Assert.Equal("1:CHQ1:1,2:CHQ2:2,3:CHQ2:2", TestDb.Scalar("SELECT group_concat(c) FROM (SELECT PostRef || ':' || group_concat(DISTINCT TxnChqNo) || ':' || MAX(BRDID) AS c FROM SAM_tLdgrDet GROUP BY PostRef ORDER BY PostRef)"))
     End Sub
 
+    ' CHQ1 is a repayment of 3000 on L100, whose product takes two charges (100, then 50): both
+    ' land on the charge row of the appropriation, not only the last one.
+    <Theory>
+    <InlineData("BRS_OM.OM_BillsDepDetls")>
+    <InlineData("BRS_OM.OM_BillsDepDetls_BRS")>
+    Public Sub DepDetls_EveryChargeOfTheAccountApplied(ByVal strScreen As String)
+        TestDb.Exec("INSERT INTO BRS_tInstrAcctLink (BrID, BRDID, AcctID, PrdID, PrdType, OprtnId, OprType) VALUES ('001','1','L100','LN1','LON','BRCR','Repayment');" &
+                    "INSERT INTO BRS_tBillsReceivDet (BRDID, BrID, InstrNo, InstrStat) VALUES ('1','001','CHQ1','R')")
+        Dim StrRet() As String = Post(TestDb.NewScreen(strScreen), Instr("1", "CHQ1", "0", Nothing), Attrs("GrdActDet_GrdXml", DepAcct("1", "L100", "3000", False).Replace("SB1", "LN1")))
+        Assert.Equal("-1", StrRet(0))
+        Assert.Equal("150", TestDb.Scalar("SELECT OptnAmt FROM SAM_tLdgrAppr WHERE OptnTypeID = '15'"))
+    End Sub
+
     ' CHQ1 is realised into a product with no GL head, so its posting is refused; CHQ2 would
     ' post. Nothing is committed and CHQ1 is named.
     <Theory>

@@ -232,10 +232,11 @@ Namespace BRS_OM
                                     For intcnt = 0 To dsChrg.Tables(0).Rows.Count - 1
                                         dsChrgCalc = ObjChrgCal.FnChrgRoutine(strunqid, dsnew.Tables(0).Rows(j).Item("PrdID"), dsChrg.Tables(0).Rows(intcnt).Item("PrdChrgID"), dsChrg.Tables(0).Rows(intcnt).Item("Amt"), dsChrg.Tables(0).Rows(intcnt).Item("Yrs"), dsChrg.Tables(0).Rows(intcnt).Item("Mnths"), dsChrg.Tables(0).Rows(intcnt).Item("Days"), dsChrg.Tables(0).Rows(intcnt).Item("CalcDays"))
                                         dblPreClose = dsChrgCalc.Tables(0).Rows(0).Item("ChrgAmt")
-                                        ' The overdue amount is requested on the realisable amount
-                                        ' net of this charge, e.g. 10000 realisable and a 250
-                                        ' charge gives 9750.
-                                        dsChrgAmt = objdal1.FnGetODAmt(strunqid, dsnew.Tables(0).Rows(j).Item("AcctID"), dsnew.Tables(0).Rows(j).Item("PrdID"), dsnew.Tables(0).Rows(j).Item("BRID_BRS_tInstrAcctLink"), (dblAcctRealzAmt - dblPreClose), dsnew.Tables(0).Rows(j).Item("OprtnId"), strBusnDt, ds.Tables(0).Rows(i).Item("InstrStatDt"), dsnew.Tables(0).Rows(j).Item("OprType"))
+                                        ' The overdue amount is requested once, on the realisable
+                                        ' amount net of the first charge, e.g. 10000 realisable and
+                                        ' a 250 charge gives 9750; dsChrgAmt is passed ByRef and
+                                        ' each charge is added to the appropriation built so far.
+                                        If intcnt = 0 Then dsChrgAmt = objdal1.FnGetODAmt(strunqid, dsnew.Tables(0).Rows(j).Item("AcctID"), dsnew.Tables(0).Rows(j).Item("PrdID"), dsnew.Tables(0).Rows(j).Item("BRID_BRS_tInstrAcctLink"), (dblAcctRealzAmt - dblPreClose), dsnew.Tables(0).Rows(j).Item("OprtnId"), strBusnDt, ds.Tables(0).Rows(i).Item("InstrStatDt"), dsnew.Tables(0).Rows(j).Item("OprType"))
                                         dsAdjApr = FnAppendAdjChrgs(strunqid, dsChrg, intcnt, dsnew.Tables(0).Rows(j).Item("PrdID"), dsChrgAmt)
                                         ProcClearDS(dsChrgCalc)
                                     Next
@@ -474,8 +475,8 @@ LdgrRefused:
         End Function
 
         ''' <summary>
-        ''' Merges a recalculated charge into the appropriation rows of StrApprXML and returns them.
-        ''' StrApprXML is only read, and any exception is swallowed so that Nothing is returned.
+        ''' Merges a recalculated charge into the appropriation rows of StrApprXML, writes them back
+        ''' to StrApprXML and returns them. Any exception is swallowed so that Nothing is returned.
         ''' </summary>
         Private Function FnAppendAdjChrgs(ByVal StrUnqID As String, ByVal DsChrg As DataSet, ByVal intChrg As Integer, ByVal StrPrdID As String, ByRef StrApprXML As String) As DataSet
             Try
@@ -511,6 +512,7 @@ LdgrRefused:
                         End If
                     End If
                 Next
+                StrApprXML = objthedll.FnXMLInAttrFrmt(dsAppr)
                 Return dsAppr
             Catch ex As Exception
             End Try

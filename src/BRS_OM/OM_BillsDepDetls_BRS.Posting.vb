@@ -164,10 +164,10 @@ Namespace BRS_OM
                                     For intChrgRow = 0 To ds4.Tables(0).Rows.Count - 1
                                         dsChrgCalc = ObjChrgCal.FnChrgRoutine(strunqid, CStr(dsnew.Tables(0).Rows(j).Item("PrdID")), CStr(ds4.Tables(0).Rows(intChrgRow).Item("PrdChrgID")), CDbl(ds4.Tables(0).Rows(intChrgRow).Item("Amt")), CInt(ds4.Tables(0).Rows(intChrgRow).Item("Yrs")), CInt(ds4.Tables(0).Rows(intChrgRow).Item("Mnths")), CInt(ds4.Tables(0).Rows(intChrgRow).Item("Days")), CInt(ds4.Tables(0).Rows(intChrgRow).Item("CalcDays")))
                                         dblPreClose = CDbl(dsChrgCalc.Tables(0).Rows(0).Item("ChrgAmt"))
-                                        ' The amount passed is the realised amount less the
+                                        ' The amount passed is the realised amount less the first
                                         ' charge, e.g. 10000 - 250 = 9750. The XML returned is the
                                         ' account appropriation, reused below.
-                                        strAcctID = objdal1.FnGetODAmt(strunqid, CStr(dsnew.Tables(0).Rows(j).Item("AcctID")), CStr(dsnew.Tables(0).Rows(j).Item("PrdID")), CStr(dsnew.Tables(0).Rows(j).Item("BRID_BRS_tInstrAcctLink")), CStr(dblAcctRealzAmt - dblPreClose), CStr(dsnew.Tables(0).Rows(j).Item("OprtnId")), strBusnDt, CStr(ds.Tables(0).Rows(i).Item("InstrStatDt")), CStr(dsnew.Tables(0).Rows(j).Item("OprType")))
+                                        If intChrgRow = 0 Then strAcctID = objdal1.FnGetODAmt(strunqid, CStr(dsnew.Tables(0).Rows(j).Item("AcctID")), CStr(dsnew.Tables(0).Rows(j).Item("PrdID")), CStr(dsnew.Tables(0).Rows(j).Item("BRID_BRS_tInstrAcctLink")), CStr(dblAcctRealzAmt - dblPreClose), CStr(dsnew.Tables(0).Rows(j).Item("OprtnId")), strBusnDt, CStr(ds.Tables(0).Rows(i).Item("InstrStatDt")), CStr(dsnew.Tables(0).Rows(j).Item("OprType")))
 
                                         ' strAcctID is passed ByRef and parsed again inside, so
                                         ' each charge row adds to the appropriation built so far.
@@ -326,7 +326,7 @@ LdgrRefused:
         ''' <summary>
         ''' The charge is computed again and added to OptnAmt and OverDueAmt of appropriation rows
         ''' of the same OptnTypeID; PendAmt is set to zero. E.g. OptnAmt 500 with a charge of 250
-        ''' gives 750.
+        ''' gives 750. The rows are also written back to StrApprXML.
         ''' </summary>
         Private Function FnAppendAdjChrgs(ByVal StrUnqID As String, ByVal DsChrg As DataSet, ByVal intChrg As Integer, ByVal StrPrdID As String, ByRef StrApprXML As String) As DataSet
             Dim dsFntag As DataSet, DsAppr As DataSet, ds As DataSet, k As Integer, strApprTmp As String, strDVFilter As String, DvChrg As DataView
@@ -351,6 +351,7 @@ LdgrRefused:
                         End If
                     End If
                 Next
+                StrApprXML = objthedll.FnXMLInAttrFrmt(DsAppr)
                 Return DsAppr
             Catch ex As Exception
             End Try
