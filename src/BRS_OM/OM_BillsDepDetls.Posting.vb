@@ -245,21 +245,21 @@ Namespace BRS_OM
                                     dsAdjApr.DataSetName = "Apprptn"
                                     dsAdjApr.Tables(0).TableName = "ApprRec"
                                     dsChrgAmt = objthedll.FnXMLInAttrFrmt(dsAdjApr)
-                                End If
-                                Dim intOPCnt As Integer
-                                ' The first row with OptnTypeID "15" and a positive OverDueAmt
-                                ' becomes chrgRow and switches on the pre-close ledger and FAS
-                                ' entries; its OverDueAmt replaces dblPreClose.
-                                For intOPCnt = 0 To dsAdjApr.Tables(0).Rows.Count - 1
-                                    If dsAdjApr.Tables(0).Rows(intOPCnt).Item("OptnTypeID") = "15" Then
-                                        chrgRow = dsAdjApr.Tables(0).Rows(intOPCnt)
-                                        dblPreClose = chrgRow.Item("OverDueAmt")
-                                        If dblPreClose > 0 Then
-                                            blPreClosChrg = True
-                                            Exit For
+                                    Dim intOPCnt As Integer
+                                    ' The first row with OptnTypeID "15" and a positive OverDueAmt
+                                    ' becomes chrgRow and switches on the pre-close ledger and FAS
+                                    ' entries; its OverDueAmt replaces dblPreClose.
+                                    For intOPCnt = 0 To dsAdjApr.Tables(0).Rows.Count - 1
+                                        If dsAdjApr.Tables(0).Rows(intOPCnt).Item("OptnTypeID") = "15" Then
+                                            chrgRow = dsAdjApr.Tables(0).Rows(intOPCnt)
+                                            dblPreClose = chrgRow.Item("OverDueAmt")
+                                            If dblPreClose > 0 Then
+                                                blPreClosChrg = True
+                                                Exit For
+                                            End If
                                         End If
-                                    End If
-                                Next
+                                    Next
+                                End If
                                 ' chrgRow is still used below. ProcClearDS detaches the table
                                 ' before clearing, so the row keeps its values after this call.
                                 ProcClearDS(dsAdjApr)

@@ -177,19 +177,19 @@ Namespace BRS_OM
                                     ds5.DataSetName = "Apprptn"
                                     ds5.Tables(0).TableName = "ApprRec"
                                     strAcctID = objthedll.FnXMLInAttrFrmt(ds5)
-                                End If
-                                For intApprRow = 0 To ds5.Tables(0).Rows.Count - 1
-                                    ' Only an appropriation row of type "15" with a positive
-                                    ' OverDueAmt triggers pre-close charge entries; DRow keeps
-                                    ' that row for FnFormPreCloseChrgDet.
-                                    If ds5.Tables(0).Rows(intApprRow).Item("OptnTypeID") = "15" Then
-                                        DRow = ds5.Tables(0).Rows(intApprRow)
-                                        dblPreClose = CDbl(DRow("OverDueAmt"))
-                                        If dblPreClose > 0 Then
-                                            blnOverDue = True : Exit For
+                                    For intApprRow = 0 To ds5.Tables(0).Rows.Count - 1
+                                        ' Only an appropriation row of type "15" with a positive
+                                        ' OverDueAmt triggers pre-close charge entries; DRow keeps
+                                        ' that row for FnFormPreCloseChrgDet.
+                                        If ds5.Tables(0).Rows(intApprRow).Item("OptnTypeID") = "15" Then
+                                            DRow = ds5.Tables(0).Rows(intApprRow)
+                                            dblPreClose = CDbl(DRow("OverDueAmt"))
+                                            If dblPreClose > 0 Then
+                                                blnOverDue = True : Exit For
+                                            End If
                                         End If
-                                    End If
-                                Next
+                                    Next
+                                End If
                                 ProcClearDS(ds5)
                             End If
                             If Not FnFormDetailLdgr(dsxml, strAcctID) Then Exit For
