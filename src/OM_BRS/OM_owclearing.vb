@@ -490,6 +490,9 @@ Public Class OM_owclearing
                 Dim dsTMApp As New DataSet
                 Dim dsTMret As New DataSet
                 Dim dsItr As New DataSet
+                ' The marking runs in a transaction under strUniqueID; what is not committed is
+                ' rolled back when Finally closes the connection.
+                objTxn.FuncBeginTransaction(strUniqueID, DAComCon.UdtTransactionLevel.ReadCommitted)
                 TxnFlag = True
                 '-------------return 
                 rdate = CStr(dsOM.Tables("BRS_tOWClrEntrydtl").Rows(0).Item("returndate"))
@@ -524,7 +527,7 @@ Public Class OM_owclearing
                 strscreenxml1 = Replace(strscreenxml1, "&lt;", "<")
                 StrLclRet = objDAL.FnBRS_sRetMark_Upd(strUniqueID, strscreenxml1, strOPRTN1)
                 If StrLclRet(0) = "-1" Then
-                    objTxn.FuncCommitTransaction(strUnqID)
+                    objTxn.FuncCommitTransaction(strUniqueID)
                     TxnFlag = False
                     ' V563 carries the new reference number as its parameter; P001 is the plain
                     ' success message.
