@@ -490,8 +490,8 @@ Public Class OM_owclearing
                 Dim dsTMApp As New DataSet
                 Dim dsTMret As New DataSet
                 Dim dsItr As New DataSet
-                ' The marking runs in a transaction under strUniqueID; what is not committed is
-                ' rolled back when Finally closes the connection.
+                ' The marking and its queueing run in a transaction under strUniqueID; what is not
+                ' committed is rolled back when Finally closes the connection.
                 objTxn.FuncBeginTransaction(strUniqueID, DAComCon.UdtTransactionLevel.ReadCommitted)
                 TxnFlag = True
                 '-------------return 
@@ -526,6 +526,13 @@ Public Class OM_owclearing
                 strscreenxml1 = Replace(strscreenxml, "&gt;", ">")
                 strscreenxml1 = Replace(strscreenxml1, "&lt;", "<")
                 StrLclRet = objDAL.FnBRS_sRetMark_Upd(strUniqueID, strscreenxml1, strOPRTN1)
+                ' Queues the marking for checker approval under strScrMVal, with the escaped
+                ' screen XML as the snapshot, before the commit: a failed queueing fails the update.
+                strInsRet = objUnAuth.FnInsertUnAuth(strUniqueID, strMnuID, strScrMVal, strEvBrID, stritrenum, strUserID, strLogDt, strscreenxml)
+                If Not strInsRet(0) = "-1" Then
+                    strInsFlag = "0"
+                    StrLclRet(0) = "0"
+                End If
                 If StrLclRet(0) = "-1" Then
                     objTxn.FuncCommitTransaction(strUniqueID)
                     TxnFlag = False
@@ -536,12 +543,6 @@ Public Class OM_owclearing
                     StrErrMsg = objXMLMsg.FuncAppendMessage(StrErrMsg, "V563", "Process", strmsgparam1, "")
                     StrLclRet(1) = StrErrMsg
                     StrLclRet(0) = "0"
-                End If
-                ' Queues the marking for checker approval under strScrMVal, with the escaped
-                ' screen XML as the snapshot.
-                strInsRet = objUnAuth.FnInsertUnAuth(strUniqueID, strMnuID, strScrMVal, strEvBrID, stritrenum, strUserID, strLogDt, strscreenxml)
-                If Not strInsRet(0) = "-1" Then
-                    strInsFlag = "0"
                 End If
             End If
             ' The response always carries dsOM, including the trimmed grid and GenNum after an
