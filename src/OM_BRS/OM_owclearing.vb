@@ -323,10 +323,11 @@ Public Class OM_owclearing
                                 TxnFlag = False
                             End If
 
-                            If StrLclRet(0) = "-1" Then
+                            If StrLclRet(0) = "-1" And strRetQ(0) = "-1" Then
                                 strTemp = "P003"
                             Else
                                 strTemp = "E014"
+                                StrLclRet(0) = "0"
                             End If
                         Else
                             ' E001 text is always read in en-US, not in strLang.
