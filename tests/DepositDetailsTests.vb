@@ -162,6 +162,20 @@ Public Class DepositDetailsTests
         Assert.Equal("0", TestDb.Scalar("SELECT COUNT(*) FROM SAM_tUnAuth"))
     End Sub
 
+    ' B1 saved by MAKER and B2 by CHECKER: CHECKER's approval of both cannot take B2, so it applies
+    ' to neither.
+    <Theory>
+    <InlineData("BRS_OM.OM_BillsDepDetls")>
+    <InlineData("BRS_OM.OM_BillsDepDetls_BRS")>
+    Public Sub Approve_WithAnEntryOfTheChecker_AppliesToNone(ByVal strScreen As String)
+        TestDb.NewScreen(strScreen).FnSetToDB(Req("MC", Grid(Bill("B1", "100001"))), False)
+        TestDb.NewScreen(strScreen).FnSetToDB(Req("MC", Grid(Bill("B2", "100002")), strUsr:="CHECKER"), False)
+        Dim strRet() As String = TestDb.NewScreen(strScreen).FnSetToDB(Req("A", Grid(Bill("B1", "100001"), Bill("B2", "100002")), strUsr:="CHECKER"), False)
+        Assert.Equal("0", strRet(0))
+        Assert.Equal("N,N", TestDb.Scalar("SELECT group_concat(IFNULL(RealzApprove, 'N')) FROM BRS_tBillsReceivDet WHERE BRDID IN ('B1', 'B2')"))
+        Assert.Equal("001|B1=P,001|B2=P", TestDb.Scalar("SELECT group_concat(KeyVal || '=' || Status) FROM SAM_tUnAuth"))
+    End Sub
+
     <Theory>
     <InlineData("BRS_OM.OM_BillsDepDetls")>
     <InlineData("BRS_OM.OM_BillsDepDetls_BRS")>

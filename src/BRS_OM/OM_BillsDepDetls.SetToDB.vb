@@ -374,6 +374,9 @@ Partial Public Class OM_BillsDepDetls
                             strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + TmpDS3.Tables(0).Rows(tCnt).Item("BRDID")
                             StrDispFldName = TmpDS3.Tables(0).Rows(tCnt).Item("OprType") + "|" + TmpDS3.Tables(0).Rows(tCnt).Item("InstrNo")
                             Arr1 = objuna.FnApprove(strunqid, strMnuID, strScrMVal, StrOprBrId, strUsrID, strCrtdDt)
+                            ' Row 0 was approved above; any other row that cannot be approved
+                            ' leaves the whole approval uncommitted.
+                            If tCnt > 0 And Not (Arr1(0) = "1" Or Arr1(0) = "0") Then StrLclRet(0) = "0"
 
                             'here to build auth screen to delete from auth
                             strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + TmpDS3.Tables(0).Rows(tCnt).Item("BRDID")

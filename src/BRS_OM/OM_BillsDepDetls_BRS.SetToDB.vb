@@ -434,6 +434,9 @@ Partial Public Class OM_BillsDepDetls_BRS
                             StrDispFldName = ds2.Tables(0).Rows(RecArr)("OprType") + "|" + ds2.Tables(0).Rows(RecArr)("InstrNo")
 
                             StrRetVal = objuna.FnApprove(strunqid, strMnuID, strScrMVal, StrOprBrId, strUsrID, strCrtdDt)
+                            ' Row 0 was approved above; any other row that cannot be approved
+                            ' leaves the whole approval uncommitted.
+                            If RecArr > 0 And Not (StrRetVal(0) = "1" Or StrRetVal(0) = "0") Then StrLclRet(0) = "0"
 
                             strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + ds2.Tables(0).Rows(RecArr)("BRDID")
 
