@@ -213,6 +213,16 @@ Public Class BRSPostingTests
         Assert.Equal("0", TestDb.Scalar("SELECT SUM(DrAmt) - SUM(CrAmt) FROM FAS_tTxnDetails"))
     End Sub
 
+    ' Account S100 has an overdue (option 15) row and two charges, 100 then 50: both land on it.
+    <Theory, MemberData(NameOf(Screens))>
+    Public Sub SetToDB_E_EveryChargeOfTheAccountApplied(ByVal strName As String)
+        TestDb.Exec("INSERT INTO LON_tAcctDues VALUES ('001','SB1','S100',1,'15','Charges','GL-FEE','Charges','C',0),('001','SB1','S100',2,'1','Principal','GL-SB1','Savings','C',9000);" &
+                    "INSERT INTO SAM_tChrgApplc (MnuID, OprtnID, SetlmntOptnID, PrdID, AcctID, SlNo, PrdChrgID) VALUES ('BRSMPost','BRCR','BCHK','SB1','S100',1,'FEE'),('BRSMPost','BRCR','BCHK','SB1','S100',2,'SVC');" &
+                    "INSERT INTO SAM_tPrdChrg (PrdID, PrdChrgID, OptnTypeID, OptnType, GLHeadID, CalcType, ChrgRate) VALUES ('SB1','FEE','15','Fee','GL-FEE','F',100),('SB1','SVC','15','Fee','GL-FEE','F',50)")
+        Assert.Equal("-1", Post(strName, "1")(0))
+        Assert.Equal("150", TestDb.Scalar("SELECT OptnAmt FROM SAM_tLdgrAppr WHERE OptnTypeID = '15'"))
+    End Sub
+
     ' One screen object posts three times: cheque 1, cheque 4 (which cannot form its ledger), then
     ' cheque 2. Each call answers for its own cheques: the second 0, the third -1 with the screen
     ' cleared.

@@ -349,11 +349,11 @@ Partial Public Class OM_BRSPosting
                                                 dsChrgDet.Tables(0).Rows(precnt).Item("CalcDays"))
                                             dblPreClose = dsPrecloseChrg.Tables(0).Rows(0).Item("ChrgAmt")
 
-                                            ' The appropriation for this charge is requested on
-                                            ' the realised amount less the charge, e.g. 10,000 −
-                                            ' 250 = 9,750; FnAppendAdjChrgs then adds the charge
-                                            ' into the matching option row.
-                                            strODAmt = objdal.FnGetODAmt(strunqid, dsnew.Tables(0).Rows(j).Item("AcctID"), dsnew.Tables(0).Rows(j).Item("PrdID"), dsnew.Tables(0).Rows(j).Item("BRID_BRS_tInstrAcctLink"), (dblAcctRealzAmt - dblPreClose), dsnew.Tables(0).Rows(j).Item("OprtnId"), strBusnDt, ds.Tables(0).Rows(i).Item("InstrStatDt"), dsnew.Tables(0).Rows(j).Item("OprType"))
+                                            ' The appropriation is requested once, on the realised
+                                            ' amount less the first charge, e.g. 10,000 − 250 =
+                                            ' 9,750; FnAppendAdjChrgs then adds each charge into
+                                            ' the matching option row of strODAmt, passed ByRef.
+                                            If precnt = 0 Then strODAmt = objdal.FnGetODAmt(strunqid, dsnew.Tables(0).Rows(j).Item("AcctID"), dsnew.Tables(0).Rows(j).Item("PrdID"), dsnew.Tables(0).Rows(j).Item("BRID_BRS_tInstrAcctLink"), (dblAcctRealzAmt - dblPreClose), dsnew.Tables(0).Rows(j).Item("OprtnId"), strBusnDt, ds.Tables(0).Rows(i).Item("InstrStatDt"), dsnew.Tables(0).Rows(j).Item("OprType"))
                                             'XML Format Conversion of RecOpr with AcctLink for Integration Purpose
                                             dsAcctPrecXml = FnAppendAdjChrgs(strunqid, dsChrgDet, precnt, dsnew.Tables(0).Rows(j).Item("PrdID"), strODAmt)
                                             ProcClearDS(dsPrecloseChrg)
@@ -609,7 +609,7 @@ LdgrRefused:
     End Sub
 
     ''' <summary>
-    ''' Adds one charge into the appropriation rows returned by FnGetODAmt; StrApprXML is only read.
+    ''' Adds one charge into the appropriation rows of StrApprXML and writes them back to it.
     ''' A row whose option type equals the charge's gets OptnAmt and OverDueAmt raised by the charge
     ''' and PendAmt set to 0. Example: 500 and 500 with a charge of 250 become 750 and 750. If any
     ''' row already shows this charge as its OverDueAmt for the same account, branch, product and
@@ -650,6 +650,7 @@ LdgrRefused:
                     End If
                 End If
             Next
+            StrApprXML = objTdll.FnXMLInAttrFrmt(dsAppr)
             Return dsAppr
         Catch ex As Exception
         End Try

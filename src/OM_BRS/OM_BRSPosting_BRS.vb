@@ -357,12 +357,12 @@ Partial Public Class OM_BRSPosting_BRS
                                             dsOut = ObjChrgCal.FnChrgRoutine(strunqid, CType(dsnew.Tables(0).Rows(j)("PrdID"), String), CType(dsInitData.Tables(0).Rows(intChrg)("PrdChrgID"), String), CType(dsInitData.Tables(0).Rows(intChrg)("Amt"), Double), CType(dsInitData.Tables(0).Rows(intChrg)("Yrs"), Integer), CType(dsInitData.Tables(0).Rows(intChrg)("Mnths"), Integer), CType(dsInitData.Tables(0).Rows(intChrg)("Days"), Integer), CType(dsInitData.Tables(0).Rows(intChrg)("CalcDays"), Integer))
                                             dblPreClose = CType(dsOut.Tables(0).Rows(0)("ChrgAmt"), Double)
                                             ' dblPreClose holds this charge, and FnGetODAmt
-                                            ' appropriates the realised amount less it. Example:
-                                            ' realised 10000 with a charge of 250 appropriates
-                                            ' 9750.
-                                            strValStr = objdal.FnGetODAmt(strunqid, CType(dsnew.Tables(0).Rows(j)("AcctID"), String), CType(dsnew.Tables(0).Rows(j)("PrdID"), String), CType(dsnew.Tables(0).Rows(j)("BRID_BRS_tInstrAcctLink"), String), CType(dblAcctRealzAmt - dblPreClose, String), CType(dsnew.Tables(0).Rows(j)("OprtnId"), String), strBusnDt, CType(ds.Tables(0).Rows(i)("InstrStatDt"), String), CType(dsnew.Tables(0).Rows(j)("OprType"), String))
-                                            ' strValStr is recomputed on every pass, so dsChrgAppr
-                                            ' reflects only the charge handled in the last pass.
+                                            ' appropriates the realised amount less the first
+                                            ' charge. Example: realised 10000 with a charge of 250
+                                            ' appropriates 9750.
+                                            If intChrg = 0 Then strValStr = objdal.FnGetODAmt(strunqid, CType(dsnew.Tables(0).Rows(j)("AcctID"), String), CType(dsnew.Tables(0).Rows(j)("PrdID"), String), CType(dsnew.Tables(0).Rows(j)("BRID_BRS_tInstrAcctLink"), String), CType(dblAcctRealzAmt - dblPreClose, String), CType(dsnew.Tables(0).Rows(j)("OprtnId"), String), strBusnDt, CType(ds.Tables(0).Rows(i)("InstrStatDt"), String), CType(dsnew.Tables(0).Rows(j)("OprType"), String))
+                                            ' strValStr is passed ByRef and written back, so each
+                                            ' charge adds to the appropriation built so far.
                                             dsChrgAppr = FnAppendAdjChrgs(strunqid, dsInitData, intChrg, CType(dsnew.Tables(0).Rows(j)("PrdID"), String), strValStr)
                                             ProcClearDS(dsOut)
                                         Next
@@ -610,7 +610,7 @@ LdgrRefused:
     ''' <summary>
     ''' The charge is computed again, and the result is added to the matching appropriation row.
     ''' Example: OptnAmt 1000, OverDueAmt 200 and a charge of 50 give OptnAmt 1050, OverDueAmt 250
-    ''' and PendAmt 0.
+    ''' and PendAmt 0. The rows are also written back to StrApprXML.
     ''' </summary>
     Private Function FnAppendAdjChrgs(ByVal StrUnqID As String, ByVal DsChrg As DataSet, ByVal intChrg As Integer, ByVal StrPrdID As String, ByRef StrApprXML As String) As DataSet
         Dim DSOut, DSApprXML As DataSet
@@ -621,7 +621,6 @@ LdgrRefused:
             DSOut = New DataSet
             DSApprXML = New DataSet
             DSOut = New DataSet
-            ' StrApprXML is read but never written back, so the caller's string is unchanged.
             StrApprXML1 = StrApprXML
             DSOut = ObjChrgCal.FnChrgRoutine(StrUnqID, StrPrdID, CType(DsChrg.Tables(0).Rows(intChrg)("PrdChrgID"), String), CType(DsChrg.Tables(0).Rows(intChrg)("Amt"), Double), CType(DsChrg.Tables(0).Rows(intChrg)("Yrs"), Integer), CType(DsChrg.Tables(0).Rows(intChrg)("Mnths"), Integer), CType(DsChrg.Tables(0).Rows(intChrg)("Days"), Integer), CType(DsChrg.Tables(0).Rows(intChrg)("CalcDays"), Integer))
             DSApprXML = objTdll.FnXMLToDS(StrApprXML1, "")
@@ -642,6 +641,7 @@ LdgrRefused:
                     End If
                 End If
             Next IntGrid
+            StrApprXML = objTdll.FnXMLInAttrFrmt(DSApprXML)
             ' Any exception is swallowed by the empty Catch, and the function then returns
             ' Nothing.
             Return DSApprXML

@@ -412,9 +412,9 @@ Namespace OM_BRS
                                         If dsChrg.Tables(0).Rows.Count > 0 Then
                                             For g = 0 To dsChrg.Tables(0).Rows.Count - 1
                                                 ' For each charge: compute its amount, ask for the
-                                                ' overdue appropriation of the realised amount net
-                                                ' of that charge, then fold the charge into the
-                                                ' matching appropriation row. Example: AcctRealzAmt
+                                                ' overdue appropriation (once, of the realised amount
+                                                ' net of the first charge), then fold the charge into
+                                                ' the matching appropriation row. Example: AcctRealzAmt
                                                 ' 10000 and ChrgAmt 150 request the split of 9850.
                                                 dsChrgAmt = ObjChrgCal.FnChrgRoutine(strunqid, dsnew.Tables(0).Rows(j).Item("PrdID"), dsChrg.Tables(0).Rows(g).Item("PrdChrgID"), dsChrg.Tables(0).Rows(g).Item("Amt"), dsChrg.Tables(0).Rows(g).Item("Yrs"), dsChrg.Tables(0).Rows(g).Item("Mnths"), dsChrg.Tables(0).Rows(g).Item("Days"), dsChrg.Tables(0).Rows(g).Item("CalcDays"))
                                                 ' dblPreClose holds this charge here; the OverDueAmt
@@ -422,7 +422,7 @@ Namespace OM_BRS
                                                 ' or 0. FnFormDetailLdgr subtracts it from the
                                                 ' realised amount, and FnGetFASXml tests it.
                                                 dblPreClose = dsChrgAmt.Tables(0).Rows(0)("ChrgAmt")
-                                                strODAmtXML = objdal.FnGetODAmt(strunqid, dsnew.Tables(0).Rows(j).Item("AcctID"), dsnew.Tables(0).Rows(j).Item("PrdID"), dsnew.Tables(0).Rows(j).Item("BRID_BRS_tInstrAcctLink"), (dblAcctRealzAmt - dblPreClose), dsnew.Tables(0).Rows(j).Item("OprtnId"), strBusnDt, ds.Tables(0).Rows(i).Item("InstrStatDt"), dsnew.Tables(0).Rows(j).Item("OprType"))
+                                                If g = 0 Then strODAmtXML = objdal.FnGetODAmt(strunqid, dsnew.Tables(0).Rows(j).Item("AcctID"), dsnew.Tables(0).Rows(j).Item("PrdID"), dsnew.Tables(0).Rows(j).Item("BRID_BRS_tInstrAcctLink"), (dblAcctRealzAmt - dblPreClose), dsnew.Tables(0).Rows(j).Item("OprtnId"), strBusnDt, ds.Tables(0).Rows(i).Item("InstrStatDt"), dsnew.Tables(0).Rows(j).Item("OprType"))
                                                 dsFasBuf = FnAppendAdjChrgs(strunqid, dsChrg, g, dsnew.Tables(0).Rows(j).Item("PrdID"), strODAmtXML)
                                                 Call ProcClearDS(dsChrgAmt)
                                             Next
@@ -710,8 +710,8 @@ LdgrRefused:
 
         ''' <summary>
         ''' Recomputes charge intChrg of DsChrg and adds it into the appropriation rows from
-        ''' StrApprXML that share the charge's OptnTypeID. Returns the adjusted set; StrApprXML
-        ''' itself is not changed. An exception is swallowed and Nothing is returned.
+        ''' StrApprXML that share the charge's OptnTypeID. Returns the adjusted set and writes it
+        ''' back to StrApprXML. An exception is swallowed and Nothing is returned.
         ''' </summary>
         Private Function FnAppendAdjChrgs(ByVal StrUnqID As String, _
                                               ByVal DsChrg As DataSet, _
@@ -759,6 +759,7 @@ LdgrRefused:
                         End If
                     End If
                 Next
+                StrApprXML = objTdll.FnXMLInAttrFrmt(dsFas2)
                 Return dsFas2
             Catch ex As Exception
 
