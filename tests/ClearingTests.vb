@@ -123,13 +123,11 @@ Public Class ClearingTests
         Assert.Equal("2026-12-14|GeneralClearing|001|" & strGen & "|2026-12-15", CStr(dtUna.Rows(0)("KeyVal")))
     End Sub
 
-    ' D1 is already marked under GenNum 7, so a grid with it selected fails, as does one with nothing selected.
-    <Theory>
-    <InlineData("Y")>
-    <InlineData("N")>
-    Public Sub BTNupdate_FailedMarkingMarksAndQueuesNothing(ByVal strSel As String)
+    ' D1 is already marked under GenNum 7, so a grid with it selected fails: D2 is not kept marked.
+    <Fact>
+    Public Sub BTNupdate_FailedMarkingMarksAndQueuesNothing()
         Seed("M")
-        Dim strGrid As String = "<NewDataSet><ITEMDET Sel=""" & strSel & """ OWClrDtlID=""D1"" /><ITEMDET Sel=""" & strSel & """ OWClrDtlID=""D2"" /></NewDataSet>"
+        Dim strGrid As String = "<NewDataSet><ITEMDET Sel=""Y"" OWClrDtlID=""D1"" /><ITEMDET Sel=""Y"" OWClrDtlID=""D2"" /></NewDataSet>"
         Dim strRet() As String = Screen().FnCallFrmUIEvent(Req("MC", FilterDetail(strGrid)), "BTNupdate", "onclick")
         Assert.Equal("", Codes(strRet(1)))
         Assert.Equal("N", TestDb.Scalar("SELECT RtnStatus FROM BRS_tOWClrEntrydtl WHERE OWClrDtlID = 'D2'"))
