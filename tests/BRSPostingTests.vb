@@ -102,6 +102,13 @@ Public Class BRSPostingTests
         Assert.Equal("STORED", Col(StrRet(1), "BRS_tBillsReceivDet", "BRSAcctID"))
     End Sub
 
+    ' A picked cheque neither pending nor stored: the screen comes back as sent.
+    <Theory, MemberData(NameOf(Screens))>
+    Public Sub UIEvent_PickedChequeNeitherPendingNorStored_ReturnsTheScreen(ByVal strName As String)
+        Dim StrRet() As String = Screen(strName).FnCallFrmUIEvent(Req("N", "BRSPOOL", "3"), "Multiselect", "onchange", False)
+        Assert.Equal("BRSPOOL", Col(StrRet(1), "BRS_tBillsReceivDet", "BRSAcctID"))
+    End Sub
+
     ' Both cheques post every account of their own (cheque 2 into S101 and S102) once, with the
     ' reference in P023, their status is Posted and the screen is cleared.
     <Theory, MemberData(NameOf(Screens))>
@@ -171,7 +178,7 @@ Public Class BRSPostingTests
     End Sub
 
     ' The ledger of the first cheque is refused (empty GL head) while cheque 2 could post: the
-    ' whole batch is rolled back, the answer is 0 and cheque 1 is listed.
+    ' whole batch is rolled back, the answer is 0 and both cheques are listed.
     <Theory, MemberData(NameOf(Screens))>
     Public Sub SetToDB_E_RefusedFirstPostingRollsBackBatch(ByVal strName As String)
         TestDb.Exec("INSERT INTO SAM_tOprGLHead VALUES ('BRCR','BCHK','Bills cheque','SB9',1,'1','Deposit','','Old savings','C');" &
@@ -179,7 +186,7 @@ Public Class BRSPostingTests
         Dim StrRet() As String = Post(strName, "1,2")
         Assert.Equal("0", StrRet(0))
         Assert.Equal("E501,P037", TestDb.Codes(StrRet(1)))
-        Assert.Contains("CHQ1", StrRet(1))
+        Assert.Contains("instruments: CHQ1,CHQ2", StrRet(1))
         Assert.Equal("0", TestDb.Scalar("SELECT COUNT(*) FROM SAM_tLdgrHdr"))
         Assert.Equal("0", TestDb.Scalar("SELECT COUNT(*) FROM BRS_tBillsReceivDet WHERE InstrStat = 'Posted' AND BRDID <> '3'"))
     End Sub
@@ -238,15 +245,38 @@ Public Class BRSPostingTests
     End Sub
 
     ' The ledger of the last cheque is refused (empty GL head): the whole batch is rolled back,
-    ' nothing is posted, the answer is 0 and the cheque is listed.
+    ' nothing is posted, the answer is 0 and both cheques are listed, the first one too.
     <Theory, MemberData(NameOf(Screens))>
     Public Sub SetToDB_E_RefusedLastPostingRollsBackBatch(ByVal strName As String)
         TestDb.Exec("INSERT INTO SAM_tOprGLHead VALUES ('BRCR','BCHK','Bills cheque','SB9',1,'1','Deposit','','Old savings','C')")
         Dim StrRet() As String = Post(strName, "1,4")
         Assert.Equal("0", StrRet(0))
         Assert.Equal("E501,P037", TestDb.Codes(StrRet(1)))
+        Assert.Contains("instruments: CHQ1,CHQ4", StrRet(1))
         Assert.Equal("0", TestDb.Scalar("SELECT COUNT(*) FROM SAM_tLdgrHdr"))
         Assert.Equal("0", TestDb.Scalar("SELECT COUNT(*) FROM BRS_tBillsReceivDet WHERE InstrStat = 'Posted' AND BRDID <> '3'"))
+    End Sub
+
+    ' Cheque 2 has no commission amount, so it cannot be read: the error goes back to the caller
+    ' and cheque 1, posted before it, is rolled back.
+    <Theory, MemberData(NameOf(Screens))>
+    Public Sub SetToDB_E_UnreadableChequeThrowsAndPostsNothing(ByVal strName As String)
+        TestDb.Exec("UPDATE BRS_tBillsReceivDet SET CommAmt = NULL WHERE BRDID = '2'")
+        Assert.ThrowsAny(Of Exception)(Function() Post(strName, "1,2"))
+        Assert.Equal("0", TestDb.Scalar("SELECT COUNT(*) FROM SAM_tLdgrHdr"))
+    End Sub
+
+    ' The event and the fetch close their connection: the same request again, once the setting
+    ' names a copy of the database where cheque 1 is renamed, reads the copy.
+    <Theory, MemberData(NameOf(Screens))>
+    Public Sub UIEventAndFetch_CloseTheirConnection(ByVal strName As String)
+        Dim strReq As String = Req("N", "BRSPOOL", "1")
+        Screen(strName).FnCallFrmUIEvent(strReq, "Multiselect", "onchange", False)
+        Screen(strName).FnFetchFrmDB(strReq, False)
+        TestDb.CopyAside()
+        TestDb.Exec("UPDATE BRS_tBillsReceivDet SET InstrNo = 'NEW1' WHERE BRDID = '1'")
+        Dim StrRet() As String = Screen(strName).FnCallFrmUIEvent(strReq, "Multiselect", "onchange", False)
+        Assert.Contains("NEW1", Col(StrRet(1), "TBLCONTROL", "GrdStatUpd_GrdXml"))
     End Sub
 
     <Theory, MemberData(NameOf(Screens))>

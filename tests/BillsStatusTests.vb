@@ -66,16 +66,9 @@ Public Class BillsStatusTests
         Return Row("ITEMDET", "BRDID", strBRDID, "InstrNo", strInstrNo, "InstrDt", "2026-12-05", "InstrAmt", "1200", "IssuedBnk", "SBI", "IssuedBr", "MAIN", "InstrStat", "Paid", "InstrStatDt", "2026-12-15", "hdnaccdet", Link(strBRDID, "CA20"))
     End Function
 
-    ''' <summary>
-    ''' FnCallFrmUIEvent leaves its connection open; the host's next request has another unique id,
-    ''' the tests reuse theirs, so the test closes it.
-    ''' </summary>
+    ''' <summary>FnCallFrmUIEvent as the host calls it when the selection changes.</summary>
     Private Shared Function UIEvent(ByVal strScreen As String, ByVal strDetail As String) As String()
-        Try
-            Return NewScreen(strScreen).FnCallFrmUIEvent(TestDb.Request("E", Mnu(strScreen), strDetail), "Multiselect", "change", False)
-        Finally
-            Call New TTDataAccess.FRW.TTDataAccess.DAComCon().FuncCloseConnection("MAKER" & Mnu(strScreen) & "2026-12-15 10:00:00")
-        End Try
+        Return NewScreen(strScreen).FnCallFrmUIEvent(TestDb.Request("E", Mnu(strScreen), strDetail), "Multiselect", "change", False)
     End Function
 
     Private Shared Function Mnu(ByVal strScreen As String) As String
@@ -200,6 +193,33 @@ Public Class BillsStatusTests
         Assert.Equal("P004", TestDb.Codes(r(1)))
         Assert.Equal("", Scalar("SELECT * FROM SAM_tUnAuth"))
         Assert.Equal("|0|N|Y", Scalar("SELECT IFNULL(InstrStat, ''), Status, RealzApprove, RealzReject FROM BRS_tBillsReceivDet WHERE BRDID = '1'"))
+    End Sub
+
+    ' The entry was approved already: a later reject finds nothing pending, answers 0 and leaves
+    ' the bill approved.
+    <Theory>
+    <MemberData(NameOf(RecScreens))>
+    Public Sub Reject_OfAnEntryNoLongerPending_ChangesNothing(ByVal strScreen As String)
+        SetToDB(strScreen, "MC", RecSave())
+        SetToDB(strScreen, "A", RecSave(), "CHECKER")
+        Dim r As String() = SetToDB(strScreen, "R", RecSave(), "CHECKER")
+        Assert.Equal("0", r(0))
+        Assert.Equal("Y|N", Scalar("SELECT RealzApprove, RealzReject FROM BRS_tBillsReceivDet WHERE BRDID = '1'"))
+    End Sub
+
+    ' The event closes its connection: the same request again, once the setting names a copy of
+    ' the database where the bill's cheque is renumbered, reads the copy.
+    <Theory>
+    <InlineData(Rec)>
+    <InlineData(Rec & "_CCC")>
+    <InlineData(Rec & "_EMP")>
+    <InlineData(Pay)>
+    Public Sub CallFrmUIEvent_ClosesItsConnection(ByVal strScreen As String)
+        Dim strDetail As String = If(strScreen = Pay, PayDetail(strMulti:=Grid(Row("Table", "Brdid", "11"))), RecDetail(strMulti:=Grid(Row("Table", "Brdid", "1", "AccountID", "A1"))))
+        UIEvent(strScreen, strDetail)
+        TestDb.CopyAside()
+        TestDb.Exec("UPDATE BRS_tBillsReceivDet SET InstrNo = '900001'; UPDATE BRS_tBillsPayableDet SET InstrNo = '900001'")
+        Assert.Contains("900001", GridCol(UIEvent(strScreen, strDetail)(1), If(strScreen = Pay, "GrdPayDet_GrdXml", "DataGrid1"), "InstrNo"))
     End Sub
 
     <Theory>

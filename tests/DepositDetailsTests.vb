@@ -193,6 +193,20 @@ Public Class DepositDetailsTests
         Assert.Equal("B1,B2", Ids(GridOf(New OM_BillsDepDetls().FnFetchFrmDB(Req("M"), False)(1))))
     End Sub
 
+    ' B1's entry was approved already: CHECKER's later reject of it finds nothing pending, so it
+    ' answers 0 and B1 stays approved.
+    <Theory>
+    <InlineData("BRS_OM.OM_BillsDepDetls")>
+    <InlineData("BRS_OM.OM_BillsDepDetls_BRS")>
+    Public Sub Reject_OfAnEntryNoLongerPending_ChangesNothing(ByVal strScreen As String)
+        SaveMC(TestDb.NewScreen(strScreen))
+        TestDb.NewScreen(strScreen).FnSetToDB(Req("A", Grid(Bill("B1", "100001")), strUsr:="CHECKER"), False)
+        Dim strLinks As String = Grid("BRID_BRS_tInstrAcctLink=001;BRDID_BRS_tInstrAcctLink=B1;AcctID=C1")
+        Dim strRet() As String = TestDb.NewScreen(strScreen).FnSetToDB(Req("R", Grid(Bill("B1", "100001")), strUsr:="CHECKER", strLinks:=strLinks), False)
+        Assert.Equal("0", strRet(0))
+        Assert.Equal("Y|N", TestDb.Scalar("SELECT RealzApprove || '|' || RealzReject FROM BRS_tBillsReceivDet WHERE BRDID = 'B1'"))
+    End Sub
+
     <Theory>
     <InlineData("BRS_OM.OM_BillsDepDetls")>
     <InlineData("BRS_OM.OM_BillsDepDetls_BRS")>

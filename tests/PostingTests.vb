@@ -101,7 +101,7 @@ Public Class PostingTests
     End Sub
 
     ' CHQ1 is realised into a product with no GL head, so its posting is refused; CHQ2 would
-    ' post. Nothing is committed and CHQ1 is named.
+    ' post. Nothing is committed and both are named.
     <Theory>
     <InlineData("BRS_OM.OM_BillsDepDetls")>
     <InlineData("BRS_OM.OM_BillsDepDetls_BRS")>
@@ -112,9 +112,22 @@ Public Class PostingTests
                                       Attrs("GrdActDet_GrdXml", DepAcct("2", "S101", "3000", False)))
         Assert.Equal("0", StrRet(0))
         Assert.Equal("E501,P037", TestDb.Codes(StrRet(1)))
-        Assert.Contains("instruments: CHQ1", StrRet(1))
+        Assert.Contains("instruments: CHQ1,CHQ2", StrRet(1))
         Assert.Equal(0, Count("SELECT COUNT(*) FROM SAM_tLdgrHdr"))
         Assert.Equal(0, Count("SELECT COUNT(*) FROM BRS_tBillsReceivDet WHERE InstrStat = 'Posted'"))
+    End Sub
+
+    ' CHQ2 has no commission amount, so it cannot be read: the error goes back to the caller and
+    ' CHQ1, posted before it, is rolled back.
+    <Theory>
+    <InlineData("BRS_OM.OM_BillsDepDetls")>
+    <InlineData("BRS_OM.OM_BillsDepDetls_BRS")>
+    Public Sub DepDetls_UnreadableInstrumentThrowsAndPostsNothing(ByVal strScreen As String)
+        TestDb.Exec("INSERT INTO BRS_tInstrAcctLink (BrID, BRDID, AcctID, PrdID, PrdType, OprtnId, OprType) VALUES ('001','2','S101','SB1','SB','BRCR','Deposit');" &
+                    "INSERT INTO BRS_tBillsReceivDet (BRDID, BrID, InstrNo, InstrStat) VALUES ('1','001','CHQ1','R'),('2','001','CHQ2','R')")
+        Assert.ThrowsAny(Of Exception)(Function() Post(TestDb.NewScreen(strScreen), Instr("1", "CHQ1", "0", DepAcct("1", "S100", "5000", True)) & Instr("2", "CHQ2", "", Nothing),
+                                                       Attrs("GrdActDet_GrdXml", DepAcct("2", "S101", "3000", False))))
+        Assert.Equal(0, Count("SELECT COUNT(*) FROM SAM_tLdgrHdr"))
     End Sub
 
     ' Two realised instruments, the first with commission 25, the second a repayment on L100.

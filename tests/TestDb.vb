@@ -11,6 +11,13 @@ Public Module TestDb
         Environment.SetEnvironmentVariable(WELNONOFRW.FRW.CBS_Config.CBS_Config.CnStrSetting, "Data Source=" & IO.Path.Combine(IO.Path.GetTempPath(), "welnono-test-" & Guid.NewGuid().ToString("N") & ".db"))
     End Sub
 
+    ''' <summary>Points the setting at a copy of the database, as if the data had moved on.</summary>
+    Public Sub CopyAside()
+        Dim strFile As String = Environment.GetEnvironmentVariable(WELNONOFRW.FRW.CBS_Config.CBS_Config.CnStrSetting).Substring("Data Source=".Length)
+        IO.File.Copy(strFile, strFile & ".copy.db")
+        Environment.SetEnvironmentVariable(WELNONOFRW.FRW.CBS_Config.CBS_Config.CnStrSetting, "Data Source=" & strFile & ".copy.db")
+    End Sub
+
     Public Sub Exec(ByVal strSql As String, ByVal ParamArray Args() As Object)
         DAComCon.FnExecute(Nothing, strSql, Args)
     End Sub

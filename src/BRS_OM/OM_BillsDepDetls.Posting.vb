@@ -440,7 +440,11 @@ LdgrRefused:
                 Else
                     StrErrMsg = StrRtnILP(1)
                     StrLclRet(0) = "0"
-                    ProcFailedInstrNo(InstrNo)
+                    ' The rollback leaves no instrument posted, so every one is listed as failed.
+                    StrInstrNo = ""
+                    For Each drInstr As DataRow In ds.Tables(0).Rows
+                        ProcFailedInstrNo(drInstr.Item("InstrNo"))
+                    Next
                     objDATxn.FuncRollbackTransaction(strunqid)
                 End If
 
@@ -460,8 +464,9 @@ LdgrRefused:
                 StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                 Return StrLclRet
             Catch ex As Exception
-                ' The Catch has no Return, so the caller gets Nothing after any exception.
+                ' After the rollback the exception goes on to the caller.
                 objDATxn.FuncRollbackTransaction(strunqid)
+                Throw
             Finally
                 objDATxn.FuncCloseConnection(strunqid)
                 ProcClearDS(dsxml)

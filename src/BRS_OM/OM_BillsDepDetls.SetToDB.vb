@@ -420,9 +420,9 @@ Partial Public Class OM_BillsDepDetls
                     For tcnt1 = 0 To ds1.Tables(0).Rows.Count - 1
                         ' here Brid & InstrNo for build Delete from Auth screen
                         strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + ds1.Tables(0).Rows(tcnt1).Item("BRDID")
-                        ' StrLclRet is overwritten on every pass and again by the save below. Only
-                        ' the save result decides the commit.
+                        ' A reject that finds no pending entry keeps the save below from committing.
                         StrLclRet = objuna.FnReject(strunqid, strMnuID, strScrMVal, StrOprBrId)
+                        If StrLclRet(0) <> "-1" Then CommitStatue = "0"
 
                     Next
                     strxml = dsobj.Tables("TBLCONTROL").Rows(0)("DataGrid1")
@@ -449,8 +449,9 @@ Partial Public Class OM_BillsDepDetls
                     objdal.ScrXmlSchema = _ScrXmlSchema
 
                     StrLclRet = objdal.FnBRS_sBillsEntry_Upd(strunqid, strxml, GroupID, AllowOverride)
-                    ' When the save fails no rollback is issued here. TxnFlag is still True, so
-                    ' the Finally block rolls back.
+                    If CommitStatue <> "-1" Then StrLclRet(0) = "0"
+                    ' When the save or a reject fails no rollback is issued here. TxnFlag is still
+                    ' True, so the Finally block rolls back.
                     If StrLclRet(0) = "-1" Then
                         StrErrMsg = objxmlmsg.FuncAppendMessage(StrErrMsg, "P004", "PROCESS", objthedll.FNReadResource("P004", "en-US", "MSG"), "")
                         StrLclRet(1) = StrErrMsg

@@ -293,7 +293,11 @@ LdgrRefused:
                 Else
                     StrErrMsg = StrRtnILP(1)
                     StrLclRet(0) = "0"
-                    ProcFailedInstrNo(InstrNo)
+                    ' The rollback leaves no instrument posted, so every one is listed as failed.
+                    StrInstrNo = ""
+                    For Each drInstr As DataRow In ds.Tables(0).Rows
+                        ProcFailedInstrNo(CStr(drInstr.Item("InstrNo")))
+                    Next
                     objDATxn.FuncRollbackTransaction(strunqid)
                 End If
 
@@ -313,8 +317,9 @@ LdgrRefused:
                 StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                 FnPostSetToDB = StrLclRet
             Catch ex As Exception
-                ' FnPostSetToDB is not assigned on this path, so the caller gets Nothing.
+                ' After the rollback the exception goes on to the caller.
                 objDATxn.FuncRollbackTransaction(strunqid)
+                Throw
             Finally
                 objDATxn.FuncCloseConnection(strunqid)
                 ProcClearDS(dsxml) : ProcClearDS(dsOppxml) : ProcClearDS(dsfas) : ProcClearDS(ds)

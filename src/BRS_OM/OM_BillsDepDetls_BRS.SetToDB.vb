@@ -484,12 +484,13 @@ Partial Public Class OM_BillsDepDetls_BRS
                     strXml = dsobj.Tables("TBLCONTROL").Rows(0)("DataGrid1")
                     Me.ds1 = objthedll.FnXMLToDS(strXml)
 
-                    ' StrLclRet is overwritten on each reject and again by the update after the loop.
-                    ' Reject results alone never decide the commit.
+                    ' A reject that finds no pending entry keeps the update after the loop from
+                    ' committing.
                     For RecArr = 0 To Me.ds1.Tables(0).Rows.Count - 1
                         strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + Me.ds1.Tables(0).Rows(RecArr)("BRDID")
 
                         StrLclRet = objuna.FnReject(strunqid, strMnuID, strScrMVal, StrOprBrId)
+                        If StrLclRet(0) <> "-1" Then AuthDel = "0"
                     Next
 
 
@@ -524,6 +525,7 @@ Partial Public Class OM_BillsDepDetls_BRS
                     objdal.ScrXmlSchema = _ScrXmlSchema
 
                     StrLclRet = objdal.FnBRS_sBillsEntry_Upd(strunqid, strxml, grpID, AllowOverride)
+                    If AuthDel <> "-1" Then StrLclRet(0) = "0"
 
                     '*****************end code
                     If StrLclRet(0) = "-1" Then

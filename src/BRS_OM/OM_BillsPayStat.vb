@@ -877,6 +877,8 @@ End Function
 
         Catch ex As Exception
             Throw
+        Finally
+            objDATxn.FuncCloseConnection(strunqid)
         End Try
 
     End Function

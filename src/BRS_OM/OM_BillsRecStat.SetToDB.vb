@@ -707,6 +707,9 @@ Partial Public Class OM_BillsRecStat
 
                     ' Each grid row's unauthorised entry is rejected under a key built the same
                     ' way as on the maker-checker save: the row's product, row 0's account, and UptoDate.
+                    ' Rows of one product share the key, so only the first finds the entry; the
+                    ' update below commits only when one of them did.
+                    stret = "0"
                     For n = 0 To ds1.Tables(0).Rows.Count - 1
                         strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" _
                         + ds1.Tables(0).Rows(n)("BRSPrdId") + "|" _
@@ -717,7 +720,7 @@ Partial Public Class OM_BillsRecStat
                                                         strMnuID, _
                                                         strScrMVal, _
                                                         StrOprBrId)
-
+                        If StrLclRet(0) = "-1" Then stret = "-1"
                     Next
 
                     strxml = dsobj.Tables("TBLCONTROL").Rows(0)("DataGrid1")
@@ -755,6 +758,7 @@ Partial Public Class OM_BillsRecStat
                                             strxml, _
                                             groupid, _
                                             AllowOverride)
+                    If stret <> "-1" Then StrLclRet(0) = "0"
 
                     ' The commit happens only on a "-1" result. On any other result TxnFlag stays
                     ' True and the Finally block rolls the reject back.

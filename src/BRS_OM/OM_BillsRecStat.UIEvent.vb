@@ -211,6 +211,8 @@ Namespace BRS_OM
                 Return StrRet
             Catch ex As Exception
                 Throw
+            Finally
+                objDATxn.FuncCloseConnection(strunqid)
             End Try
         End Function
 

@@ -688,11 +688,15 @@ Namespace BRS_OM
                         strxml = dsObj.Tables("TBLCONTROL").Rows(0)("DataGrid1")
 
                         ds1 = objthedll.FnXMLToDS(strxml, "")
+                        ' Rows of one product share the key, so only the first finds the entry; the
+                        ' update below commits only when one of them did.
+                        strOldGenMod = "0"
                         For j = 0 To ds1.Tables(0).Rows.Count - 1
                             ' The key matches the format used when the record was queued:
                             ' branch|product|account|UptoDate.
                             strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + ds1.Tables(0).Rows(j)("BRSPrdId") + "|" + ds1.Tables(0).Rows(0)("BRSAcctID") + "|" + dsObj.Tables(0).Rows(0)("UptoDate")
                             StrLclRet = objuna.FnReject(strUnqId, strMnuId, strScrMVal, StrOprBrId)
+                            If StrLclRet(0) = "-1" Then strOldGenMod = "-1"
                         Next
 
                         strxml = dsObj.Tables("TBLCONTROL").Rows(0)("DataGrid1")
@@ -731,6 +735,7 @@ Namespace BRS_OM
                         ' On this path the schema is set on the data layer object, not on objBL.
                         objDAL.ScrXmlSchema = _ScrXmlSchema
                         StrLclRet = objDAL.FnBRS_sBillsEntry_Upd(strUnqId, strxml, strcmpnyid, AllowOverride)
+                        If strOldGenMod <> "-1" Then StrLclRet(0) = "0"
                         ' The transaction is committed only when the entry update returns "-1".
                         ' Otherwise TxnFlag is still True and the Finally block rolls it back.
                         If StrLclRet(0) = "-1" Then

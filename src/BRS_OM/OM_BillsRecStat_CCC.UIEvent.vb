@@ -202,6 +202,8 @@ Partial Public Class OM_BillsRecStat_CCC
             Return StrRet
         Catch ex As Exception
             Throw
+        Finally
+            objDATxn.FuncCloseConnection(strunqid)
         End Try
     End Function
 

@@ -609,11 +609,13 @@ Partial Public Class OM_BillsRecStat_EMP
                     TxnFlag = True
                     strxml = CStr(dsobj.Tables("TBLCONTROL").Rows(0).Item("DataGrid1"))
                     ds1 = objthedll.FnXMLToDS(strxml, "")
-                    ' Each FnReject result overwrites the previous one. Only the entry update
-                    ' below decides whether the transaction commits.
+                    ' Rows of one product share the key, so only the first finds the entry; the
+                    ' entry update below commits only when one of them did.
+                    strstatus = "0"
                     For rejcnt = 0 To ds1.Tables(0).Rows.Count - 1
                         strScrMVal = objWELNONOGEN.FnRtnEntColValue(colnEntVar, "evBrID") + "|" + ds1.Tables(0).Rows(rejcnt)("BRSPrdId") + "|" + ds1.Tables(0).Rows(0)("BRSAcctID") + "|" + dsobj.Tables(0).Rows(0)("UptoDate")
                         StrLclRet = objuna.FnReject(strunqid, strMnuID, strScrMVal, StrOprBrId)
+                        If StrLclRet(0) = "-1" Then strstatus = "-1"
                     Next
 
                     strxml = CStr(dsobj.Tables("TBLCONTROL").Rows(0).Item("DataGrid1"))
@@ -653,6 +655,7 @@ Partial Public Class OM_BillsRecStat_EMP
                     objdal.ScrXmlSchema = _ScrXmlSchema
 
                     StrLclRet = objdal.FnBRS_sBillsEntry_Upd(strunqid, strxml, RecBits, AllowOverride)
+                    If strstatus <> "-1" Then StrLclRet(0) = "0"
 
                     ' Only a "-1" result from FnBRS_sBillsEntry_Upd commits. On any other result
                     ' nothing is done here, and Finally rolls back the rejections because TxnFlag

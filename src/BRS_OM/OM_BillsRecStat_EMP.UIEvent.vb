@@ -211,6 +211,8 @@ Partial Public Class OM_BillsRecStat_EMP
             Return StrRet
         Catch ex As Exception
             Throw
+        Finally
+            objDATxn.FuncCloseConnection(strunqid)
         End Try
     End Function
 #End Region

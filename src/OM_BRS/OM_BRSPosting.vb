@@ -151,6 +151,8 @@ Partial Public Class OM_BRSPosting
 
         Catch ex As Exception
             Throw
+        Finally
+            objDATxn.FuncCloseConnection(strunqid)
         End Try
 
     End Function
@@ -547,11 +549,14 @@ LdgrRefused:
 
                         objDATxn.FuncCommitTransaction(strunqid)
                     Else
-                        ' On failure the insert's message replaces StrErrMsg, and the last
-                        ' instrument read is added to the failed list before the rollback.
+                        ' On failure the insert's message replaces StrErrMsg. The rollback
+                        ' leaves no instrument of the batch posted, so all are listed as failed.
                         StrErrMsg = StrRtnILP(1)
                         StrLclRet(0) = "0"
-                        ProcFailedInstrNo(InstrNo)
+                        StrInstrNo = ""
+                        For Each drInstr As DataRow In ds.Tables(0).Rows
+                            ProcFailedInstrNo(drInstr("InstrNo"))
+                        Next
 
                         objDATxn.FuncRollbackTransaction(strunqid)
                     End If
@@ -576,8 +581,10 @@ LdgrRefused:
             Return StrLclRet
 
         Catch ex As Exception
-            ' Nothing is rethrown here, so after the rollback the caller receives Nothing.
+            ' After the rollback the exception goes on to the caller; Finally still closes the
+            ' connection.
             objDATxn.FuncRollbackTransaction(strunqid)
+            Throw
 
         Finally
             ' These datasets are class fields reused by the next call; clearing them keeps a later
@@ -1972,7 +1979,7 @@ LdgrRefused:
                             End If
                         End If
                     Next
-                    xmlstr = objxmlmsg.FuncSetXMLString(colnEntVar, dsChkInsDet, StrErrMsg)
+                    xmlstr = objxmlmsg.FuncSetXMLString(colnEntVar, If(dsChkInsDet.Tables.Count = 0, dsobj, dsChkInsDet), StrErrMsg)
                     StrRet(0) = "-1"
                     StrRet(1) = xmlstr
                 End If
@@ -1986,6 +1993,8 @@ LdgrRefused:
 
         Catch ex As Exception
             Throw
+        Finally
+            objDATxn.FuncCloseConnection(strunqid)
         End Try
     End Function
 #End Region

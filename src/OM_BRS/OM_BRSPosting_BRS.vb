@@ -162,6 +162,8 @@ Partial Public Class OM_BRSPosting_BRS
             Return StrRet
         Catch ex As Exception
             Throw
+        Finally
+            objDATxn.FuncCloseConnection(strunqid)
         End Try
     End Function
 
@@ -553,9 +555,11 @@ LdgrRefused:
                     Else
                         StrErrMsg = StrRtnILP(1)
                         StrLclRet(0) = "0"
-                        ' The instrument named here is the last one processed, which may already
-                        ' be in the list.
-                        ProcFailedInstrNo(InstrNo)
+                        ' The rollback leaves no instrument of the batch posted, so all are listed.
+                        StrInstrNo = ""
+                        For Each drInstr As DataRow In ds.Tables(0).Rows
+                            ProcFailedInstrNo(CType(drInstr("InstrNo"), String))
+                        Next
                         objDATxn.FuncRollbackTransaction(strunqid)
                     End If
             End Select
@@ -577,8 +581,9 @@ LdgrRefused:
             StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
             Return StrLclRet
         Catch ex As Exception
-            ' The exception is not rethrown, so the caller receives Nothing instead of an array.
+            ' After the rollback the exception goes on to the caller.
             objDATxn.FuncRollbackTransaction(strunqid)
+            Throw
         Finally
             ' The connection closes after commit or rollback. The shared datasets are cleared so
             ' the next call on this instance can add its tables again.
@@ -1908,7 +1913,7 @@ LdgrRefused:
                         End If
                     Next j1
 
-                    xmlstr = objxmlmsg.FuncSetXMLString(colnEntVar, dstemp, StrErrMsg)
+                    xmlstr = objxmlmsg.FuncSetXMLString(colnEntVar, If(dstemp.Tables.Count = 0, dsobj, dstemp), StrErrMsg)
                     StrRet(0) = "-1"
                     StrRet(1) = xmlstr
 
@@ -1924,6 +1929,8 @@ LdgrRefused:
             End If
         Catch ex As Exception
             Throw
+        Finally
+            objDATxn.FuncCloseConnection(strunqid)
         End Try
     End Function
 

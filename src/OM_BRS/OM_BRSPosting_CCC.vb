@@ -201,6 +201,8 @@ Namespace OM_BRS
                 End Select
             Catch ex As Exception
                 Throw
+            Finally
+                objDATxn.FuncCloseConnection(strunqid)
             End Try
         End Function
         Public Function FnDeleteFrmDB(ByVal strXml As String, ByVal blnAllowOverride As Boolean) As String()
@@ -637,7 +639,7 @@ RollBack:               Next
 LdgrRefused:
                         ' The batch is committed only when the last posting call returned "-1".
                         ' Otherwise the whole batch is rolled back, including earlier cheques that
-                        ' posted, and the last InstrNo is added to the failed list.
+                        ' posted, and every cheque of it is listed as failed.
                         If StrRtnILP(0) = "-1" Then
                             StrLclRet(0) = StrRtnILP(0)
                             strDesc = WELNONOFRW.FRW.TTXMLMessage.clsXMLMessage.FnAssgnMsgParam(StrRtnILP(1).ToString, objTdll.FNReadResource("P023", strlang, "MSG"))
@@ -652,7 +654,10 @@ LdgrRefused:
                         Else
                             StrErrMsg = StrRtnILP(1)
                             StrLclRet(0) = "0"
-                            Call ProcFailedInstrNo(InstrNo)
+                            StrInstrNo = ""
+                            For Each drInstr As Data.DataRow In ds.Tables(0).Rows
+                                Call ProcFailedInstrNo(drInstr("InstrNo"))
+                            Next
                             Call objDATxn.FuncRollbackTransaction(strunqid)
                         End If
 
@@ -677,9 +682,10 @@ LdgrRefused:
                 StrLclRet(1) = objxmlmsg.FuncSetXMLString(colnEntVar, dsobj, StrErrMsg)
                 Return StrLclRet
             Catch exp As Exception
-                ' Any exception in the posting rolls back the transaction opened on strunqid; the
-                ' function then returns Nothing.
+                ' Any exception in the posting rolls back the transaction opened on strunqid and
+                ' goes on to the caller.
                 Call objDATxn.FuncRollbackTransaction(strunqid)
+                Throw
             Finally
                 ' This also runs after the Return above. The connection is closed and the shared
                 ' sets are emptied so the next call on this instance starts clean.
@@ -2055,7 +2061,7 @@ LdgrRefused:
 
                         Next
 
-                        xmlstr = objxmlmsg.FuncSetXMLString(colnEntVar, dsTDUnAuth, StrErrMsg)
+                        xmlstr = objxmlmsg.FuncSetXMLString(colnEntVar, If(dsTDUnAuth.Tables.Count = 0, dsobj, dsTDUnAuth), StrErrMsg)
                         StrRet(0) = "-1"
                         StrRet(1) = xmlstr
 
@@ -2071,6 +2077,8 @@ LdgrRefused:
                 Return StrRet
             Catch Exp As Exception
                 Throw
+            Finally
+                objDATxn.FuncCloseConnection(strunqid)
             End Try
         End Function
 
