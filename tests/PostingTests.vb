@@ -130,6 +130,23 @@ Public Class PostingTests
         Assert.Equal(0, Count("SELECT COUNT(*) FROM SAM_tLdgrHdr"))
     End Sub
 
+    ' CHQ1's account S100 appropriates nothing (realised 0, after a charge of 50 that applies to
+    ' S100 alone): CHQ1 is listed in P037, and CHQ2 still posts into S101 with no charge of CHQ1's.
+    <Theory>
+    <InlineData("BRS_OM.OM_BillsDepDetls")>
+    <InlineData("BRS_OM.OM_BillsDepDetls_BRS")>
+    Public Sub DepDetls_FailingFirstInstrumentLeavesNothingToTheNext(ByVal strScreen As String)
+        TestDb.Exec("INSERT INTO BRS_tInstrAcctLink (BrID, BRDID, AcctID, PrdID, PrdType, OprtnId, OprType) VALUES ('001','2','S101','SB1','SB','BRCR','Deposit');" &
+                    "INSERT INTO BRS_tBillsReceivDet (BRDID, BrID, InstrNo, InstrStat) VALUES ('1','001','CHQ1','R'),('2','001','CHQ2','R');" &
+                    "INSERT INTO SAM_tChrgApplc (MnuID, OprtnID, SetlmntOptnID, PrdID, AcctID, PrdChrgID) VALUES ('MNU','BRCR','BCHK','SB1','S100','FEE');" &
+                    "INSERT INTO SAM_tPrdChrg (PrdID, PrdChrgID, OptnTypeID, OptnType, GLHeadID, CalcType, ChrgRate) VALUES ('SB1','FEE','15','Fee','GL-FEE','F',50)")
+        Dim StrRet() As String = Post(TestDb.NewScreen(strScreen), Instr("1", "CHQ1", "0", DepAcct("1", "S100", "0", True)) & Instr("2", "CHQ2", "0", Nothing),
+                                      Attrs("GrdActDet_GrdXml", DepAcct("2", "S101", "3000", False)))
+        Assert.Contains("instruments: CHQ1""", StrRet(1))
+        Assert.Equal("S101", TestDb.Scalar("SELECT group_concat(DISTINCT AcctID) FROM SAM_tLdgrHdr WHERE AcctID LIKE 'S%'"))
+        Assert.Equal("0", TestDb.Scalar("SELECT SUM(DrAmt) - SUM(CrAmt) FROM FAS_tTxnDetails"))
+    End Sub
+
     ' Two realised instruments, the first with commission 25, the second a repayment on L100.
     Private Shared ReadOnly TwoInstr As String = Instr("1", "CHQ1", "25", Acct("SB1", "S100", "5000")) & Instr("2", "CHQ2", "0", Acct("LN1", "L100", "3000", "Repayment"))
 

@@ -195,6 +195,11 @@ Namespace BRS_OM
                     StrXMLPost = ""
                     StrFASPost = ""
                     AutoNumXML = ""
+                    ' A builder that failed for the previous instrument left the account loop
+                    ' before the resets at the end of its pair; its charge values are cleared here.
+                    dblPreClose = 0
+                    blPreClosChrg = False
+                    dsChrgAmt = ""
 
                     For j = 0 To dsnew.Tables(0).Rows.Count - 1
                         ActBrID = dsnew.Tables(0).Rows(j).Item("BRID_BRS_tInstrAcctLink")

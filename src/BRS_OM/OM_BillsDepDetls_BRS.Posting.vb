@@ -138,6 +138,9 @@ Namespace BRS_OM
                     StrXMLPost = ""
                     StrFASPost = ""
                     strSchdRow = ""
+                    ' A builder that failed for the previous instrument left the account loop
+                    ' before the resets at the end of its pair; its charge values are cleared here.
+                    dblPreClose = 0 : blnOverDue = False : strAcctID = ""
                     For j = 0 To dsnew.Tables(0).Rows.Count - 1
                         strBrIDIDS = CStr(dsnew.Tables(0).Rows(j).Item("BRID_BRS_tInstrAcctLink"))
                         strBrDIDIDS = CStr(ds.Tables(0).Rows(i).Item("BRDID"))
